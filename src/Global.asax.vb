@@ -1,0 +1,4 @@
+Public Class Global_asax
+    Inherits System.Web.HttpApplication
+
+End Class
