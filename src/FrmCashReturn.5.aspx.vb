@@ -10,6 +10,7 @@ Imports DB.BasicData.DAT
 Imports BL.Emp.BIZ.Emp
 Imports DB.ActToOldAcc.BIZ
 Imports System.Configuration
+Imports PayVisaToAccData = DB.BaseSql.DAT.PayVisaToAccData
 
 Partial Public Class FrmCashReturn
     Inherits System.Web.UI.Page

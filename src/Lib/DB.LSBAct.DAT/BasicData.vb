@@ -3,7 +3,7 @@ Namespace Global.DB.LSBAct.DAT
         ''' <summary>未登入（使用者名稱空白）時導向 appSettings("LoginPage") 登入頁，帶 ReturnUrl，並結束回應</summary>
         Public Shared Sub CheckSession(ByVal parPage As Page, ByVal parUserName As Object, ByVal parN As Integer)
             If (parUserName & "") <> "" Then Exit Sub
-            Dim strUrl As String = parPage.ResolveUrl(ConfigurationManager.AppSettings("LoginPage")) &
+            Dim strUrl As String = parPage.ResolveUrl(System.Configuration.ConfigurationManager.AppSettings("LoginPage")) &
                 "?ReturnUrl=" & HttpUtility.UrlEncode(parPage.Request.RawUrl)
             parPage.Response.Redirect(strUrl, True)
         End Sub

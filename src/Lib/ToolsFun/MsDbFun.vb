@@ -4,7 +4,7 @@ Namespace Global.ToolsFun
     Public Class MsDbFun
         ''' <summary>新的（未開啟）連線，連線字串取自 web.config 的 CashDB</summary>
         Public Shared Function NewConn() As SqlConnection
-            Return New SqlConnection(ConfigurationManager.ConnectionStrings("CashDB").ConnectionString)
+            Return New SqlConnection(System.Configuration.ConfigurationManager.ConnectionStrings("CashDB").ConnectionString)
         End Function
 
         ''' <summary>取該年度下一個序號：MAX(parNoField)+parStep；parSqlCn/parSqlTrans 未給時用自己的連線</summary>
