@@ -30,9 +30,10 @@ Partial Class FrmCashReceiveDtl_View
                 If ary.Length > 0 Then
                     hid_csmYear.Value = ary(0)        ' 0007095321
                     hid_csmBatchNo.Value = ary(1)        ' 007
-                    hid_CreatSDTime.Value = ary(2)        ' 2014/01/16 23:02:23.353
-                    hid_CreatEDTime.Value = ary(3)        ' Creat_Ed_Time
-                    hid_PayCode.Value = ary(4)        ' A TA...
+                    Dim n As Integer = (ary.Length - 3) \ 2    ' 時間內含 ':'，每個時間佔 n 段
+                    hid_CreatSDTime.Value = String.Join(":", ary, 2, n)        ' 2014/01/16 23:02:23.353
+                    hid_CreatEDTime.Value = String.Join(":", ary, 2 + n, n)        ' Creat_Ed_Time
+                    hid_PayCode.Value = ary(ary.Length - 1)        ' A TA...
                 End If
             End If
         End If

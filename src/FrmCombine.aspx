@@ -32,7 +32,7 @@
                 <asp:BoundField DataField="csmYear" HeaderText="年度" />
                 <asp:BoundField DataField="csmMainNo" HeaderText="序號" />
                 <asp:BoundField DataField="csmBatchNo" HeaderText="撥還批號" />
-                <asp:BoundField DataField="csmCreateDate" HeaderText="申請日期" />
+                <asp:BoundField DataField="csmSDate" HeaderText="申請日期" />
                 <asp:BoundField DataField="csmCnt" HeaderText="筆數" />
                 <asp:BoundField DataField="csmMoney" HeaderText="金額" DataFormatString="{0:#,0}" />
                 <asp:BoundField DataField="csmAccNo" HeaderText="匯出專戶" />

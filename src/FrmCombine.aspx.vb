@@ -57,6 +57,7 @@ Partial Public Class FrmCombine
         ' are entered. The payee code is trimmed, but the batch number is not.
         dt = SelectCashPayName1DT(intDefYear, strCsmKind, strLoginUserName, "", txtSDate.Text, txtEDate.Text, txtcsmBatchNo.Text, txtpayCode.Text.Trim)
         GVList.DataSource = dt
+        GVList.SelectedIndex = -1
         GVList.DataBind()
         ' This counts every row returned, not just the rows on the current grid page.
         labGVListMsg.Text = "共 " & CType(dt.Rows.Count, String) & " 筆資料"
@@ -254,8 +255,8 @@ Partial Public Class FrmCombine
 
         Try
             ' This stores the chosen account, date and clerk before the transfer-file page opens.
-            ' Any exception is swallowed, so the redirect below runs either way.
-            SaveCashPayName1()
+            ' A failed save shows its message and stops here, without the redirect.
+            If SaveCashPayName1() = False Then Exit Sub
         Catch ex As Exception
 
         End Try
@@ -293,8 +294,7 @@ Partial Public Class FrmCombine
         End If
 
         Try
-            SaveCashPayName1()
-            WebMsgFun.Show("已儲存入帳資料設定")
+            If SaveCashPayName1() Then WebMsgFun.Show("已儲存入帳資料設定")
         Catch ex As Exception
 
         End Try
@@ -339,27 +339,27 @@ Partial Public Class FrmCombine
     ''' 儲存資料
     ''' </summary>
     ''' <remarks></remarks>
-    Private Sub SaveCashPayName1()
+    Private Function SaveCashPayName1() As Boolean
         ' The checks are repeated here because btnMedia_Click also calls this method. On a failed
         ' check it shows a message and returns without throwing.
         If GVList.SelectedIndex = -1 Then
             WebMsgFun.Show("請先選取一筆資料。")
-            Exit Sub
+            Exit Function
         End If
 
         If ddlcsmAccNo.SelectedValue = "" Then
             WebMsgFun.Show("請先指定匯出專戶編號。")
-            Exit Sub
+            Exit Function
         End If
 
         If txtcsmDate.Text = "" Then
             WebMsgFun.Show("請先指定匯款日期。")
-            Exit Sub
+            Exit Function
         End If
 
         If txtcsmUser.Text = "" Then
             WebMsgFun.Show("請輸入匯款人員。")
-            Exit Sub
+            Exit Function
         End If
 
         '建立要更新資料的DataTable
@@ -371,11 +371,12 @@ Partial Public Class FrmCombine
             ' This marks the usage state of the account just written. It runs only after the batch
             ' row update succeeds, because an exception skips it.
             UpdateUseFlagValDT(dt.Rows(0)("csmAccNo").ToString)  '更新所使用狀態
+            Return True
         Catch ex As Exception
             WebMsgFun.Show("儲存匯款資料發生錯誤" & ex.Message)
         End Try
 
-    End Sub
+    End Function
 
 
     ''' <summary>

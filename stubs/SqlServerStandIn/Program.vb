@@ -1,5 +1,167 @@
-Module Program
-    Sub Main()
-        Console.WriteLine(GetType(Npgsql.NpgsqlConnection).Assembly.FullName)
+' Stand-in for Microsoft SQL Server: listens for TDS on 127.0.0.1 (port SQL_PORT, default 1433)
+' and runs each request on local PostgreSQL (database cash) through Npgsql, rewriting the T-SQL
+' this project sends (TSql.vb).
+'   SqlServerStandIn                  serve (creates the T-SQL helper functions first)
+'   SqlServerStandIn --apply FILE...  run T-SQL script files (batches split on GO lines) directly
+'                                      on PostgreSQL, after creating the helper functions
+' Settings: SQL_PORT, PG_CONN (Npgsql connection string), STANDIN_LOG=1 (print each request).
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text.RegularExpressions
+
+Public Module Program
+    Public PgConn As String = If(Environment.GetEnvironmentVariable("PG_CONN"),
+        "Host=127.0.0.1;Port=5432;Username=postgres;Password=postgres;Database=cash;Include Error Detail=true")
+    ReadOnly Logging As Boolean = Environment.GetEnvironmentVariable("STANDIN_LOG") = "1"
+
+    Function Main(args As String()) As Integer
+        Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
+        Using cn As New NpgsqlConnection(PgConn)
+            cn.Open()
+            Setup(cn)
+            If args.Length > 0 AndAlso args(0) = "--apply" Then
+                For Each f In args.Skip(1)
+                    If Not Apply(cn, f) Then Return 1
+                Next
+                Return 0
+            End If
+        End Using
+        Dim port = CInt(If(Environment.GetEnvironmentVariable("SQL_PORT"), "1433"))
+        Dim l As New TcpListener(IPAddress.Loopback, port)
+        l.Start()
+        Console.WriteLine("SQL Server stand-in on 127.0.0.1:" & port)
+        Do
+            Dim c = l.AcceptTcpClient()
+            c.NoDelay = True
+            Dim s As New TdsSession(c)
+            Threading.Tasks.Task.Run(AddressOf s.Run)
+        Loop
+    End Function
+
+    ''' <summary>Runs one script file; prints the failing statement and returns False on error.</summary>
+    Function Apply(cn As NpgsqlConnection, file As String) As Boolean
+        For Each batch In Regex.Split(IO.File.ReadAllText(file), "^\s*GO\s*;?\s*$", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
+            For Each st In TSql.Translate(batch)
+                Try
+                    Using cmd As New NpgsqlCommand(st.Sql, cn)
+                        cmd.ExecuteNonQuery()
+                    End Using
+                    If st.Ddl.Count > 0 Then SaveDdlNames(cn, st.Ddl)
+                Catch ex As Exception
+                    Console.Error.WriteLine(file & ": " & ex.Message & vbLf & st.Sql)
+                    Return False
+                End Try
+            Next
+        Next
+        Console.WriteLine("applied " & file)
+        Return True
+    End Function
+
+    ''' <summary>Table and column names as the DDL wrote them (PostgreSQL keeps them in lower case).</summary>
+    Function DdlNames(cn As NpgsqlConnection) As Dictionary(Of String, String)
+        Dim d As New Dictionary(Of String, String)
+        Using cmd As New NpgsqlCommand("SELECT name FROM standin_names", cn), rd = cmd.ExecuteReader()
+            While rd.Read() : d(rd.GetString(0).ToLowerInvariant()) = rd.GetString(0) : End While
+        End Using
+        Return d
+    End Function
+
+    Sub SaveDdlNames(cn As NpgsqlConnection, names As List(Of String))
+        Using cmd As New NpgsqlCommand("INSERT INTO standin_names SELECT DISTINCT unnest($1) ON CONFLICT DO NOTHING", cn)
+            cmd.Parameters.Add(New NpgsqlParameter With {.Value = names.ToArray()})
+            cmd.ExecuteNonQuery()
+        End Using
+    End Sub
+
+    Sub Log(sql As String, stmts As List(Of PgStatement))
+        If Not Logging Then Return
+        Console.WriteLine("T-SQL: " & sql.Trim())
+        For Each s In stmts : Console.WriteLine("  PG: " & s.Sql.Trim()) : Next
+    End Sub
+
+    ''' <summary>Functions, operators and casts that let PostgreSQL take T-SQL forms (idempotent).</summary>
+    Sub Setup(cn As NpgsqlConnection)
+        Const F = "CREATE OR REPLACE FUNCTION "
+        Dim sql = "
+CREATE TABLE IF NOT EXISTS standin_names (name text PRIMARY KEY);
+" & F & "tsql_concat(a text, b text) RETURNS text LANGUAGE sql IMMUTABLE STRICT AS 'SELECT a || b';
+DO $$BEGIN
+  IF NOT EXISTS (SELECT 1 FROM pg_operator WHERE oprname = '+' AND oprleft = 'text'::regtype AND oprright = 'text'::regtype) THEN
+    CREATE OPERATOR + (LEFTARG = text, RIGHTARG = text, FUNCTION = tsql_concat);
+  END IF;
+END$$;
+" & F & "getdate() RETURNS timestamp LANGUAGE sql AS 'SELECT localtimestamp(3)';
+" & F & "datepart(u text, d timestamp) RETURNS int LANGUAGE sql IMMUTABLE AS $$
+  SELECT CASE lower(u)
+    WHEN 'year' THEN extract(year FROM d) WHEN 'yy' THEN extract(year FROM d) WHEN 'yyyy' THEN extract(year FROM d)
+    WHEN 'quarter' THEN extract(quarter FROM d) WHEN 'qq' THEN extract(quarter FROM d) WHEN 'q' THEN extract(quarter FROM d)
+    WHEN 'month' THEN extract(month FROM d) WHEN 'mm' THEN extract(month FROM d) WHEN 'm' THEN extract(month FROM d)
+    WHEN 'dayofyear' THEN extract(doy FROM d) WHEN 'dy' THEN extract(doy FROM d) WHEN 'y' THEN extract(doy FROM d)
+    WHEN 'day' THEN extract(day FROM d) WHEN 'dd' THEN extract(day FROM d) WHEN 'd' THEN extract(day FROM d)
+    WHEN 'weekday' THEN extract(dow FROM d) + 1 WHEN 'dw' THEN extract(dow FROM d) + 1
+    WHEN 'hour' THEN extract(hour FROM d) WHEN 'hh' THEN extract(hour FROM d)
+    WHEN 'minute' THEN extract(minute FROM d) WHEN 'mi' THEN extract(minute FROM d) WHEN 'n' THEN extract(minute FROM d)
+    WHEN 'second' THEN floor(extract(second FROM d)) WHEN 'ss' THEN floor(extract(second FROM d)) WHEN 's' THEN floor(extract(second FROM d))
+    WHEN 'millisecond' THEN floor(extract(milliseconds FROM d)) % 1000 WHEN 'ms' THEN floor(extract(milliseconds FROM d)) % 1000
+  END::int $$;
+" & F & "year(d timestamp) RETURNS int LANGUAGE sql IMMUTABLE AS 'SELECT extract(year FROM d)::int';
+" & F & "month(d timestamp) RETURNS int LANGUAGE sql IMMUTABLE AS 'SELECT extract(month FROM d)::int';
+" & F & "day(d timestamp) RETURNS int LANGUAGE sql IMMUTABLE AS 'SELECT extract(day FROM d)::int';
+" & F & "tsql_unit(u text) RETURNS text LANGUAGE sql IMMUTABLE AS $$
+  SELECT CASE lower(u) WHEN 'yy' THEN 'year' WHEN 'yyyy' THEN 'year' WHEN 'mm' THEN 'month' WHEN 'm' THEN 'month'
+    WHEN 'dd' THEN 'day' WHEN 'd' THEN 'day' WHEN 'dy' THEN 'day' WHEN 'y' THEN 'day' WHEN 'dayofyear' THEN 'day'
+    WHEN 'hh' THEN 'hour' WHEN 'mi' THEN 'minute' WHEN 'n' THEN 'minute' WHEN 'ss' THEN 'second' WHEN 's' THEN 'second'
+    WHEN 'wk' THEN 'week' WHEN 'ww' THEN 'week' WHEN 'qq' THEN 'quarter' WHEN 'q' THEN 'quarter' ELSE lower(u) END $$;
+" & F & "dateadd(u text, n float8, d timestamp) RETURNS timestamp LANGUAGE sql IMMUTABLE AS $$
+  SELECT CASE tsql_unit(u) WHEN 'quarter' THEN d + make_interval(months => 3 * trunc(n)::int)
+    WHEN 'week' THEN d + make_interval(days => 7 * trunc(n)::int)
+    ELSE d + (trunc(n)::bigint || ' ' || tsql_unit(u))::interval END $$;
+" & F & "datediff(u text, a timestamp, b timestamp) RETURNS int LANGUAGE sql IMMUTABLE AS $$
+  SELECT CASE tsql_unit(u)
+    WHEN 'year' THEN extract(year FROM b) - extract(year FROM a)
+    WHEN 'quarter' THEN (extract(year FROM b) - extract(year FROM a)) * 4 + extract(quarter FROM b) - extract(quarter FROM a)
+    WHEN 'month' THEN (extract(year FROM b) - extract(year FROM a)) * 12 + extract(month FROM b) - extract(month FROM a)
+    WHEN 'day' THEN b::date - a::date
+    WHEN 'week' THEN (date_trunc('week', b + interval '1 day')::date - date_trunc('week', a + interval '1 day')::date) / 7
+    WHEN 'hour' THEN extract(epoch FROM date_trunc('hour', b) - date_trunc('hour', a)) / 3600
+    WHEN 'minute' THEN extract(epoch FROM date_trunc('minute', b) - date_trunc('minute', a)) / 60
+    ELSE extract(epoch FROM date_trunc('second', b) - date_trunc('second', a)) END::int $$;
+" & F & "convert_style(d timestamp, s int) RETURNS text LANGUAGE sql IMMUTABLE AS $$
+  SELECT to_char(d, CASE s WHEN 111 THEN 'YYYY/MM/DD' WHEN 112 THEN 'YYYYMMDD' WHEN 120 THEN 'YYYY-MM-DD HH24:MI:SS'
+    WHEN 121 THEN 'YYYY-MM-DD HH24:MI:SS.MS' WHEN 23 THEN 'YYYY-MM-DD' WHEN 108 THEN 'HH24:MI:SS' WHEN 101 THEN 'MM/DD/YYYY'
+    WHEN 102 THEN 'YYYY.MM.DD' WHEN 103 THEN 'DD/MM/YYYY' WHEN 11 THEN 'YY/MM/DD' WHEN 12 THEN 'YYMMDD' WHEN 8 THEN 'HH24:MI:SS'
+    ELSE 'YYYY-MM-DD HH24:MI:SS' END) $$;
+" & F & "convert_style(d text, s int) RETURNS text LANGUAGE sql IMMUTABLE AS 'SELECT d';
+" & F & "convert_style(d numeric, s int) RETURNS text LANGUAGE sql IMMUTABLE AS 'SELECT d::text';
+" & F & "tsql_int(x text) RETURNS int LANGUAGE sql IMMUTABLE STRICT AS 'SELECT trim(x)::int';
+" & F & "tsql_int(x numeric) RETURNS int LANGUAGE sql IMMUTABLE STRICT AS 'SELECT trunc(x)::int';
+" & F & "tsql_int(x float8) RETURNS int LANGUAGE sql IMMUTABLE STRICT AS 'SELECT trunc(x)::int';
+" & F & "tsql_int(x bigint) RETURNS int LANGUAGE sql IMMUTABLE STRICT AS 'SELECT x::int';
+" & F & "tsql_int(x int) RETURNS int LANGUAGE sql IMMUTABLE STRICT AS 'SELECT x';
+" & F & "tsql_int(x timestamp) RETURNS int LANGUAGE sql IMMUTABLE STRICT AS 'SELECT (x::date - date ''1900-01-01'')';
+" & String.Concat(From fn In {"ltrim", "rtrim"} From ty In {"int2", "int4", "int8", "numeric"}
+                     Select F & fn & "(x " & ty & ") RETURNS text LANGUAGE sql IMMUTABLE STRICT AS 'SELECT x::text';" & vbLf) & "
+" & F & "len(x text) RETURNS int LANGUAGE sql IMMUTABLE STRICT AS 'SELECT length(rtrim(x))';
+" & F & "charindex(f text, s text, st int DEFAULT 1) RETURNS int LANGUAGE sql IMMUTABLE STRICT AS
+  'SELECT CASE WHEN strpos(substr(s, greatest(st, 1)), f) = 0 THEN 0 ELSE strpos(substr(s, greatest(st, 1)), f) + greatest(st, 1) - 1 END';
+" & F & "space(n int) RETURNS text LANGUAGE sql IMMUTABLE STRICT AS 'SELECT repeat('' '', n)';
+" & F & "replicate(x text, n int) RETURNS text LANGUAGE sql IMMUTABLE STRICT AS 'SELECT repeat(x, n)';
+" & F & "round(x float8, n int) RETURNS float8 LANGUAGE sql IMMUTABLE STRICT AS 'SELECT round(x::numeric, n)::float8';
+" & F & "newid() RETURNS uuid LANGUAGE sql AS 'SELECT gen_random_uuid()';
+" & F & "isnumeric(x text) RETURNS int LANGUAGE sql IMMUTABLE AS $$SELECT CASE WHEN x ~ '^\s*[-+]?([0-9]+\.?[0-9]*|\.[0-9]+)\s*$' THEN 1 ELSE 0 END$$;
+DO $$DECLARE s text; t text;
+BEGIN
+  -- T-SQL converts text to numbers and dates when it is assigned (INSERT/UPDATE)
+  FOREACH s IN ARRAY ARRAY['text', 'varchar', 'bpchar'] LOOP
+    FOREACH t IN ARRAY ARRAY['int2', 'int4', 'int8', 'numeric', 'float8', 'timestamp'] LOOP
+      IF NOT EXISTS (SELECT 1 FROM pg_cast WHERE castsource = s::regtype AND casttarget = t::regtype) THEN
+        EXECUTE format('CREATE CAST (%s AS %s) WITH INOUT AS ASSIGNMENT', s, t);
+      END IF;
+    END LOOP;
+  END LOOP;
+END$$;"
+        Using cmd As New NpgsqlCommand(sql, cn)
+            cmd.ExecuteNonQuery()
+        End Using
     End Sub
 End Module

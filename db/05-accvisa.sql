@@ -1,0 +1,20 @@
+-- 撥還審核：主檔之實占金額（審核時寫入）
+ALTER TABLE cashMain1 ADD csmRealMoney decimal(18,2) NULL
+GO
+-- 會計系統傳票明細檔：每年度一個 accVisa<民國年>（會計系統建立；未建立之年度審核時為錯誤 208）。此處建立本年度(115)者
+CREATE TABLE accVisa115 (
+    FK_VisaNo int NOT NULL,            -- 傳票號（actPayVisa.FK_VisaNo）
+    FK_DetailNo int NOT NULL,          -- 明細序號（actPayVisa.FK_DetailNo）
+    F_VouKind int NULL,
+    F_TopSubject varchar(20) NULL,     -- 預算單位別名
+    F_DetailSubject varchar(60) NULL,
+    F_ApplyMoney decimal(18,2) NULL,
+    F_IsPass char(1) NULL,
+    F_PassMoney decimal(18,2) NULL,    -- 實占金額
+    F_PassDate datetime NULL,
+    F_Memo nvarchar(120) NULL,
+    F_Payee nvarchar(200) NULL,
+    F_Worker varchar(20) NULL,
+    F_DepanNo varchar(20) NULL         -- 撥還批號
+)
+GO
