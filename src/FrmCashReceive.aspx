@@ -122,7 +122,7 @@
                     <ItemTemplate><asp:Label ID="lab_oulOutlayName" runat="server" Text='<%# Eval("oulOutlayName") %>' /></ItemTemplate>
                 </asp:TemplateColumn>
                 <asp:TemplateColumn HeaderText="金額">
-                    <ItemTemplate><asp:Label ID="LBdgMoney" runat="server" Text='<%# Format(Val(Eval("acvMoney") & ""), "#,0") %>' /></ItemTemplate>
+                    <ItemTemplate><asp:Label ID="LBdgMoney" runat="server" Text='<%# String.Format("{0:#,0}", Eval("acvMoney")) %>' /></ItemTemplate>
                 </asp:TemplateColumn>
                 <asp:TemplateColumn HeaderText="傳票">
                     <ItemTemplate><asp:Label ID="lbAcpGroupNo" runat="server" Text='<%# Eval("acpGroupNo") %>' /></ItemTemplate>

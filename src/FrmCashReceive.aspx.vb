@@ -1010,8 +1010,6 @@ Partial Public Class FrmCashReceive
             If Not strAcpGroupNo = "" Then
                 objCB.Disabled = True
                 objCB.Attributes.Add("title", "已開傳票:" & strAcpGroupNo & "。無法異動!")
-            Else
-                objCB.Disabled = False
             End If
 
 

@@ -13,7 +13,7 @@
             <asp:HiddenField ID="hid_SDate" runat="server" />
             <asp:HiddenField ID="hid_EDate" runat="server" />
             撥還批號 <asp:TextBox ID="txtcsmBatchNo" runat="server" />
-            受款人代碼 <asp:TextBox ID="txtpayCode" runat="server" />
+            付款名單種類 <asp:TextBox ID="txtpayCode" runat="server" />
             <asp:Button ID="txtSearch" runat="server" Text="查詢" />
             <asp:Button ID="txtClear" runat="server" Text="清除" />
         </div>

@@ -39,7 +39,7 @@ Public Class ApprovalTests
     End Function
 
     Private Shared Function Row(b As Browser, word As String) As String
-        Dim m = Regex.Match(b.Html, "id=""DataGrid2_(ctl\d+)_LBdgAcmWordNum""[^>]*title=""" & word & """")
+        Dim m = Regex.Match(b.Html, "id=""DataGrid2_(ctl\d+)_LBdgAcmWordNum[^""]*""[^>]*title=""" & word & """")
         Assert.True(m.Success, "no line " & word)
         Return "DataGrid2$" & m.Groups(1).Value
     End Function
@@ -54,7 +54,7 @@ Public Class ApprovalTests
         Dim b = Open(115, 42)
         b.Click("btnDetailPass")
         b.Click("BtnSave", New Dictionary(Of String, String) From {
-                {Row(b, "W115-1") & "$CBdgPassFlag", "on"}, {Row(b, "W115-2") & "$CBdgPassFlag", Nothing}, {Row(b, "W115-2") & "$txt_RejectCause", "重複請款"}})
+                {Row(b, "W115-1") & "$CBdgPassFlag", "1000.00"}, {Row(b, "W115-2") & "$CBdgPassFlag", Nothing}, {Row(b, "W115-2") & "$txt_RejectCause", "重複請款"}})
         Assert.Equal("1|,0|重複請款", Column("SELECT csmPassFlag + '|' + ISNULL(csmRejectCause,'') FROM cashDtl1 WHERE csmYear=115 ORDER BY acmNo"))
         Assert.Equal(1000D, CDec(Scalar("SELECT csmMoney FROM cashMain1 WHERE csmYear=115")))
         Assert.Equal("115001_0,", Column("SELECT ISNULL(acpGroupNo,'') FROM actPay WHERE acmYear=115 ORDER BY acmNo"))
@@ -65,10 +65,8 @@ Public Class ApprovalTests
         Batch(115, "0", 1000, 2000)
         Db.Exec("UPDATE actPay SET acpGroupNo='' WHERE acmYear=115")
         Dim b = Open(115, 42)
-        IO.File.WriteAllText("/tmp/h6a.html", b.Html)
         Assert.DoesNotMatch("name=""BtnDelete""[^>]*disabled", b.Html)
         b.PostBack("CBAccPassFlag", Tick("CBAccPassFlag", True, "115/03/20"))
-        IO.File.WriteAllText("/tmp/h6b.html", b.Html)
         Dim dt = Db.Table("SELECT csmPassFlag, csmPassDate, csmPassUser, csmRealMoney FROM cashMain1 WHERE csmYear=115")
         Assert.Equal("1", dt.Rows(0)(0).ToString) : Assert.Equal(New Date(2026, 3, 20), CDate(dt.Rows(0)(1)))
         Assert.Equal("ret", dt.Rows(0)(2).ToString) : Assert.Equal(3000D, CDec(dt.Rows(0)(3)))
@@ -121,8 +119,8 @@ Public Class ApprovalTests
         Dim b = Open(115, 42)
         Db.Exec("UPDATE actPayVisa SET acvMoney=2500 WHERE acmYear=115 AND acmNo=2")
         b.Click("btn_Reload")
-        Assert.Matches("id=""TBCsmMoney""[^>]*value=""3,500""", b.Html)
-        Assert.Matches("id=""TBCsmCnt""[^>]*value=""2""", b.Html)
+        Assert.Equal("3,500", b.FormFields()("TBCsmMoney"))
+        Assert.Equal("2", b.FormFields()("TBCsmCnt"))
         Assert.Equal(3500D, CDec(Scalar("SELECT csmMoney FROM cashMain1 WHERE csmYear=115")))
     End Sub
 End Class

@@ -18,7 +18,10 @@ Public Class CombineTests
         Dim sql = "INSERT INTO cashPayNameList1 (csmYear, csmMainNo, cplSeq, csmNo, payCode, payName, payIdNo, payBankNo, payAccount, payEmail, payMoney)" &
                   " VALUES (121, @p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9)"
         Db.Exec(sql, 1, 1, 9001, "2", "王測試", "A123456789", "0040012", "12345", "wang@c121.test", 1234.5D)
-        Db.Exec(sql, 1, 2, 9001, "2", "陳測試", "B223456789", "0080034", "67890", "chen@c121.test", 100D)
+        ' 陳測試's account and e-mail come from the payee table, as for lists the repayment page writes
+        Db.Exec(sql, 1, 2, 9001, "2", "陳測試", Nothing, Nothing, Nothing, Nothing, 100D)
+        Db.Exec("DELETE FROM cashPayeeBank WHERE payName=@p0", "陳測試")
+        Db.Exec("INSERT INTO cashPayeeBank (payName, payIdNo, payBankNo, payAccount, payEmail) VALUES (@p0, 'B223456789', '0080034', '67890', 'chen@c121.test')", "陳測試")
         Db.Exec(sql, 2, 1, 9002, "0", "林測試", "C123456789", "0040012", "55555", "lin@c121.test", 50D)
     End Sub
 
@@ -131,7 +134,7 @@ Public Class CombineTests
         Assert.Contains("尚未審核，無法發送入帳通知單。", b.Html)
         SelectRow(b, 0)
         b.Click("btnSendMail")
-        Assert.True(b.Html.Contains("已完成通知。"), b.Html.Substring(0, 400))
+        Assert.Contains("已完成通知。", b.Html)
         Dim mails = IO.Directory.GetFiles(dir).Select(Function(x) IO.File.ReadAllText(x)).Where(Function(x) x.Contains("c121.test")).ToList()
         Assert.Equal(2, mails.Count)
         Assert.Single(mails.Where(Function(x) x.Contains("wang@c121.test")))

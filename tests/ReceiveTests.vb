@@ -39,7 +39,8 @@ Public Class ReceiveTests
     End Function
 
     Private Shared Function Value(b As Browser, id As String) As String
-        Return Net.WebUtility.HtmlDecode(Regex.Match(b.Html, "name=""" & id & """[^>]*value=""([^""]*)""").Groups(1).Value)
+        Dim tag = Regex.Match(b.Html, "<input[^>]*name=""" & id & """[^>]*>").Value
+        Return Net.WebUtility.HtmlDecode(Regex.Match(tag, "value=""([^""]*)""").Groups(1).Value)
     End Function
 
     ''' <summary>The line check boxes of DataGrid2 in page order, with whether each is ticked.</summary>
@@ -126,6 +127,19 @@ Public Class ReceiveTests
         b.Click("BtnSave", New Dictionary(Of String, String) From {{Boxes(b)(0).Key, "on"}, {"TBCsmDate", "113/13/45"}})
         Assert.Contains("請示日期日期格式錯誤。", b.Html)
         Assert.Equal(0, Db.Table("SELECT * FROM CashMain WHERE csmYear=102").Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub ALineWithAPlanButNoOutlayCannotBeTickedUnlessItsCodeIsSet()
+        Seed(102)
+        Db.Exec("DELETE FROM cashNonOutlay WHERE acmYear=102")
+        Db.Exec("UPDATE actPayVisa SET acvOutlayCode='' WHERE acmYear=102 AND acmNo=2")
+        Dim b = StartAdd(102)
+        Dim box = Regex.Match(b.Html, "<input[^>]*alt=""W10202""[^>]*>").Value
+        Assert.Contains("disabled", box) : Assert.Contains("未設定計畫或用途別名稱，無法支領", box)
+        Db.Exec("INSERT INTO cashNonOutlay (acmYear, plnPlanCode, unitNo, accCode) VALUES (102, 'P1', '', '5101')")
+        b.PostBack("ddl_cashRoster", New Dictionary(Of String, String) From {{"ddl_cashRoster", "R01"}})
+        Assert.DoesNotContain("disabled", Regex.Match(b.Html, "<input[^>]*alt=""W10202""[^>]*>").Value)
     End Sub
 
     <Fact>

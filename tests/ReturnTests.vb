@@ -12,10 +12,10 @@ Public Class ReturnTests
         Next
     End Sub
 
-    ''' <summary>A payable line: voucher W{y}-{no}, payee 王小明, money.</summary>
-    Private Shared Sub Line(y As Integer, no As Integer, money As Integer)
-        Db.Exec("INSERT INTO actMain (acmYear, acmNo, acmWordNum, acmKidNum, acmPayName) VALUES (@p0, @p1, @p2, 'Fee1', N'王小明')", y, no, "W" & y & "-" & no)
-        Db.Exec("INSERT INTO actPay (acmYear, acmNo, acpPayYear, acpPayNo, acpPayName, acpMoney, acpPassFlag) VALUES (@p0, @p1, @p0, 1, N'王小明', @p2, '1')", y, no, money)
+    ''' <summary>A payable line: voucher W{y}-{no}, money, payee (roster R01 王小明 of kind 0 unless given).</summary>
+    Private Shared Sub Line(y As Integer, no As Integer, money As Integer, Optional payee As String = "王小明")
+        Db.Exec("INSERT INTO actMain (acmYear, acmNo, acmWordNum, acmKidNum, acmPayName) VALUES (@p0, @p1, @p2, 'Fee1', @p3)", y, no, "W" & y & "-" & no, payee)
+        Db.Exec("INSERT INTO actPay (acmYear, acmNo, acpPayYear, acpPayNo, acpPayName, acpMoney, acpPassFlag) VALUES (@p0, @p1, @p0, 1, @p3, @p2, '1')", y, no, money, payee)
         Db.Exec("INSERT INTO actPayVisa (acmYear, acmNo, acvNo, acmNo1, acvNo1, acmNo2, acvNo2, acpPayYear, acpPayNo, acvSubNo, acvMoney, acvPlanCode, acvOutlayCode)" &
                 " VALUES (@p0, @p1, 1, 0, 0, 0, 0, @p0, 1, 1, @p2, 'P-01AA', 'O1')", y, no, money)
     End Sub
@@ -122,7 +122,7 @@ Public Class ReturnTests
     <Fact>
     Public Sub AddingAKind3BatchWritesItsPayNameList()
         Clean(114)
-        Line(114, 1, 300) : Line(114, 2, 200)
+        Line(114, 1, 300, "陳零用") : Line(114, 2, 200, "陳零用")
         Dim b = Open(114, 3, 41)
         b.Click("BtnAdd")
         b.Click("BtnSave", New Dictionary(Of String, String) From {
@@ -130,7 +130,7 @@ Public Class ReturnTests
         Dim dt = Db.Table("SELECT L.payName, L.payMoney, L.payCode FROM cashPayNameList1 L JOIN cashPayName1 P ON P.csmYear=L.csmYear AND P.csmMainNo=L.csmMainNo" &
                           " JOIN cashMain1 M ON M.csmYear=P.csmYear AND M.csmNo=P.csmNo WHERE L.csmYear=114")
         Assert.Equal(1, dt.Rows.Count)
-        Assert.Equal("王小明", dt.Rows(0)(0).ToString) : Assert.Equal(500D, CDec(dt.Rows(0)(1))) : Assert.Equal("3", dt.Rows(0)(2).ToString)
+        Assert.Equal("陳零用", dt.Rows(0)(0).ToString) : Assert.Equal(500D, CDec(dt.Rows(0)(1))) : Assert.Equal("3", dt.Rows(0)(2).ToString)
     End Sub
 
     <Fact>

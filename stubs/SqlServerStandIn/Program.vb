@@ -11,7 +11,7 @@ Imports System.Text.RegularExpressions
 
 Public Module Program
     Public PgConn As String = If(Environment.GetEnvironmentVariable("PG_CONN"),
-        "Host=127.0.0.1;Port=5432;Username=postgres;Password=postgres;Database=cash;Include Error Detail=true")
+        "Host=127.0.0.1;Port=5432;Username=postgres;Password=postgres;Database=cash;Maximum Pool Size=280;Include Error Detail=true")
     ReadOnly Logging As Boolean = Environment.GetEnvironmentVariable("STANDIN_LOG") = "1"
 
     Function Main(args As String()) As Integer
@@ -157,6 +157,27 @@ BEGIN
       IF NOT EXISTS (SELECT 1 FROM pg_cast WHERE castsource = s::regtype AND casttarget = t::regtype) THEN
         EXECUTE format('CREATE CAST (%s AS %s) WITH INOUT AS ASSIGNMENT', s, t);
       END IF;
+    END LOOP;
+  END LOOP;
+END$$;
+DO $$DECLARE s text; t text; o text; i int; nm text[] := ARRAY['eq', 'ne', 'lt', 'gt', 'le', 'ge', 'add'];
+BEGIN
+  -- T-SQL compares (and adds) text with a number as numbers: '1' = 1, csmBatchNo + 1
+  -- (on text only: varchar and char reach it by their implicit cast, and their own operators stay first)
+  FOREACH s IN ARRAY ARRAY['text'] LOOP
+    FOREACH t IN ARRAY ARRAY['int2', 'int4', 'int8', 'numeric'] LOOP
+      i := 0;
+      FOREACH o IN ARRAY ARRAY['=', '<>', '<', '>', '<=', '>=', '+'] LOOP
+        i := i + 1;
+        IF NOT EXISTS (SELECT 1 FROM pg_operator WHERE oprname = o AND oprleft = s::regtype AND oprright = t::regtype) THEN
+          EXECUTE format('CREATE FUNCTION tsql_%s_%s_%s(a %s, b %s) RETURNS %s LANGUAGE sql IMMUTABLE STRICT AS %L',
+                         nm[i], s, t, s, t, CASE WHEN o = '+' THEN 'numeric' ELSE 'boolean' END, 'SELECT a::numeric ' || o || ' b');
+          EXECUTE format('CREATE FUNCTION tsql_%s_%s_%s(a %s, b %s) RETURNS %s LANGUAGE sql IMMUTABLE STRICT AS %L',
+                         nm[i], t, s, t, s, CASE WHEN o = '+' THEN 'numeric' ELSE 'boolean' END, 'SELECT a ' || o || ' b::numeric');
+          EXECUTE format('CREATE OPERATOR %s (LEFTARG = %s, RIGHTARG = %s, FUNCTION = tsql_%s_%s_%s)', o, s, t, nm[i], s, t);
+          EXECUTE format('CREATE OPERATOR %s (LEFTARG = %s, RIGHTARG = %s, FUNCTION = tsql_%s_%s_%s)', o, t, s, nm[i], t, s);
+        END IF;
+      END LOOP;
     END LOOP;
   END LOOP;
 END$$;"

@@ -203,8 +203,8 @@ Public Module TSql
             End If
             ' WITH (NOLOCK) and (NOLOCK) table hints.
             If t.Eq("(") AndAlso nx < toks.Count AndAlso toks(nx).Eq("NOLOCK") Then
-                If r.Count > 0 AndAlso r.Last().Eq("WITH") Then r.RemoveAt(r.Count - 1)
-                While r.Count > 0 AndAlso r.Last().Eq("WITH") : r.RemoveAt(r.Count - 1) : End While
+                Dim k = r.FindLastIndex(Function(q) q.Sig())
+                If k >= 0 AndAlso r(k).Eq("WITH") Then r.RemoveRange(k, r.Count - k)
                 i = Closing(toks, i) + 1 : Continue While
             End If
             If call_ AndAlso t.Eq("DATEPART", "DATEADD", "DATEDIFF", "DATENAME") Then
@@ -217,12 +217,12 @@ Public Module TSql
                 Dim ty = MapType(a(0)), x = Rewrite(a(1))
                 Dim tyS = String.Concat(ty.Select(Function(q) q.T)).Trim().ToLowerInvariant()
                 If a.Count > 2 AndAlso (tyS.StartsWith("varchar") OrElse tyS.StartsWith("char") OrElse tyS = "text") Then
-                    x = New List(Of Tok) From {W("convert_style(")}.Concat(x).Concat({W(",")}).Concat(a(2)).Concat({W(")")}).ToList()
+                    x = New List(Of Tok) From {W("convert_style"), W("(")}.Concat(x).Concat({W(",")}).Concat(a(2)).Concat({W(")")}).ToList()
                 End If
                 If tyS = "int" OrElse tyS = "integer" Then
-                    r.Add(W("tsql_int(")) : r.AddRange(x) : r.Add(W(")"))
+                    r.Add(W("tsql_int")) : r.Add(W("(")) : r.AddRange(x) : r.Add(W(")"))
                 Else
-                    r.Add(W("CAST(")) : r.AddRange(x) : r.Add(W(" AS ")) : r.AddRange(ty) : r.Add(W(")"))
+                    r.Add(W("CAST")) : r.Add(W("(")) : r.AddRange(x) : r.Add(W(" AS ")) : r.AddRange(ty) : r.Add(W(")"))
                 End If
                 i = e + 1 : Continue While
             End If
@@ -233,6 +233,11 @@ Public Module TSql
                     If toks(j).Eq(")") Then d -= 1
                     If d = 1 AndAlso toks(j).Eq("AS") Then asAt = j
                 Next
+                Dim tyS = String.Concat(toks.GetRange(asAt + 1, Math.Max(0, e - asAt - 1)).Where(Function(q) q.Sig()).Select(Function(q) q.T)).ToLowerInvariant()
+                If asAt > 0 AndAlso (tyS = "int" OrElse tyS = "integer") Then ' T-SQL truncates to int
+                    r.Add(W("tsql_int")) : r.Add(W("(")) : r.AddRange(Rewrite(toks.GetRange(nx + 1, asAt - nx - 1))) : r.Add(W(")"))
+                    i = e + 1 : Continue While
+                End If
                 If asAt > 0 Then
                     r.Add(t) : r.Add(toks(nx)) : r.AddRange(Rewrite(toks.GetRange(nx + 1, asAt - nx - 1)))
                     r.Add(toks(asAt)) : r.Add(W(" ")) : r.AddRange(MapType(toks.GetRange(asAt + 1, e - asAt - 1))) : r.Add(toks(e))

@@ -302,7 +302,10 @@ Public Class TdsSession
                 If pe IsNot Nothing Then
                     msg = pe.MessageText
                     Select Case pe.SqlState
-                        Case "42P01" : num = 208 : msg = "Invalid object name '" & Between(pe.MessageText, """") & "'."
+                        Case "42P01"
+                            Dim nm = Between(pe.MessageText, """"), cased As String = Nothing
+                            If TSql.NameCasing(sql).TryGetValue(nm, cased) Then nm = cased
+                            num = 208 : msg = "Invalid object name '" & nm & "'."
                         Case "42703" : num = 207 : msg = "Invalid column name '" & Between(pe.MessageText, """").Split("."c).Last() & "'."
                         Case "23505" : num = 2627
                         Case "23502" : num = 515

@@ -24,6 +24,12 @@ if grep -Eq '(peer|scram-sha-256|md5)\s*$' "$HBA"; then
 fi
 pg_ctlcluster 15 main status >/dev/null 2>&1 || pg_ctlcluster 15 main start
 for i in $(seq 1 30); do pg_isready -q -h 127.0.0.1 && break; sleep 1; done
+# each pooled client connection holds a PostgreSQL session
+if [ "$(psql -Atq -h 127.0.0.1 -U postgres -c 'SHOW max_connections' postgres)" -lt 300 ]; then
+    psql -q -h 127.0.0.1 -U postgres -c 'ALTER SYSTEM SET max_connections = 300' postgres
+    pg_ctlcluster 15 main restart
+    for i in $(seq 1 30); do pg_isready -q -h 127.0.0.1 && break; sleep 1; done
+fi
 
 # stop an earlier stand-in (its pid file, and whatever stand-in still holds the port)
 stop_standin() {

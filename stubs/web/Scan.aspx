@@ -9,13 +9,13 @@
         Dim strWordNum As String = If(IsPostBack, txtWordNum.Text, Request.QueryString("acmWordNum") & "").Trim
         If strWordNum = "" Then Exit Sub
         Dim para As New MyDBTools.DBBaseTool.ParameterCollection
-        para.Add(MyDBTools.DBSQLTool.GetSqlParameter("@parWordNum", strWordNum, SqlDbType.VarChar))
+        para.Add(MyDBTools.DBSQLTool.GetSqlParameter("@parWordNum", strWordNum, System.Data.SqlDbType.VarChar))
         Session(strWordNum) = MyDBTools.DBSQLTool.GetDBTable("SELECT PV.acmYear, PV.acmNo, PV.acvNo, PV.acmNo1, PV.acvNo1, PV.acmNo2, PV.acvNo2, PV.acpPayYear, PV.acpPayNo, PV.acvSubNo," &
             " 0 AS acpPayNo1, 0 AS acvSubNo1 FROM actPayVisa PV JOIN actMain M ON M.acmYear=PV.acmYear AND M.acmNo=ISNULL(NULLIF(PV.acmNoPrv,0),PV.acmNo)" &
             " WHERE M.acmWordNum=@parWordNum", para, Nothing, Nothing)
         litDone.Text = "<script type=""text/javascript"">if(window.opener){var t=window.opener.document.getElementById('txt_acmWordNum');t.value='" &
             HttpUtility.JavaScriptStringEncode(strWordNum) & "';window.opener.__doPostBack('txt_acmWordNum','');window.close();}</" & "script>" &
-            CType(Session(strWordNum), DataTable).Rows.Count & " 筆"
+            CType(Session(strWordNum), System.Data.DataTable).Rows.Count & " 筆"
     End Sub
 </script>
 <html>

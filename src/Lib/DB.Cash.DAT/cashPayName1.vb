@@ -98,15 +98,21 @@ Namespace Global.DB.Cash.DAT
             If dt.Rows.Count = 0 Then Return "此批次無受款人電子郵件，未寄發通知。"
             Try
                 Using smtp As New SmtpClient()
+                    '依 web.config 之 mailSettings 設定寄送方式（指定收信資料夾時寫入該資料夾）
+                    Dim cfg As Net.Configuration.SmtpSection = CType(System.Configuration.ConfigurationManager.GetSection("system.net/mailSettings/smtp"), Net.Configuration.SmtpSection)
+                    If cfg IsNot Nothing AndAlso cfg.DeliveryMethod = SmtpDeliveryMethod.SpecifiedPickupDirectory Then
+                        smtp.DeliveryMethod = SmtpDeliveryMethod.SpecifiedPickupDirectory
+                        smtp.PickupDirectoryLocation = cfg.SpecifiedPickupDirectory.PickupDirectoryLocation
+                    End If
                     For Each dr As DataRow In dt.Rows
-                        Dim strDate As String = If(IsDBNull(dr("csmDate")), "", CDate(dr("csmDate")).ToString("yyyy/MM/dd"))
+                        Dim strDate As String = If(IsDBNull(dr("csmDate")), "", "於 " & CDate(dr("csmDate")).ToString("yyyy/MM/dd") & " ")
                         Using msg As New MailMessage()
                             msg.To.Add(dr("payEmail").ToString)
                             msg.Subject = "入帳通知單"
                             msg.BodyEncoding = Text.Encoding.UTF8
                             msg.SubjectEncoding = Text.Encoding.UTF8
-                            msg.Body = dr("payName").ToString & " 您好：" & vbCrLf & "本機關已於 " & strDate & " 匯入款項新臺幣 " &
-                                CDec(dr("payMoney")).ToString("#,0") & " 元至您的帳戶，請查收。"
+                            msg.Body = dr("payName").ToString & " 您好：" & vbCrLf & "本機關已" & strDate & "匯入款項新臺幣 " &
+                                CDec(dr("payMoney")).ToString("#,0.##") & " 元至您的帳戶，請查收。"
                             smtp.Send(msg)
                         End Using
                     Next
