@@ -131,6 +131,7 @@ Public Class ReturnTests
                           " JOIN cashMain1 M ON M.csmYear=P.csmYear AND M.csmNo=P.csmNo WHERE L.csmYear=114")
         Assert.Equal(1, dt.Rows.Count)
         Assert.Equal("陳零用", dt.Rows(0)(0).ToString) : Assert.Equal(500D, CDec(dt.Rows(0)(1))) : Assert.Equal("3", dt.Rows(0)(2).ToString)
+        Assert.Contains("<td>" & Scalar("SELECT csmBatchNo FROM cashMain1 WHERE csmYear=114") & "</td>", b.Get("FrmCombine.aspx?MenuID=51"))
     End Sub
 
     <Fact>

@@ -35,7 +35,7 @@ fi
 stop_standin() {
     local pids
     pids=$( { cat "$RUN/sqlstandin.pid" 2>/dev/null || true
-              ss -ltnpH "sport = :$SQL_PORT" 2>/dev/null | grep -o 'pid=[0-9]*' | cut -d= -f2; } | sort -u)
+              ss -ltnpH "sport = :$SQL_PORT" 2>/dev/null | grep -o 'pid=[0-9]*' | cut -d= -f2 || true; } | sort -u)
     for p in $pids; do
         grep -q SqlServerStandIn "/proc/$p/cmdline" 2>/dev/null && kill "$p" 2>/dev/null || true
     done

@@ -43,7 +43,7 @@ Namespace Global.DB.Cash.DAT
                                                 fnPara(parAccState, parAccState1), parSqlCm, parSqlCn, parSqlTrans)
                 '會計系統實占金額（該年度傳票明細檔未建立時為錯誤 208）
                 Dim strAcc As String = DB.BaseSql.DAT.PayVisaToAccData.AccVisaTable(parCsmYear)
-                DB.BaseSql.DAT.BaseFun.PassExec("UPDATE " & strAcc & " SET F_IsPass=@parState, F_PassMoney=CASE WHEN @parState='1' THEN F_ApplyMoney ELSE 0 END" &
+                DB.BaseSql.DAT.BaseFun.PassExec("UPDATE " & strAcc & " SET F_IsPass=@parState, F_PassMoney=" & IIf(parAccState = "1", "F_ApplyMoney", "0") &
                                                 " WHERE EXISTS (SELECT 1 FROM actPayVisa PV WHERE PV.FK_VisaNo=" & strAcc & ".FK_VisaNo AND PV.FK_DetailNo=" & strAcc & ".FK_DetailNo" &
                                                 String.Format(strKeys, "PV.") & ")", fnPara(parAccState, parAccState1), parSqlCm, parSqlCn, parSqlTrans)
             End If
