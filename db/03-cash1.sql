@@ -10,6 +10,7 @@ CREATE TABLE cashMain1 (
     csmMemo nvarchar(400) NULL,
     csmCnt int NULL,
     csmMoney decimal(18,2) NULL,
+    csmRealMoney decimal(18,2) NULL,   -- 實占金額（審核時寫入）
     csmPayNameKind char(1) NULL,      -- 付款名單種類 0–5
     csmPassFlag char(1) NULL,         -- 總務（會計）審核
     csmPassDate datetime NULL,

@@ -1,6 +1,3 @@
--- 撥還審核：主檔之實占金額（審核時寫入）
-ALTER TABLE cashMain1 ADD csmRealMoney decimal(18,2) NULL
-GO
 -- 會計系統傳票明細檔：每年度一個 accVisa<民國年>（會計系統建立；未建立之年度審核時為錯誤 208）。此處建立本年度(115)者
 CREATE TABLE accVisa115 (
     FK_VisaNo int NOT NULL,            -- 傳票號（actPayVisa.FK_VisaNo）
