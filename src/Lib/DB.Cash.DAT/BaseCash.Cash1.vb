@@ -80,6 +80,23 @@ Namespace Global.DB.Cash.DAT
                       " @parCsmUnitRejectCause, @parCsmReturnFlag, @parCsmUnitReturnFlag, @parAcpPayNo1, @parAcvSubNo1)", para, parSqlCm, parSqlCn, parSqlTrans)
         End Sub
 
+        ''' <summary>撥還主檔(cashMain1)新增、修改共用的參數</summary>
+        Private Shared Function Cash1MainParams(ByVal parCsmYear As Integer, ByVal parCsmNo As Integer, ByVal parCsmKind As String,
+                                                ByVal parCsmSDate As String, ByVal parCsmEDate As String, ByVal parCsmBatchNo As String,
+                                                ByVal parCsmMemo As String, ByVal parCsmCnt As Integer, ByVal parCsmMoney As Double) As DBBaseTool.ParameterCollection
+            Dim para As New DBBaseTool.ParameterCollection
+            para.Add(DBSQLTool.GetSqlParameter("@parCsmYear", parCsmYear, SqlDbType.SmallInt))
+            para.Add(DBSQLTool.GetSqlParameter("@parCsmNo", parCsmNo, SqlDbType.Int))
+            para.Add(DBSQLTool.GetSqlParameter("@parCsmKind", parCsmKind, SqlDbType.Char))
+            para.Add(DBSQLTool.GetSqlParameter("@parCsmSDate", Cash1Date(parCsmSDate), SqlDbType.DateTime))
+            para.Add(DBSQLTool.GetSqlParameter("@parCsmEDate", Cash1Date(parCsmEDate), SqlDbType.DateTime))
+            para.Add(DBSQLTool.GetSqlParameter("@parCsmBatchNo", parCsmBatchNo, SqlDbType.VarChar))
+            para.Add(DBSQLTool.GetSqlParameter("@parCsmMemo", parCsmMemo, SqlDbType.NVarChar))
+            para.Add(DBSQLTool.GetSqlParameter("@parCsmCnt", parCsmCnt, SqlDbType.Int))
+            para.Add(DBSQLTool.GetSqlParameter("@parCsmMoney", parCsmMoney, SqlDbType.Decimal))
+            Return para
+        End Function
+
         ''' <summary>新增撥還主檔(cashMain1)；成功傳回 "Y"（錯誤丟出例外）</summary>
         Public Shared Function InsertCashMain1Data(ByVal parCsmYear As Integer, ByVal parCsmNo As Integer, ByVal parCsmKind As String,
                                                    ByVal parCsmSDate As String, ByVal parCsmEDate As String, ByVal parCsmBatchNo As String,
@@ -92,16 +109,7 @@ Namespace Global.DB.Cash.DAT
                                                    Optional ByVal par20 As Object = Nothing, Optional ByVal par21 As Object = Nothing,
                                                    Optional ByVal parSqlCm As SqlCommand = Nothing, Optional ByVal parSqlTrans As SqlTransaction = Nothing,
                                                    Optional ByVal parSqlCn As SqlConnection = Nothing) As String
-            Dim para As New DBBaseTool.ParameterCollection
-            para.Add(DBSQLTool.GetSqlParameter("@parCsmYear", parCsmYear, SqlDbType.SmallInt))
-            para.Add(DBSQLTool.GetSqlParameter("@parCsmNo", parCsmNo, SqlDbType.Int))
-            para.Add(DBSQLTool.GetSqlParameter("@parCsmKind", parCsmKind, SqlDbType.Char))
-            para.Add(DBSQLTool.GetSqlParameter("@parCsmSDate", Cash1Date(parCsmSDate), SqlDbType.DateTime))
-            para.Add(DBSQLTool.GetSqlParameter("@parCsmEDate", Cash1Date(parCsmEDate), SqlDbType.DateTime))
-            para.Add(DBSQLTool.GetSqlParameter("@parCsmBatchNo", parCsmBatchNo, SqlDbType.VarChar))
-            para.Add(DBSQLTool.GetSqlParameter("@parCsmMemo", parCsmMemo, SqlDbType.NVarChar))
-            para.Add(DBSQLTool.GetSqlParameter("@parCsmCnt", parCsmCnt, SqlDbType.Int))
-            para.Add(DBSQLTool.GetSqlParameter("@parCsmMoney", parCsmMoney, SqlDbType.Decimal))
+            Dim para As DBBaseTool.ParameterCollection = Cash1MainParams(parCsmYear, parCsmNo, parCsmKind, parCsmSDate, parCsmEDate, parCsmBatchNo, parCsmMemo, parCsmCnt, parCsmMoney)
             para.Add(DBSQLTool.GetSqlParameter("@parCreateUser", parCreateUser, SqlDbType.NVarChar))
             para.Add(DBSQLTool.GetSqlParameter("@parNow", Now, SqlDbType.DateTime))
             Cash1Exec("INSERT INTO cashMain1 (csmYear, csmNo, csmKind, csmSDate, csmEDate, csmBatchNo, csmMemo, csmCnt, csmMoney, csmCreateUser, csmCreateDate)" &
@@ -125,16 +133,7 @@ Namespace Global.DB.Cash.DAT
                                             Optional ByVal parCsmUnitPassFlag As String = Nothing, Optional ByVal parCsmUnitPassDate As Object = Nothing,
                                             Optional ByVal parCsmUnitPassTime As Object = Nothing, Optional ByVal parCsmUnitPassUser As String = Nothing,
                                             Optional ByVal parStatus As String = Nothing)
-            Dim para As New DBBaseTool.ParameterCollection
-            para.Add(DBSQLTool.GetSqlParameter("@parCsmYear", parCsmYear, SqlDbType.SmallInt))
-            para.Add(DBSQLTool.GetSqlParameter("@parCsmNo", parCsmNo, SqlDbType.Int))
-            para.Add(DBSQLTool.GetSqlParameter("@parCsmKind", parCsmKind, SqlDbType.Char))
-            para.Add(DBSQLTool.GetSqlParameter("@parCsmSDate", Cash1Date(parCsmSDate), SqlDbType.DateTime))
-            para.Add(DBSQLTool.GetSqlParameter("@parCsmEDate", Cash1Date(parCsmEDate), SqlDbType.DateTime))
-            para.Add(DBSQLTool.GetSqlParameter("@parCsmBatchNo", parCsmBatchNo, SqlDbType.VarChar))
-            para.Add(DBSQLTool.GetSqlParameter("@parCsmMemo", parCsmMemo, SqlDbType.NVarChar))
-            para.Add(DBSQLTool.GetSqlParameter("@parCsmCnt", parCsmCnt, SqlDbType.Int))
-            para.Add(DBSQLTool.GetSqlParameter("@parCsmMoney", parCsmMoney, SqlDbType.Decimal))
+            Dim para As DBBaseTool.ParameterCollection = Cash1MainParams(parCsmYear, parCsmNo, parCsmKind, parCsmSDate, parCsmEDate, parCsmBatchNo, parCsmMemo, parCsmCnt, parCsmMoney)
             para.Add(DBSQLTool.GetSqlParameter("@parModifyUser", parModifyUser, SqlDbType.NVarChar))
             para.Add(DBSQLTool.GetSqlParameter("@parNow", Now, SqlDbType.DateTime))
             Dim strSql As String = "UPDATE cashMain1 SET csmKind=@parCsmKind, csmSDate=@parCsmSDate, csmEDate=@parCsmEDate, csmBatchNo=@parCsmBatchNo," &
