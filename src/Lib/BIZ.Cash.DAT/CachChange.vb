@@ -10,9 +10,7 @@ Namespace Global.BIZ.Cash.DAT
             para.Add(DBSQLTool.GetSqlParameter("@parCsmYear", parCsmYear, SqlDbType.Int))
             para.Add(DBSQLTool.GetSqlParameter("@parCsmNo", parCsmNo, SqlDbType.Int))
             DBSQLTool.GetDBExec("DELETE FROM " & strDtl & " WHERE csmYear=@parCsmYear AND csmNo=@parCsmNo AND NOT EXISTS (SELECT 1 FROM actPayVisa V" &
-                " WHERE V.acmYear=" & strDtl & ".acmYear AND V.acmNo=" & strDtl & ".acmNo AND V.acvNo=" & strDtl & ".acvNo AND V.acmNo1=" & strDtl & ".acmNo1" &
-                " AND V.acvNo1=" & strDtl & ".acvNo1 AND V.acmNo2=" & strDtl & ".acmNo2 AND V.acvNo2=" & strDtl & ".acvNo2 AND V.acpPayYear=" & strDtl & ".acpPayYear" &
-                " AND V.acpPayNo=" & strDtl & ".acpPayNo AND V.acvSubNo=" & strDtl & ".acvSubNo)" & If(parFlag = "1", " AND ISNULL(acpPayNo1,0)=0", ""), para, Nothing, Nothing)
+                " WHERE " & DB.BaseSql.DAT.BaseFun.VisaKeyJoin(strDtl, "V") & ")" & If(parFlag = "1", " AND ISNULL(acpPayNo1,0)=0", ""), para, Nothing, Nothing)
         End Sub
     End Class
 End Namespace

@@ -27,9 +27,9 @@ Namespace Global.DB.BaseSql.DAT
                                             Optional ByVal parSqlTrans As SqlTransaction = Nothing)
             Dim strLines As String = "SELECT PV.FK_VisaNo FROM cashDtl1 CD JOIN actPayVisa PV ON " & BaseFun.VisaKeyJoin("CD", "PV") &
                                      " WHERE CD.csmYear=@parCsmYear AND CD.csmNo=@parCsmNo AND PV.FK_VisaNo IS NOT NULL"
-            BaseFun.PassExec("DELETE FROM " & AccVisaTable(parAcmYear) & " WHERE FK_VisaNo IN (" & strLines & ")",
+            DB.Cash.DAT.BaseCash.Cash1Exec("DELETE FROM " & AccVisaTable(parAcmYear) & " WHERE FK_VisaNo IN (" & strLines & ")",
                              CsmPara(parAcmYear, parCsmNo), parSqlCm, parSqlCn, parSqlTrans)
-            BaseFun.PassExec("UPDATE actPayVisa SET FK_VisaNo=NULL WHERE EXISTS (SELECT 1 FROM cashDtl1 CD WHERE CD.csmYear=@parCsmYear AND CD.csmNo=@parCsmNo AND " &
+            DB.Cash.DAT.BaseCash.Cash1Exec("UPDATE actPayVisa SET FK_VisaNo=NULL WHERE EXISTS (SELECT 1 FROM cashDtl1 CD WHERE CD.csmYear=@parCsmYear AND CD.csmNo=@parCsmNo AND " &
                              BaseFun.VisaKeyJoin("CD", "actPayVisa") & ")", CsmPara(parAcmYear, parCsmNo), parSqlCm, parSqlCn, parSqlTrans)
         End Sub
 
@@ -54,7 +54,7 @@ Namespace Global.DB.BaseSql.DAT
             Dim strFrom As String = " FROM cashDtl1 CD JOIN actPayVisa PV ON " & BaseFun.VisaKeyJoin("CD", "PV") &
                 " JOIN actPay P ON P.acmYear=PV.acmYear AND P.acmNo=ISNULL(NULLIF(PV.acmNoPrv,0),PV.acmNo) AND P.acpPayYear=PV.acpPayYear AND P.acpPayNo=PV.acpPayNo"
 
-            BaseFun.PassExec("UPDATE actPayVisa SET FK_VisaNo=@parVisaNo WHERE EXISTS (SELECT 1" & strFrom & strWhere &
+            DB.Cash.DAT.BaseCash.Cash1Exec("UPDATE actPayVisa SET FK_VisaNo=@parVisaNo WHERE EXISTS (SELECT 1" & strFrom & strWhere &
                              " AND " & BaseFun.VisaKeyJoin("PV", "actPayVisa") & ")",
                              CsmPara(parAcmYear, parCsmNo, parNewVisaNo, parAcpProdVisaKind), parSqlCm, parSqlCn, parSqlTrans)
 
@@ -68,7 +68,7 @@ Namespace Global.DB.BaseSql.DAT
             sb.AppendLine(" JOIN actMain M ON M.acmYear=P.acmYear AND M.acmNo=P.acmNo")
             sb.AppendLine(" LEFT JOIN codDepartName BD ON BD.dptCode=ISNULL(PV.acvBgtDepCode,ISNULL(M.acmBgtUnitNo,M.acmWorkUnitNo))")
             sb.AppendLine(strWhere)
-            BaseFun.PassExec(sb.ToString, CsmPara(parAcmYear, parCsmNo, parNewVisaNo, parAcpProdVisaKind), parSqlCm, parSqlCn, parSqlTrans)
+            DB.Cash.DAT.BaseCash.Cash1Exec(sb.ToString, CsmPara(parAcmYear, parCsmNo, parNewVisaNo, parAcpProdVisaKind), parSqlCm, parSqlCn, parSqlTrans)
         End Sub
     End Class
 End Namespace

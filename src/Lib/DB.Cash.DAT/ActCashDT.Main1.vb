@@ -50,15 +50,8 @@ Namespace Global.DB.Cash.DAT
                 strSql &= " AND C1.csmCreateUser=@parCreateUser"
                 para.Add(DBSQLTool.GetSqlParameter("@parCreateUser", parCreateUser, SqlDbType.NVarChar))
             End If
-            '類別清單：'A','B' 拆開逐一成參數
-            If parCsCode & "" <> "" Then
-                Dim arrCode() As String = parCsCode.Split(","c)
-                For intX As Integer = 0 To arrCode.Length - 1
-                    para.Add(DBSQLTool.GetSqlParameter("@parCs" & intX, arrCode(intX).Trim.Trim("'"c).Replace("''", "'"), SqlDbType.VarChar))
-                    arrCode(intX) = "@parCs" & intX
-                Next
-                strSql &= " AND ISNULL(O.csCode,'') IN (" & String.Join(",", arrCode) & ")"
-            End If
+            '類別清單：'A','B' 逐一成參數
+            If parCsCode & "" <> "" Then strSql &= " AND ISNULL(O.csCode,'')" & InList(parCsCode, "parCs", para)
             strSql &= parWhereTxt & " ORDER BY " & IIf(parOrderTxt & "" = "", "C1.csmNo", parOrderTxt)
             Dim dt As DataTable = DBSQLTool.GetDBTable(strSql, para, Nothing, Nothing)
             '審核日期以西元 yyyy/MM/dd 文字傳回（頁面以 "/" 拆開轉民國）

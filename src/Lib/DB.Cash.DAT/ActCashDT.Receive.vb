@@ -31,15 +31,8 @@ Namespace Global.DB.Cash.DAT
                 strSql &= " AND M.csmKind=@parCsmKind"
                 para.Add(DBSQLTool.GetSqlParameter("@parCsmKind", parCsmKind, SqlDbType.VarChar))
             End If
-            '類別清單：'A','B' 拆開逐一成參數
-            If Not String.IsNullOrEmpty(parCsCode) Then
-                Dim arrCode() As String = parCsCode.Split(","c)
-                For intX As Integer = 0 To arrCode.Length - 1
-                    para.Add(DBSQLTool.GetSqlParameter("@parCs" & intX, arrCode(intX).Trim.Trim("'"c).Replace("''", "'"), SqlDbType.VarChar))
-                    arrCode(intX) = "@parCs" & intX
-                Next
-                strSql &= " AND M.csCode IN (" & String.Join(",", arrCode) & ")"
-            End If
+            '類別清單：'A','B' 逐一成參數
+            If parCsCode & "" <> "" Then strSql &= " AND M.csCode" & InList(parCsCode, "parCs", para)
             strSql &= parWhereTxt & " ORDER BY " & If(String.IsNullOrEmpty(parOrderTxt), "M.csmNo", parOrderTxt)
             Return DBSQLTool.GetDBTable(strSql, para, Nothing, Nothing)
         End Function

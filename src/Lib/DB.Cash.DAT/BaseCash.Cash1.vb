@@ -3,7 +3,7 @@ Imports MyDBTools
 
 Namespace Global.DB.Cash.DAT
     Partial Public Class BaseCash
-        ''' <summary>撥還用：執行參數化 SQL；未給連線時取命令的連線與交易，都沒有時自行開關連線</summary>
+        ''' <summary>撥還、審核共用：執行參數化 SQL；未給連線時取命令的連線與交易，都沒有時自行開關連線</summary>
         Friend Shared Function Cash1Exec(ByVal parSql As String, ByVal parParams As DBBaseTool.ParameterCollection,
                                          ByVal parSqlCm As SqlCommand, ByVal parSqlCn As SqlConnection, ByVal parSqlTrans As SqlTransaction) As Integer
             If parSqlCn Is Nothing AndAlso parSqlCm IsNot Nothing Then parSqlCn = parSqlCm.Connection : parSqlTrans = parSqlCm.Transaction

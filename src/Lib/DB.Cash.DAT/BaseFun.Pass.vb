@@ -24,7 +24,7 @@ Namespace Global.DB.Cash.DAT
                                             ByVal parPassDate As String, ByVal parPassUser As String, ByVal parProceso As String,
                                             ByVal parSqlCn As SqlConnection, ByVal parSqlCm As SqlCommand, ByVal parSqlTrans As SqlTransaction,
                                             Optional ByVal parAutoPass As String = "0", Optional ByVal parUnitPassFlag As String = "0")
-            DB.BaseSql.DAT.BaseFun.PassExec("UPDATE cashMain1 SET csmPassFlag=@parFlag, csmPassDate=@parDate, csmPassTime=@parTime, csmPassUser=@parUser" &
+            BaseCash.Cash1Exec("UPDATE cashMain1 SET csmPassFlag=@parFlag, csmPassDate=@parDate, csmPassTime=@parTime, csmPassUser=@parUser" &
                                             " WHERE csmYear=@parCsmYear AND csmNo=@parCsmNo",
                                             PassPara(parCsmYear, parCsmNo, parPassFlag, parPassDate, parPassUser), parSqlCm, parSqlCn, parSqlTrans)
         End Sub
@@ -33,7 +33,7 @@ Namespace Global.DB.Cash.DAT
         Public Shared Sub UpdateAccUnitPassFlag(ByVal parCsmYear As Integer, ByVal parCsmNo As Integer, ByVal parUnitPassFlag As String,
                                                 ByVal parPassDate As String, ByVal parPassUser As String, ByVal parProceso As String,
                                                 ByVal parSqlCn As SqlConnection, ByVal parSqlCm As SqlCommand, ByVal parSqlTrans As SqlTransaction)
-            DB.BaseSql.DAT.BaseFun.PassExec("UPDATE cashMain1 SET csmUnitPassFlag=@parFlag, csmUnitPassDate=@parDate, csmUnitPassTime=@parTime, csmUnitPassUser=@parUser" &
+            BaseCash.Cash1Exec("UPDATE cashMain1 SET csmUnitPassFlag=@parFlag, csmUnitPassDate=@parDate, csmUnitPassTime=@parTime, csmUnitPassUser=@parUser" &
                                             " WHERE csmYear=@parCsmYear AND csmNo=@parCsmNo",
                                             PassPara(parCsmYear, parCsmNo, parUnitPassFlag, parPassDate, parPassUser), parSqlCm, parSqlCn, parSqlTrans)
         End Sub

@@ -39,16 +39,16 @@ Namespace Global.DB.Cash.DAT
 
             If parAccCommand IsNot Nothing Then
                 '總務審核：退回(csmPassFlag='0')之明細不撥還
-                DB.BaseSql.DAT.BaseFun.PassExec("UPDATE cashDtl1 SET csmReturnFlag=CASE WHEN ISNULL(csmPassFlag,'1')='0' THEN '0' ELSE @parState1 END" & strLine,
+                BaseCash.Cash1Exec("UPDATE cashDtl1 SET csmReturnFlag=CASE WHEN ISNULL(csmPassFlag,'1')='0' THEN '0' ELSE @parState1 END" & strLine,
                                                 fnPara(parAccState, parAccState1), parSqlCm, parSqlCn, parSqlTrans)
                 '會計系統實占金額（該年度傳票明細檔未建立時為錯誤 208）
                 Dim strAcc As String = DB.BaseSql.DAT.PayVisaToAccData.AccVisaTable(parCsmYear)
-                DB.BaseSql.DAT.BaseFun.PassExec("UPDATE " & strAcc & " SET F_IsPass=@parState, F_PassMoney=" & IIf(parAccState = "1", "F_ApplyMoney", "0") &
+                BaseCash.Cash1Exec("UPDATE " & strAcc & " SET F_IsPass=@parState, F_PassMoney=" & IIf(parAccState = "1", "F_ApplyMoney", "0") &
                                                 " WHERE EXISTS (SELECT 1 FROM actPayVisa PV WHERE PV.FK_VisaNo=" & strAcc & ".FK_VisaNo AND PV.FK_DetailNo=" & strAcc & ".FK_DetailNo" &
                                                 String.Format(strKeys, "PV.") & ")", fnPara(parAccState, parAccState1), parSqlCm, parSqlCn, parSqlTrans)
             End If
             If parUnitCommand IsNot Nothing Then
-                DB.BaseSql.DAT.BaseFun.PassExec("UPDATE cashDtl1 SET csmUnitPassFlag=@parState, csmUnitReturnFlag=@parState1" & strLine,
+                BaseCash.Cash1Exec("UPDATE cashDtl1 SET csmUnitPassFlag=@parState, csmUnitReturnFlag=@parState1" & strLine,
                                                 fnPara(parUnitState, parUnitState1), parSqlCm, parSqlCn, parSqlTrans)
             End If
         End Sub

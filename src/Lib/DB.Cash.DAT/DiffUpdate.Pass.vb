@@ -14,7 +14,7 @@ Namespace Global.DB.Cash.DAT
         Public Shared Sub UpdateCashMainPassDT(ByVal parCsmYear As Integer, ByVal parCsmNo As Integer, Optional ByVal parTableFlag As String = "1",
                                                Optional ByVal parSqlCm As SqlCommand = Nothing, Optional ByVal parSqlCn As SqlConnection = Nothing,
                                                Optional ByVal parSqlTrans As SqlTransaction = Nothing)
-            DB.BaseSql.DAT.BaseFun.PassExec("UPDATE cashMain" & parTableFlag & " SET csmMoney=(SELECT ISNULL(SUM(PV.acvMoney),0) FROM cashDtl" & parTableFlag &
+            BaseCash.Cash1Exec("UPDATE cashMain" & parTableFlag & " SET csmMoney=(SELECT ISNULL(SUM(PV.acvMoney),0) FROM cashDtl" & parTableFlag &
                                             " CD JOIN actPayVisa PV ON " & DB.BaseSql.DAT.BaseFun.VisaKeyJoin("CD", "PV") &
                                             " WHERE CD.csmYear=@parCsmYear AND CD.csmNo=@parCsmNo AND CD.csmPassFlag='1')" &
                                             " WHERE csmYear=@parCsmYear AND csmNo=@parCsmNo", MainPara(parCsmYear, parCsmNo), parSqlCm, parSqlCn, parSqlTrans)
@@ -26,7 +26,7 @@ Namespace Global.DB.Cash.DAT
                                            ByVal parRealMoney As Double)
             Dim para As DBBaseTool.ParameterCollection = MainPara(parCsmYear, parCsmNo)
             para.Add(DBSQLTool.GetSqlParameter("@parRealMoney", parRealMoney, SqlDbType.Decimal))
-            DB.BaseSql.DAT.BaseFun.PassExec("UPDATE cashMain" & parTableFlag & " SET csmRealMoney=@parRealMoney WHERE csmYear=@parCsmYear AND csmNo=@parCsmNo",
+            BaseCash.Cash1Exec("UPDATE cashMain" & parTableFlag & " SET csmRealMoney=@parRealMoney WHERE csmYear=@parCsmYear AND csmNo=@parCsmNo",
                                             para, parSqlCm, parSqlCn, parSqlTrans)
         End Sub
     End Class

@@ -15,8 +15,7 @@ Namespace Global.DB.Cash.DAT
                 para.Add(DBSQLTool.GetSqlParameter("@parCsmYear", parCsmYear, SqlDbType.Int))
                 para.Add(DBSQLTool.GetSqlParameter("@parCsmNo", CInt(Val(parCsmNo)), SqlDbType.Int))
                 Dim dt As DataTable = DBSQLTool.GetDBTable("SELECT COUNT(*) AS CNT, ISNULL(SUM(V.acvMoney),0) AS totalMoney FROM " & strDtl & " D" &
-                    " LEFT JOIN actPayVisa V ON V.acmYear=D.acmYear AND V.acmNo=D.acmNo AND V.acvNo=D.acvNo AND V.acmNo1=D.acmNo1 AND V.acvNo1=D.acvNo1" &
-                    " AND V.acmNo2=D.acmNo2 AND V.acvNo2=D.acvNo2 AND V.acpPayYear=D.acpPayYear AND V.acpPayNo=D.acpPayNo AND V.acvSubNo=D.acvSubNo" &
+                    " LEFT JOIN actPayVisa V ON " & DB.BaseSql.DAT.BaseFun.VisaKeyJoin("D", "V") &
                     " WHERE D.csmYear=@parCsmYear AND D.csmNo=@parCsmNo", para, parSqlCn, parSqlTrans)
                 para = New DBBaseTool.ParameterCollection
                 para.Add(DBSQLTool.GetSqlParameter("@parCsmYear", parCsmYear, SqlDbType.Int))

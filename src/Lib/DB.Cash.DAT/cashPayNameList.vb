@@ -35,8 +35,7 @@ Namespace Global.DB.Cash.DAT
         Private Shared Sub InsertList(ByVal parCsmYear As Integer, ByVal parCsmNo As Integer, ByVal parCsmMainNo As Integer, ByVal parSqlCn As SqlConnection, ByVal parSqlTrans As SqlTransaction)
             Dim dt As DataTable = DBSQLTool.GetDBTable("SELECT P.acpPayName, SUM(V.acvMoney) AS payMoney FROM cashDtl D" &
                 " JOIN actPay P ON P.acmYear=D.acmYear AND P.acmNo=D.acmNo AND P.acpPayYear=D.acpPayYear AND P.acpPayNo=D.acpPayNo" &
-                " LEFT JOIN actPayVisa V ON V.acmYear=D.acmYear AND V.acmNo=D.acmNo AND V.acvNo=D.acvNo AND V.acmNo1=D.acmNo1 AND V.acvNo1=D.acvNo1" &
-                " AND V.acmNo2=D.acmNo2 AND V.acvNo2=D.acvNo2 AND V.acpPayYear=D.acpPayYear AND V.acpPayNo=D.acpPayNo AND V.acvSubNo=D.acvSubNo" &
+                " LEFT JOIN actPayVisa V ON " & DB.BaseSql.DAT.BaseFun.VisaKeyJoin("D", "V") &
                 " WHERE D.csmYear=@parCsmYear AND D.csmNo=@parCsmNo GROUP BY P.acpPayName ORDER BY P.acpPayName", NewPara(parCsmYear, parCsmNo, parCsmMainNo), parSqlCn, parSqlTrans)
             For intX As Integer = 0 To dt.Rows.Count - 1
                 Dim para As DBBaseTool.ParameterCollection = NewPara(parCsmYear, parCsmNo, parCsmMainNo)

@@ -15,28 +15,20 @@ Namespace Global.DB.Cash.DAT
         Public Shared Sub AutoInsertCashPayNameList1DT(ByVal parCsmYear As Integer, ByVal parCsmNo As Integer, ByVal parCsmMainNo As Integer,
                                                        ByVal parPayNameKind As String,
                                                        Optional ByVal parSqlCn As SqlConnection = Nothing, Optional ByVal parSqlTrans As SqlTransaction = Nothing)
-            Dim para As DBBaseTool.ParameterCollection = KeyPara(parCsmYear, parCsmNo)
-            para.Add(DBSQLTool.GetSqlParameter("@parCsmMainNo", parCsmMainNo, SqlDbType.Int))
-            para.Add(DBSQLTool.GetSqlParameter("@parPayNameKind", IIf(parPayNameKind & "" = "", "0", parPayNameKind), SqlDbType.VarChar))
+            Dim strKind As String = IIf(parPayNameKind & "" = "", "0", parPayNameKind)
             DBSQLTool.GetDBExec("DELETE FROM cashPayNameList1 WHERE csmYear=@parCsmYear AND csmNo=@parCsmNo", KeyPara(parCsmYear, parCsmNo), parSqlCn, parSqlTrans)
             DBSQLTool.GetDBExec("INSERT INTO cashPayName1 (csmYear, csmMainNo, csmNo, csmBatchNo, csmCreateTime) SELECT @parCsmYear, @parCsmMainNo, @parCsmNo," &
                                 " (SELECT csmBatchNo FROM cashMain1 WHERE csmYear=@parCsmYear AND csmNo=@parCsmNo), GETDATE() WHERE NOT EXISTS" &
-                                " (SELECT 1 FROM cashPayName1 WHERE csmYear=@parCsmYear AND csmMainNo=@parCsmMainNo)", para, parSqlCn, parSqlTrans)
-            para = KeyPara(parCsmYear, parCsmNo)
-            para.Add(DBSQLTool.GetSqlParameter("@parCsmMainNo", parCsmMainNo, SqlDbType.Int))
-            para.Add(DBSQLTool.GetSqlParameter("@parPayNameKind", IIf(parPayNameKind & "" = "", "0", parPayNameKind), SqlDbType.VarChar))
+                                " (SELECT 1 FROM cashPayName1 WHERE csmYear=@parCsmYear AND csmMainNo=@parCsmMainNo)", KeyPara(parCsmYear, parCsmNo, parCsmMainNo), parSqlCn, parSqlTrans)
             DBSQLTool.GetDBExec("INSERT INTO cashPayNameList1 (csmYear, csmMainNo, cplSeq, csmNo, payCode, payName, payIdNo, payBankNo, payAccount, payEmail, payMoney, cplCreateDate)" &
                                 " SELECT @parCsmYear, @parCsmMainNo, ROW_NUMBER() OVER (ORDER BY X.payName), @parCsmNo, @parPayNameKind, X.payName," &
                                 " B.payIdNo, B.payBankNo, B.payAccount, B.payEmail, X.payMoney, GETDATE()" &
                                 " FROM (SELECT ISNULL(P.acpPayName, M.acmPayName) AS payName, SUM(PV.acvMoney) AS payMoney FROM cashDtl1 D" &
-                                " JOIN actPayVisa PV ON PV.acmYear=D.acmYear AND PV.acmNo=D.acmNo AND PV.acvNo=D.acvNo AND PV.acmNo1=D.acmNo1 AND PV.acvNo1=D.acvNo1" &
-                                " AND PV.acmNo2=D.acmNo2 AND PV.acvNo2=D.acvNo2 AND PV.acpPayYear=D.acpPayYear AND PV.acpPayNo=D.acpPayNo AND PV.acvSubNo=D.acvSubNo" &
+                                " JOIN actPayVisa PV ON " & DB.BaseSql.DAT.BaseFun.VisaKeyJoin("D", "PV") &
                                 " JOIN actPay P ON P.acmYear=D.acmYear AND P.acmNo=ISNULL(NULLIF(D.acmNoPrv,0),D.acmNo) AND P.acpPayYear=D.acpPayYear AND P.acpPayNo=D.acpPayNo" &
                                 " JOIN actMain M ON M.acmYear=P.acmYear AND M.acmNo=P.acmNo" &
-                                " WHERE D.csmYear=@parCsmYear AND D.csmNo=@parCsmNo GROUP BY ISNULL(P.acpPayName, M.acmPayName)) X LEFT JOIN cashPayeeBank B ON B.payName=X.payName", para, parSqlCn, parSqlTrans)
-            para = KeyPara(parCsmYear, parCsmNo)
-            para.Add(DBSQLTool.GetSqlParameter("@parPayNameKind", IIf(parPayNameKind & "" = "", "0", parPayNameKind), SqlDbType.Char))
-            DBSQLTool.GetDBExec("UPDATE cashMain1 SET csmPayNameKind=@parPayNameKind WHERE csmYear=@parCsmYear AND csmNo=@parCsmNo", para, parSqlCn, parSqlTrans)
+                                " WHERE D.csmYear=@parCsmYear AND D.csmNo=@parCsmNo GROUP BY ISNULL(P.acpPayName, M.acmPayName)) X LEFT JOIN cashPayeeBank B ON B.payName=X.payName", KeyPara(parCsmYear, parCsmNo, parCsmMainNo, strKind), parSqlCn, parSqlTrans)
+            DBSQLTool.GetDBExec("UPDATE cashMain1 SET csmPayNameKind=@parPayNameKind WHERE csmYear=@parCsmYear AND csmNo=@parCsmNo", KeyPara(parCsmYear, parCsmNo, , strKind), parSqlCn, parSqlTrans)
         End Sub
 
         ''' <summary>刪除撥還批次之付款名單（名單及其表頭）</summary>
@@ -46,10 +38,14 @@ Namespace Global.DB.Cash.DAT
             DBSQLTool.GetDBExec("DELETE FROM cashPayName1 WHERE csmYear=@parCsmYear AND csmNo=@parCsmNo", KeyPara(parCsmYear, parCsmNo), parSqlCn, parSqlTrans)
         End Sub
 
-        Private Shared Function KeyPara(ByVal parCsmYear As Integer, ByVal parCsmNo As Integer) As DBBaseTool.ParameterCollection
+        ''' <summary>批次鍵參數；有給時加付款名單序號、付款名單種類（每個命令須用自己的參數集合）</summary>
+        Private Shared Function KeyPara(ByVal parCsmYear As Integer, ByVal parCsmNo As Integer,
+                                        Optional ByVal parCsmMainNo As Object = Nothing, Optional ByVal parPayNameKind As String = Nothing) As DBBaseTool.ParameterCollection
             Dim para As New DBBaseTool.ParameterCollection
             para.Add(DBSQLTool.GetSqlParameter("@parCsmYear", parCsmYear, SqlDbType.SmallInt))
             para.Add(DBSQLTool.GetSqlParameter("@parCsmNo", parCsmNo, SqlDbType.Int))
+            If parCsmMainNo IsNot Nothing Then para.Add(DBSQLTool.GetSqlParameter("@parCsmMainNo", parCsmMainNo, SqlDbType.Int))
+            If parPayNameKind IsNot Nothing Then para.Add(DBSQLTool.GetSqlParameter("@parPayNameKind", parPayNameKind, SqlDbType.VarChar))
             Return para
         End Function
     End Class
