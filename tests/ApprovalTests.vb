@@ -29,11 +29,6 @@ Public Class ApprovalTests
         Return b
     End Function
 
-    Private Shared Function Scalar(sql As String, ParamArray values As Object()) As String
-        Dim dt = Db.Table(sql, values)
-        Return If(dt.Rows.Count = 0, Nothing, dt.Rows(0)(0).ToString)
-    End Function
-
     Private Shared Function Column(sql As String) As String
         Return String.Join(",", Db.Table(sql).Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString))
     End Function
@@ -56,7 +51,7 @@ Public Class ApprovalTests
         b.Click("BtnSave", New Dictionary(Of String, String) From {
                 {Row(b, "W115-1") & "$CBdgPassFlag", "1000.00"}, {Row(b, "W115-2") & "$CBdgPassFlag", Nothing}, {Row(b, "W115-2") & "$txt_RejectCause", "重複請款"}})
         Assert.Equal("1|,0|重複請款", Column("SELECT csmPassFlag + '|' + ISNULL(csmRejectCause,'') FROM cashDtl1 WHERE csmYear=115 ORDER BY acmNo"))
-        Assert.Equal(1000D, CDec(Scalar("SELECT csmMoney FROM cashMain1 WHERE csmYear=115")))
+        Assert.Equal(1000D, CDec(Db.Scalar("SELECT csmMoney FROM cashMain1 WHERE csmYear=115")))
         Assert.Equal("115001_0,", Column("SELECT ISNULL(acpGroupNo,'') FROM actPay WHERE acmYear=115 ORDER BY acmNo"))
     End Sub
 
@@ -82,7 +77,7 @@ Public Class ApprovalTests
         Db.Exec("UPDATE cashMain1 SET csmPassFlag='1', csmPassDate='2026/03/20', csmPassUser=N'ret' WHERE csmYear=115")
         Dim b = Open(115, 42)
         b.PostBack("CBAccPassFlag", Tick("CBAccPassFlag", False))
-        Assert.Equal("0||", Scalar("SELECT csmPassFlag + '|' + ISNULL(csmPassUser,'') + '|' + CASE WHEN csmPassDate IS NULL THEN '' ELSE 'd' END FROM cashMain1 WHERE csmYear=115"))
+        Assert.Equal("0||", Db.Scalar("SELECT csmPassFlag + '|' + ISNULL(csmPassUser,'') + '|' + CASE WHEN csmPassDate IS NULL THEN '' ELSE 'd' END FROM cashMain1 WHERE csmYear=115"))
         Assert.Equal(",", Column("SELECT ISNULL(acpGroupNo,'') FROM actPay WHERE acmYear=115 ORDER BY acmNo"))
         Assert.DoesNotMatch("name=""BtnDelete""[^>]*disabled", b.Html)
     End Sub
@@ -95,9 +90,9 @@ Public Class ApprovalTests
         Dim b = Open(116, 42)
         b.PostBack("CBAccPassFlag", Tick("CBAccPassFlag", True, "116/03/20"))
         Assert.Contains("會計系統尚未建立本年度所需資料表，請先登錄會計系統建立本年度所需資料表，再重新使用本單元。", b.Html)
-        Assert.Equal("", Scalar("SELECT ISNULL(csmPassFlag,'') FROM cashMain1 WHERE csmYear=116"))
-        Assert.Equal("", Scalar("SELECT ISNULL(acpGroupNo,'') FROM actPay WHERE acmYear=116"))
-        Assert.Equal("9", Scalar("SELECT FK_DetailNo FROM actPayVisa WHERE acmYear=116"))
+        Assert.Equal("", Db.Scalar("SELECT ISNULL(csmPassFlag,'') FROM cashMain1 WHERE csmYear=116"))
+        Assert.Equal("", Db.Scalar("SELECT ISNULL(acpGroupNo,'') FROM actPay WHERE acmYear=116"))
+        Assert.Equal("9", Db.Scalar("SELECT FK_DetailNo FROM actPayVisa WHERE acmYear=116"))
     End Sub
 
     <Fact>
@@ -107,10 +102,10 @@ Public Class ApprovalTests
         b.PostBack("CBAccUnitPassFlag", Tick("CBAccUnitPassFlag"))
         Dim dt = Db.Table("SELECT csmUnitPassFlag, csmUnitPassDate, csmUnitPassUser FROM cashMain1 WHERE csmYear=115")
         Assert.Equal("1", dt.Rows(0)(0).ToString) : Assert.Equal(Date.Today, CDate(dt.Rows(0)(1))) : Assert.Equal("ret", dt.Rows(0)(2).ToString)
-        Assert.Equal("1", Scalar("SELECT csmUnitPassFlag FROM cashDtl1 WHERE csmYear=115"))
+        Assert.Equal("1", Db.Scalar("SELECT csmUnitPassFlag FROM cashDtl1 WHERE csmYear=115"))
         b.PostBack("CBAccUnitPassFlag", Tick("CBAccUnitPassFlag", False))
-        Assert.Equal("0|", Scalar("SELECT csmUnitPassFlag + '|' + ISNULL(csmUnitPassUser,'') FROM cashMain1 WHERE csmYear=115"))
-        Assert.Equal("0", Scalar("SELECT csmUnitPassFlag FROM cashDtl1 WHERE csmYear=115"))
+        Assert.Equal("0|", Db.Scalar("SELECT csmUnitPassFlag + '|' + ISNULL(csmUnitPassUser,'') FROM cashMain1 WHERE csmYear=115"))
+        Assert.Equal("0", Db.Scalar("SELECT csmUnitPassFlag FROM cashDtl1 WHERE csmYear=115"))
     End Sub
 
     <Fact>
@@ -121,6 +116,6 @@ Public Class ApprovalTests
         b.Click("btn_Reload")
         Assert.Equal("3,500", b.FormFields()("TBCsmMoney"))
         Assert.Equal("2", b.FormFields()("TBCsmCnt"))
-        Assert.Equal(3500D, CDec(Scalar("SELECT csmMoney FROM cashMain1 WHERE csmYear=115")))
+        Assert.Equal(3500D, CDec(Db.Scalar("SELECT csmMoney FROM cashMain1 WHERE csmYear=115")))
     End Sub
 End Class

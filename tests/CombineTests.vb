@@ -68,8 +68,8 @@ Public Class CombineTests
         Assert.Contains("已儲存入帳資料設定", b.Html)
         Dim row = Db.Table("SELECT csmAccNo, csmUser, csmBillFlag FROM cashPayName1 WHERE csmYear=121 AND csmMainNo=1").Rows(0)
         Assert.Equal("0040025|出納甲|1", row(0) & "|" & row(1) & "|" & row(2))
-        Assert.Equal("1", Db.Table("SELECT UseFlag FROM basBankDFTop WHERE BankNo='0040025'").Rows(0)(0).ToString)
-        Assert.Equal("0", Db.Table("SELECT UseFlag FROM basBankDFTop WHERE BankNo='0040012'").Rows(0)(0).ToString)
+        Assert.Equal("1", Db.Scalar("SELECT UseFlag FROM basBankDFTop WHERE BankNo='0040025'"))
+        Assert.Equal("0", Db.Scalar("SELECT UseFlag FROM basBankDFTop WHERE BankNo='0040012'"))
 
         Dim c As New Browser()
         c.SignIn("other", "U01", 121, 1)
@@ -96,7 +96,7 @@ Public Class CombineTests
         SelectRow(b, 1)
         b.Click("btnSave", Fields("0040012", "2032/01/20", "甲", True))
         Assert.Contains("尚未審核無法標記為「完成入帳」。", b.Html)
-        Assert.Equal("0", Db.Table("SELECT ISNULL(csmBillFlag,'0') FROM cashPayName1 WHERE csmYear=121 AND csmMainNo=2").Rows(0)(0).ToString)
+        Assert.Equal("0", Db.Scalar("SELECT ISNULL(csmBillFlag,'0') FROM cashPayName1 WHERE csmYear=121 AND csmMainNo=2"))
     End Sub
 
     <Fact>

@@ -53,11 +53,6 @@ Public Class ReturnTests
         b.PostBack("DataGrid1$" & m.Groups(1).Value & "$ctl00")
     End Sub
 
-    Private Shared Function Scalar(sql As String, ParamArray values As Object()) As String
-        Dim dt = Db.Table(sql, values)
-        Return If(dt.Rows.Count = 0, Nothing, dt.Rows(0)(0).ToString)
-    End Function
-
     <Fact>
     Public Sub ListFiltersByMonthCategoryAndPassState()
         Clean(111)
@@ -109,12 +104,12 @@ Public Class ReturnTests
         b.Click("BtnAdd")
         b.Click("BtnSave", New Dictionary(Of String, String) From {
                 {Row(b, "W112-1") & "$CBdgSelect", "1200"}, {Row(b, "W112-3") & "$CBdgSelect", "500"}, {"TBCsmCnt", "2"}, {"TBMemo", "三月撥還"}, {"TBCsmSDate", "112/03/15"}, {"TBCsmEDate", "112/03/15"}})
-        Assert.Equal("2", Scalar("SELECT csmCnt FROM cashMain1 WHERE csmYear=112"))
-        Assert.Equal(1700D, CDec(Scalar("SELECT csmMoney FROM cashMain1 WHERE csmYear=112")))
-        Assert.Equal("2", Scalar("SELECT COUNT(*) FROM cashDtl1 WHERE csmYear=112"))
-        Assert.Equal("112001", Scalar("SELECT cnOrderBatchNo FROM cashOrderNo WHERE cnYear=112 AND cnPhase='1'"))
-        Assert.Equal("112001_0", Scalar("SELECT acpGroupNo FROM actPay WHERE acmYear=112 AND acmNo=3"))
-        Assert.Equal("", Scalar("SELECT ISNULL(acpGroupNo,'') FROM actPay WHERE acmYear=112 AND acmNo=2"))
+        Assert.Equal("2", Db.Scalar("SELECT csmCnt FROM cashMain1 WHERE csmYear=112"))
+        Assert.Equal(1700D, CDec(Db.Scalar("SELECT csmMoney FROM cashMain1 WHERE csmYear=112")))
+        Assert.Equal("2", Db.Scalar("SELECT COUNT(*) FROM cashDtl1 WHERE csmYear=112"))
+        Assert.Equal("112001", Db.Scalar("SELECT cnOrderBatchNo FROM cashOrderNo WHERE cnYear=112 AND cnPhase='1'"))
+        Assert.Equal("112001_0", Db.Scalar("SELECT acpGroupNo FROM actPay WHERE acmYear=112 AND acmNo=3"))
+        Assert.Equal("", Db.Scalar("SELECT ISNULL(acpGroupNo,'') FROM actPay WHERE acmYear=112 AND acmNo=2"))
         Assert.Equal("1,2", String.Join(",", Db.Table("SELECT FK_DetailNo FROM actPayVisa WHERE acmYear=112 AND FK_DetailNo IS NOT NULL ORDER BY FK_DetailNo").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString)))
         Assert.Equal("112001", b.FormFields()("TBBatchNo"))
     End Sub
@@ -131,7 +126,7 @@ Public Class ReturnTests
                           " JOIN cashMain1 M ON M.csmYear=P.csmYear AND M.csmNo=P.csmNo WHERE L.csmYear=114")
         Assert.Equal(1, dt.Rows.Count)
         Assert.Equal("陳零用", dt.Rows(0)(0).ToString) : Assert.Equal(500D, CDec(dt.Rows(0)(1))) : Assert.Equal("3", dt.Rows(0)(2).ToString)
-        Assert.Contains("<td>" & Scalar("SELECT csmBatchNo FROM cashMain1 WHERE csmYear=114") & "</td>", b.Get("FrmCombine.aspx?MenuID=51"))
+        Assert.Contains("<td>" & Db.Scalar("SELECT csmBatchNo FROM cashMain1 WHERE csmYear=114") & "</td>", b.Get("FrmCombine.aspx?MenuID=51"))
     End Sub
 
     <Fact>
@@ -159,9 +154,9 @@ Public Class ReturnTests
         b.Click("BtnSave", New Dictionary(Of String, String) From {
                 {Row(b, "W113-1") & "$CBdgSelect", Nothing}, {Row(b, "W113-3") & "$CBdgSelect", "300"}})
         Assert.Equal("2,3", String.Join(",", Db.Table("SELECT acmNo FROM cashDtl1 WHERE csmYear=113 ORDER BY acmNo").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString)))
-        Assert.Equal("", Scalar("SELECT ISNULL(acpGroupNo,'') FROM actPay WHERE acmYear=113 AND acmNo=1"))
-        Assert.Equal("113001_0", Scalar("SELECT acpGroupNo FROM actPay WHERE acmYear=113 AND acmNo=3"))
-        Assert.Equal(500D, CDec(Scalar("SELECT csmMoney FROM cashMain1 WHERE csmYear=113")))
+        Assert.Equal("", Db.Scalar("SELECT ISNULL(acpGroupNo,'') FROM actPay WHERE acmYear=113 AND acmNo=1"))
+        Assert.Equal("113001_0", Db.Scalar("SELECT acpGroupNo FROM actPay WHERE acmYear=113 AND acmNo=3"))
+        Assert.Equal(500D, CDec(Db.Scalar("SELECT csmMoney FROM cashMain1 WHERE csmYear=113")))
     End Sub
 
     <Fact>
@@ -171,11 +166,11 @@ Public Class ReturnTests
         Batch(113, 1, "113001", "2024/03/05", "0", "A01", 1, 2)
         Dim b = Open(113, 3)
         b.Click("BtnDelete")
-        Assert.Equal("0", Scalar("SELECT COUNT(*) FROM cashMain1 WHERE csmYear=113"))
-        Assert.Equal("0", Scalar("SELECT COUNT(*) FROM cashDtl1 WHERE csmYear=113"))
-        Assert.Equal("0", Scalar("SELECT COUNT(*) FROM cashOrderNo WHERE cnYear=113"))
-        Assert.Equal("0", Scalar("SELECT COUNT(*) FROM actPay WHERE acmYear=113 AND ISNULL(acpGroupNo,'')<>''"))
-        Assert.Equal("0", Scalar("SELECT COUNT(*) FROM actPayVisa WHERE acmYear=113 AND FK_DetailNo IS NOT NULL"))
+        Assert.Equal("0", Db.Scalar("SELECT COUNT(*) FROM cashMain1 WHERE csmYear=113"))
+        Assert.Equal("0", Db.Scalar("SELECT COUNT(*) FROM cashDtl1 WHERE csmYear=113"))
+        Assert.Equal("0", Db.Scalar("SELECT COUNT(*) FROM cashOrderNo WHERE cnYear=113"))
+        Assert.Equal("0", Db.Scalar("SELECT COUNT(*) FROM actPay WHERE acmYear=113 AND ISNULL(acpGroupNo,'')<>''"))
+        Assert.Equal("0", Db.Scalar("SELECT COUNT(*) FROM actPayVisa WHERE acmYear=113 AND FK_DetailNo IS NOT NULL"))
     End Sub
 
     <Fact>
@@ -201,7 +196,7 @@ Public Class ReturnTests
                 {Row(b, "W114-1") & "$CBdgSelect", "300"}, {"TBCsmCnt", "1"}, {"TBCsmSDate", ""}, {"TBCsmEDate", "114/13/45"}})
         Assert.Contains("撥還開始日期不得為空白。", b.Html)
         Assert.Contains("撥還結束日期格式錯誤。", b.Html)
-        Assert.Equal("0", Scalar("SELECT COUNT(*) FROM cashMain1 WHERE csmYear=114"))
+        Assert.Equal("0", Db.Scalar("SELECT COUNT(*) FROM cashMain1 WHERE csmYear=114"))
     End Sub
 
     <Fact>
@@ -215,6 +210,6 @@ Public Class ReturnTests
         Assert.Contains("此批次已完成入帳，不可修改或刪除。", b.Html)
         b.Click("BtnDelete")
         Assert.Contains("此批次已完成入帳，不可修改或刪除。", b.Html)
-        Assert.Equal("1", Scalar("SELECT COUNT(*) FROM cashDtl1 WHERE csmYear=113"))
+        Assert.Equal("1", Db.Scalar("SELECT COUNT(*) FROM cashDtl1 WHERE csmYear=113"))
     End Sub
 End Class

@@ -124,6 +124,12 @@ Public Class Db
         Return dt
     End Function
 
+    ''' <summary>The first column of the first row as text; Nothing when there is no row.</summary>
+    Public Shared Function Scalar(sql As String, ParamArray values As Object()) As String
+        Dim dt = Table(sql, values)
+        Return If(dt.Rows.Count = 0, Nothing, dt.Rows(0)(0).ToString)
+    End Function
+
     Private Shared Function Command(sql As String, values As Object(), cn As SqlConnection) As SqlCommand
         Dim cmd As New SqlCommand(sql, cn)
         For i = 0 To values.Length - 1
