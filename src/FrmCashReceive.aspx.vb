@@ -250,7 +250,7 @@ Partial Public Class FrmCashReceive
             If DataGrid1.Items.Count > 0 Then
                 CheckGrid1IndexValide()
                 If strAddNo <> Nothing Then
-                    MoveToCurrentData(strAddNo, , , , "'" & CType(DataGrid1.Items(DataGrid1.SelectedIndex).FindControl("LBSort"), Label).ToolTip & "'")
+                    MoveToCurrentData(strAddNo, , , , strCsCodeList)
                     strAddNo = Nothing
                 Else
                     GetCurrentData(CInt(CType(DataGrid1.Items(DataGrid1.SelectedIndex).FindControl("LBCsmNo"), Label).ToolTip), , , , "'" & CType(DataGrid1.Items(DataGrid1.SelectedIndex).FindControl("LBSort"), Label).ToolTip.Split(",")(0) & "'")
@@ -604,7 +604,7 @@ Partial Public Class FrmCashReceive
         End Try
         BindDDLRosterData()
         Try
-            ddl_cashRoster.SelectedValue = parRow("crCode") & ""
+            ddl_cashRoster.SelectedIndex = ddl_cashRoster.Items.IndexOf(ddl_cashRoster.Items.FindByValue(parRow("crCode") & ""))
         Catch ex As Exception
             ddl_cashRoster.SelectedIndex = -1
         End Try

@@ -104,51 +104,18 @@ END$$;
     WHEN 'second' THEN floor(extract(second FROM d)) WHEN 'ss' THEN floor(extract(second FROM d)) WHEN 's' THEN floor(extract(second FROM d))
     WHEN 'millisecond' THEN floor(extract(milliseconds FROM d)) % 1000 WHEN 'ms' THEN floor(extract(milliseconds FROM d)) % 1000
   END::int $$;
-" & F & "year(d timestamp) RETURNS int LANGUAGE sql IMMUTABLE AS 'SELECT extract(year FROM d)::int';
-" & F & "month(d timestamp) RETURNS int LANGUAGE sql IMMUTABLE AS 'SELECT extract(month FROM d)::int';
-" & F & "day(d timestamp) RETURNS int LANGUAGE sql IMMUTABLE AS 'SELECT extract(day FROM d)::int';
-" & F & "tsql_unit(u text) RETURNS text LANGUAGE sql IMMUTABLE AS $$
-  SELECT CASE lower(u) WHEN 'yy' THEN 'year' WHEN 'yyyy' THEN 'year' WHEN 'mm' THEN 'month' WHEN 'm' THEN 'month'
-    WHEN 'dd' THEN 'day' WHEN 'd' THEN 'day' WHEN 'dy' THEN 'day' WHEN 'y' THEN 'day' WHEN 'dayofyear' THEN 'day'
-    WHEN 'hh' THEN 'hour' WHEN 'mi' THEN 'minute' WHEN 'n' THEN 'minute' WHEN 'ss' THEN 'second' WHEN 's' THEN 'second'
-    WHEN 'wk' THEN 'week' WHEN 'ww' THEN 'week' WHEN 'qq' THEN 'quarter' WHEN 'q' THEN 'quarter' ELSE lower(u) END $$;
-" & F & "dateadd(u text, n float8, d timestamp) RETURNS timestamp LANGUAGE sql IMMUTABLE AS $$
-  SELECT CASE tsql_unit(u) WHEN 'quarter' THEN d + make_interval(months => 3 * trunc(n)::int)
-    WHEN 'week' THEN d + make_interval(days => 7 * trunc(n)::int)
-    ELSE d + (trunc(n)::bigint || ' ' || tsql_unit(u))::interval END $$;
-" & F & "datediff(u text, a timestamp, b timestamp) RETURNS int LANGUAGE sql IMMUTABLE AS $$
-  SELECT CASE tsql_unit(u)
-    WHEN 'year' THEN extract(year FROM b) - extract(year FROM a)
-    WHEN 'quarter' THEN (extract(year FROM b) - extract(year FROM a)) * 4 + extract(quarter FROM b) - extract(quarter FROM a)
-    WHEN 'month' THEN (extract(year FROM b) - extract(year FROM a)) * 12 + extract(month FROM b) - extract(month FROM a)
-    WHEN 'day' THEN b::date - a::date
-    WHEN 'week' THEN (date_trunc('week', b + interval '1 day')::date - date_trunc('week', a + interval '1 day')::date) / 7
-    WHEN 'hour' THEN extract(epoch FROM date_trunc('hour', b) - date_trunc('hour', a)) / 3600
-    WHEN 'minute' THEN extract(epoch FROM date_trunc('minute', b) - date_trunc('minute', a)) / 60
-    ELSE extract(epoch FROM date_trunc('second', b) - date_trunc('second', a)) END::int $$;
 " & F & "convert_style(d timestamp, s int) RETURNS text LANGUAGE sql IMMUTABLE AS $$
-  SELECT to_char(d, CASE s WHEN 111 THEN 'YYYY/MM/DD' WHEN 112 THEN 'YYYYMMDD' WHEN 120 THEN 'YYYY-MM-DD HH24:MI:SS'
-    WHEN 121 THEN 'YYYY-MM-DD HH24:MI:SS.MS' WHEN 23 THEN 'YYYY-MM-DD' WHEN 108 THEN 'HH24:MI:SS' WHEN 101 THEN 'MM/DD/YYYY'
-    WHEN 102 THEN 'YYYY.MM.DD' WHEN 103 THEN 'DD/MM/YYYY' WHEN 11 THEN 'YY/MM/DD' WHEN 12 THEN 'YYMMDD' WHEN 8 THEN 'HH24:MI:SS'
-    ELSE 'YYYY-MM-DD HH24:MI:SS' END) $$;
-" & F & "convert_style(d text, s int) RETURNS text LANGUAGE sql IMMUTABLE AS 'SELECT d';
-" & F & "convert_style(d numeric, s int) RETURNS text LANGUAGE sql IMMUTABLE AS 'SELECT d::text';
+  SELECT to_char(d, CASE s WHEN 111 THEN 'YYYY/MM/DD' ELSE 'YYYY-MM-DD HH24:MI:SS' END) $$;
 " & F & "tsql_int(x text) RETURNS int LANGUAGE sql IMMUTABLE STRICT AS 'SELECT trim(x)::int';
 " & F & "tsql_int(x numeric) RETURNS int LANGUAGE sql IMMUTABLE STRICT AS 'SELECT trunc(x)::int';
 " & F & "tsql_int(x float8) RETURNS int LANGUAGE sql IMMUTABLE STRICT AS 'SELECT trunc(x)::int';
 " & F & "tsql_int(x bigint) RETURNS int LANGUAGE sql IMMUTABLE STRICT AS 'SELECT x::int';
 " & F & "tsql_int(x int) RETURNS int LANGUAGE sql IMMUTABLE STRICT AS 'SELECT x';
 " & F & "tsql_int(x timestamp) RETURNS int LANGUAGE sql IMMUTABLE STRICT AS 'SELECT (x::date - date ''1900-01-01'')';
-" & String.Concat(From fn In {"ltrim", "rtrim"} From ty In {"int2", "int4", "int8", "numeric"}
-                     Select F & fn & "(x " & ty & ") RETURNS text LANGUAGE sql IMMUTABLE STRICT AS 'SELECT x::text';" & vbLf) & "
-" & F & "len(x text) RETURNS int LANGUAGE sql IMMUTABLE STRICT AS 'SELECT length(rtrim(x))';
+" & String.Concat(From ty In {"int2", "int4", "int8", "numeric"}
+                     Select F & "ltrim(x " & ty & ") RETURNS text LANGUAGE sql IMMUTABLE STRICT AS 'SELECT x::text';" & vbLf) & "
 " & F & "charindex(f text, s text, st int DEFAULT 1) RETURNS int LANGUAGE sql IMMUTABLE STRICT AS
   'SELECT CASE WHEN strpos(substr(s, greatest(st, 1)), f) = 0 THEN 0 ELSE strpos(substr(s, greatest(st, 1)), f) + greatest(st, 1) - 1 END';
-" & F & "space(n int) RETURNS text LANGUAGE sql IMMUTABLE STRICT AS 'SELECT repeat('' '', n)';
-" & F & "replicate(x text, n int) RETURNS text LANGUAGE sql IMMUTABLE STRICT AS 'SELECT repeat(x, n)';
-" & F & "round(x float8, n int) RETURNS float8 LANGUAGE sql IMMUTABLE STRICT AS 'SELECT round(x::numeric, n)::float8';
-" & F & "newid() RETURNS uuid LANGUAGE sql AS 'SELECT gen_random_uuid()';
-" & F & "isnumeric(x text) RETURNS int LANGUAGE sql IMMUTABLE AS $$SELECT CASE WHEN x ~ '^\s*[-+]?([0-9]+\.?[0-9]*|\.[0-9]+)\s*$' THEN 1 ELSE 0 END$$;
 DO $$DECLARE s text; t text;
 BEGIN
   -- T-SQL converts text to numbers and dates when it is assigned (INSERT/UPDATE)

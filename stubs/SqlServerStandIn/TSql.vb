@@ -101,7 +101,7 @@ Public Module TSql
             Dim p As New PgStatement
             Dim toks = Rewrite(st)
             If first.Eq("CREATE", "ALTER") Then toks = Ddl(toks, p.Ddl)
-            If first.Eq("UPDATE", "DELETE") Then toks = UpdateFrom(toks)
+            If first.Eq("UPDATE") Then toks = UpdateFrom(toks)
             toks = TopToLimit(toks)
             Dim sb As New StringBuilder
             For Each t In toks
@@ -182,32 +182,19 @@ Public Module TSql
         Return New Tok("W"c, s)
     End Function
 
-    ''' <summary>Function and type forms: ISNULL, CONVERT, CAST types, datepart units, @@IDENTITY,
-    ''' table hints.</summary>
+    ''' <summary>Function and type forms: LIKE, ISNULL, CONVERT, datepart units.</summary>
     Function Rewrite(toks As List(Of Tok)) As List(Of Tok)
         Dim r As New List(Of Tok), i = 0
         While i < toks.Count
             Dim t = toks(i), nx = NextSig(toks, i + 1)
             Dim call_ = t.K = "W"c AndAlso nx < toks.Count AndAlso toks(nx).Eq("(")
-            If t.K = "V"c AndAlso t.Eq("@@IDENTITY") Then
-                r.Add(W("lastval()")) : i += 1 : Continue While
-            End If
-            If call_ AndAlso t.Eq("SCOPE_IDENTITY") Then
-                r.Add(W("lastval()")) : i = Closing(toks, nx) + 1 : Continue While
-            End If
             If t.K = "W"c AndAlso t.Eq("LIKE") Then
                 r.Add(W("ILIKE")) : i += 1 : Continue While ' a CI collation compares without case
             End If
             If call_ AndAlso t.Eq("ISNULL") Then
                 r.Add(W("coalesce")) : i += 1 : Continue While
             End If
-            ' WITH (NOLOCK) and (NOLOCK) table hints.
-            If t.Eq("(") AndAlso nx < toks.Count AndAlso toks(nx).Eq("NOLOCK") Then
-                Dim k = r.FindLastIndex(Function(q) q.Sig())
-                If k >= 0 AndAlso r(k).Eq("WITH") Then r.RemoveRange(k, r.Count - k)
-                i = Closing(toks, i) + 1 : Continue While
-            End If
-            If call_ AndAlso t.Eq("DATEPART", "DATEADD", "DATEDIFF", "DATENAME") Then
+            If call_ AndAlso t.Eq("DATEPART") Then
                 Dim u = NextSig(toks, nx + 1)
                 r.Add(t) : r.Add(toks(nx)) : r.Add(New Tok("S"c, "'" & toks(u).T.ToLowerInvariant() & "'"))
                 i = u + 1 : Continue While
@@ -226,51 +213,23 @@ Public Module TSql
                 End If
                 i = e + 1 : Continue While
             End If
-            If call_ AndAlso t.Eq("CAST") Then
-                Dim e = Closing(toks, nx), d = 0, asAt = -1
-                For j = nx To e
-                    If toks(j).Eq("(") Then d += 1
-                    If toks(j).Eq(")") Then d -= 1
-                    If d = 1 AndAlso toks(j).Eq("AS") Then asAt = j
-                Next
-                Dim tyS = String.Concat(toks.GetRange(asAt + 1, Math.Max(0, e - asAt - 1)).Where(Function(q) q.Sig()).Select(Function(q) q.T)).ToLowerInvariant()
-                If asAt > 0 AndAlso (tyS = "int" OrElse tyS = "integer") Then ' T-SQL truncates to int
-                    r.Add(W("tsql_int")) : r.Add(W("(")) : r.AddRange(Rewrite(toks.GetRange(nx + 1, asAt - nx - 1))) : r.Add(W(")"))
-                    i = e + 1 : Continue While
-                End If
-                If asAt > 0 Then
-                    r.Add(t) : r.Add(toks(nx)) : r.AddRange(Rewrite(toks.GetRange(nx + 1, asAt - nx - 1)))
-                    r.Add(toks(asAt)) : r.Add(W(" ")) : r.AddRange(MapType(toks.GetRange(asAt + 1, e - asAt - 1))) : r.Add(toks(e))
-                    i = e + 1 : Continue While
-                End If
-            End If
             r.Add(t) : i += 1
         End While
         Return r
     End Function
 
-    ''' <summary>SQL Server type names to PostgreSQL ones (for CREATE TABLE, CAST, CONVERT).</summary>
+    ''' <summary>SQL Server type names to PostgreSQL ones (for CREATE TABLE, CONVERT).</summary>
     Function MapType(ty As List(Of Tok)) As List(Of Tok)
         Dim r As New List(Of Tok)(ty.Where(Function(q) q.Sig()).Select(Function(q) If(q.K = "Q"c, W(q.T), q)))
         If r.Count = 0 Then Return r
-        Dim isMax = r.Count >= 4 AndAlso r(2).Eq("MAX")
         Dim m As String = Nothing
         Select Case r(0).T.ToLowerInvariant()
-            Case "nvarchar", "varchar", "sysname" : m = If(isMax, "text", If(r(0).Eq("sysname"), "varchar(128)", "varchar"))
-            Case "nchar" : m = "char"
-            Case "ntext" : m = "text"
-            Case "datetime", "datetime2", "smalldatetime" : m = "timestamp(3)"
-            Case "money" : m = "numeric(19,4)"
-            Case "smallmoney" : m = "numeric(10,4)"
-            Case "tinyint" : m = "smallint"
-            Case "bit" : m = "boolean"
-            Case "float" : m = "float8"
-            Case "image", "varbinary", "binary" : m = "bytea"
-            Case "uniqueidentifier" : m = "uuid"
+            Case "nvarchar", "varchar" : m = "varchar"
+            Case "datetime" : m = "timestamp(3)"
         End Select
         If m IsNot Nothing Then
             r(0) = W(m)
-            If isMax OrElse m.Contains("("c) OrElse m = "bytea" OrElse m = "float8" Then
+            If m.Contains("("c) Then
                 If r.Count > 1 AndAlso r(1).Eq("(") Then r.RemoveRange(1, Closing(r, 1))
             End If
         End If
@@ -298,8 +257,6 @@ Public Module TSql
                     If toks(v).Eq("(") Then e = Closing(toks, v)
                     pend.Push(New KeyValuePair(Of Integer, List(Of Tok))(depth, toks.GetRange(v, e - v + 1)))
                     i = e + 1
-                    Dim pc = NextSig(toks, i)
-                    If pc < toks.Count AndAlso toks(pc).Eq("PERCENT") Then i = pc + 1
                 End If
             End If
         End While
@@ -314,38 +271,21 @@ Public Module TSql
 
     ''' <summary>T-SQL "UPDATE t SET … FROM a JOIN t x ON c WHERE w" updates x. PostgreSQL would
     ''' join t a second time, so t is taken out of FROM as the target (alias kept), and its ON
-    ''' condition goes into WHERE. DELETE x FROM … becomes DELETE FROM t x USING ….</summary>
+    ''' condition goes into WHERE.</summary>
     Function UpdateFrom(toks As List(Of Tok)) As List(Of Tok)
         ' top-level positions of the clauses
-        Dim depth = 0, pSet = -1, pFrom = -1, pWhere = -1, isDel = toks(NextSig(toks, 0)).Eq("DELETE")
+        Dim depth = 0, pSet = -1, pFrom = -1, pWhere = -1
         For j = 0 To toks.Count - 1
             If toks(j).Eq("(") Then depth += 1
             If toks(j).Eq(")") Then depth -= 1
             If depth <> 0 Then Continue For
             If toks(j).Eq("SET") AndAlso pSet < 0 Then pSet = j
-            If toks(j).Eq("FROM") Then
-                If pFrom < 0 OrElse isDel Then pFrom = j
-            End If
+            If toks(j).Eq("FROM") AndAlso pFrom < 0 Then pFrom = j
             If toks(j).Eq("WHERE") AndAlso pWhere < 0 Then pWhere = j
         Next
         Dim first = NextSig(toks, 0)
         Dim targetAt = NextSig(toks, first + 1)
-        If isDel Then
-            If pFrom < 0 Then
-                toks.Insert(targetAt, W("FROM ")) : Return toks
-            End If
-            If toks(targetAt).Eq("FROM") Then
-                ' DELETE FROM t FROM … / plain DELETE FROM t WHERE …
-                Dim second = -1
-                For j = pFrom - 1 To targetAt + 1 Step -1
-                    If toks(j).Eq("FROM") Then second = j
-                Next
-                If pFrom = targetAt Then Return toks
-                targetAt = NextSig(toks, targetAt + 1)
-            End If
-        ElseIf pSet < 0 OrElse pFrom < 0 OrElse pFrom < pSet Then
-            Return toks
-        End If
+        If pSet < 0 OrElse pFrom < 0 OrElse pFrom < pSet Then Return toks
         Dim target = toks(targetAt)
         Dim fromEnd = If(pWhere > pFrom, pWhere, toks.Count)
         ' parse FROM items
@@ -393,27 +333,23 @@ Public Module TSql
         If pWhere > pFrom Then conds.Add(toks.GetRange(pWhere + 1, toks.Count - pWhere - 1))
         Dim r As New List(Of Tok)
         Dim alias_ = If(hit.Alias, hit.Table)
-        If isDel Then
-            r.Add(W("DELETE FROM ")) : r.Add(hit.Table) : r.Add(W(" AS ")) : r.Add(alias_)
-        Else
-            r.AddRange(toks.GetRange(0, targetAt)) : r.Add(hit.Table) : r.Add(W(" AS ")) : r.Add(alias_) : r.Add(W(" "))
-            ' SET targets may not be qualified in PostgreSQL: "SET x.col =" → "SET col ="
-            Dim setToks = toks.GetRange(pSet, pFrom - pSet), d2 = 0, startItem = True
-            For j = 0 To setToks.Count - 1
-                Dim t = setToks(j)
-                If t.Eq("(") Then d2 += 1
-                If t.Eq(")") Then d2 -= 1
-                If startItem AndAlso t.Sig() AndAlso Not t.Eq("SET") Then
-                    Dim a = NextSig(setToks, j + 1)
-                    If a < setToks.Count AndAlso setToks(a).Eq(".") Then setToks.RemoveRange(j, NextSig(setToks, a + 1) - j)
-                    startItem = False
-                End If
-                If d2 = 0 AndAlso t.Eq(",") Then startItem = True
-            Next
-            r.AddRange(setToks)
-        End If
+        r.AddRange(toks.GetRange(0, targetAt)) : r.Add(hit.Table) : r.Add(W(" AS ")) : r.Add(alias_) : r.Add(W(" "))
+        ' SET targets may not be qualified in PostgreSQL: "SET x.col =" → "SET col ="
+        Dim setToks = toks.GetRange(pSet, pFrom - pSet), d2 = 0, startItem = True
+        For j = 0 To setToks.Count - 1
+            Dim t = setToks(j)
+            If t.Eq("(") Then d2 += 1
+            If t.Eq(")") Then d2 -= 1
+            If startItem AndAlso t.Sig() AndAlso Not t.Eq("SET") Then
+                Dim a = NextSig(setToks, j + 1)
+                If a < setToks.Count AndAlso setToks(a).Eq(".") Then setToks.RemoveRange(j, NextSig(setToks, a + 1) - j)
+                startItem = False
+            End If
+            If d2 = 0 AndAlso t.Eq(",") Then startItem = True
+        Next
+        r.AddRange(setToks)
         If items.Count > 0 Then
-            r.Add(W(If(isDel, " USING ", " FROM ")))
+            r.Add(W(" FROM "))
             For Each f In items
                 r.Add(W(" ")) : r.AddRange(f.Join) : r.Add(W(" ")) : r.Add(f.Table) : r.Add(W(" "))
                 If f.Alias IsNot Nothing Then r.Add(f.Alias)
@@ -430,12 +366,11 @@ Public Module TSql
         Return r
     End Function
 
-    ''' <summary>CREATE/ALTER TABLE: column types, IDENTITY, CLUSTERED, ASC/DESC in keys, ON [PRIMARY].
+    ''' <summary>CREATE/ALTER TABLE: column types, ASC/DESC in keys, ON [PRIMARY].
     ''' Column names are kept for the result-name casing (table standin_names).</summary>
     Function Ddl(toks As List(Of Tok), Names As List(Of String)) As List(Of Tok)
         Dim r As New List(Of Tok)
         Dim sigs = toks.Where(Function(q) q.Sig()).ToList()
-        If sigs.Count > 2 AndAlso sigs(1).Eq("NONCLUSTERED", "CLUSTERED") Then toks.Remove(sigs(1))
         If Not (sigs.Count > 2 AndAlso sigs(1).Eq("TABLE")) Then Return toks
         Dim open = toks.FindIndex(Function(q) q.Eq("("))
         If open < 0 OrElse Not sigs(0).Eq("CREATE") Then Return toks
@@ -458,14 +393,7 @@ Public Module TSql
             End If
             While j < s.Count
                 Dim t = s(j)
-                If t.Eq("IDENTITY") Then
-                    r.Add(W(" GENERATED BY DEFAULT AS IDENTITY"))
-                    If j + 1 < s.Count AndAlso s(j + 1).Eq("(") Then j = Closing(s, j + 1)
-                ElseIf t.Eq("COLLATE") Then
-                    j += 1
-                ElseIf Not t.Eq("CLUSTERED", "NONCLUSTERED", "ASC", "DESC") Then
-                    r.Add(W(" ")) : r.Add(t)
-                End If
+                If Not t.Eq("ASC", "DESC") Then r.Add(W(" ")) : r.Add(t)
                 j += 1
             End While
         Next

@@ -14,8 +14,8 @@ Public Class TdsSession
     Private Shared NextTx As Long
     ' PostgreSQL names an expression without alias after its function; SQL Server leaves it empty.
     Private Shared ReadOnly FnLabels As New HashSet(Of String) From {"coalesce", "count", "sum", "max", "min", "avg", "case", "tsql_int",
-        "datepart", "dateadd", "datediff", "substring", "left", "right", "ltrim", "rtrim", "upper", "lower", "len", "charindex",
-        "reverse", "nullif", "round", "abs", "getdate", "row_number", "replace", "convert_style", "year", "month", "day", "lastval"}
+        "datepart", "substring", "left", "right", "ltrim", "rtrim", "upper", "lower", "charindex",
+        "reverse", "nullif", "round", "abs", "getdate", "row_number", "replace", "convert_style"}
     ' Chinese_Taiwan_Stroke_CI_AS: LCID 0x0404 (code page 950), ignore case/kana/width.
     Private Shared ReadOnly Collation As Byte() = {&H4, &H4, &HD0, &H0, &H0}
 
@@ -506,45 +506,35 @@ Public Class TdsReader
             Case &H30, &H32, &H34, &H38, &H7F, &H3B, &H3E, &H3D, &H3A, &H3C, &H7A
                 len = fixedLen(t)
                 tt = If(t = &H32, &H68, If(t = &H3B OrElse t = &H3E, &H6D, If(t = &H3D OrElse t = &H3A, &H6F, If(t = &H3C OrElse t = &H7A, &H6E, &H26))))
-            Case &H26, &H68, &H6D, &H6E, &H6F, &H24
+            Case &H26, &H68, &H6D, &H6E, &H6F
                 U8() : len = U8()
             Case &H6A, &H6C
                 U8() : U8() : scale = U8() : len = U8()
-            Case &H28
-                len = U8()
-            Case &H29, &H2A, &H2B
-                scale = U8() : len = U8()
-            Case &HA7, &HAF, &HE7, &HEF, &HA5, &HAD
+            Case &HA7, &HAF, &HE7, &HEF
                 Dim ml = U16()
-                If t <> &HA5 AndAlso t <> &HAD Then coll = Bytes(5)
+                coll = Bytes(5)
                 plp = ml = &HFFFF
-            Case &H23, &H63, &H22
-                I32()
-                If t <> &H22 Then coll = Bytes(5)
             Case Else
                 Throw New NotSupportedException("parameter type 0x" & t.ToString("X2"))
         End Select
         Dim data As Byte()
         If plp Then
             data = PlpBytes()
-        ElseIf t = &HA7 OrElse t = &HAF OrElse t = &HE7 OrElse t = &HEF OrElse t = &HA5 OrElse t = &HAD Then
+        ElseIf t = &HA7 OrElse t = &HAF OrElse t = &HE7 OrElse t = &HEF Then
             Dim n = U16() : data = If(n = &HFFFF, Nothing, Bytes(n))
-        ElseIf t = &H23 OrElse t = &H63 OrElse t = &H22 Then
-            Dim n = I32() : data = If(n = -1, Nothing, Bytes(n))
         Else
             data = If(len = 0, Nothing, Bytes(len))
         End If
         Select Case tt
-            Case &HA7, &HAF, &H23, &HE7, &HEF, &H63
+            Case &HA7, &HAF, &HE7, &HEF
                 p.NpgsqlDbType = NpgsqlDbType.Unknown
                 If data IsNot Nothing Then
-                    If tt = &HE7 OrElse tt = &HEF OrElse tt = &H63 Then
+                    If tt = &HE7 OrElse tt = &HEF Then
                         p.Value = Encoding.Unicode.GetString(data)
                     Else
                         p.Value = Encoding.GetEncoding(New CultureInfo(coll(0) Or (CInt(coll(1)) << 8) Or ((CInt(coll(2)) And 15) << 16)).TextInfo.ANSICodePage).GetString(data)
                     End If
                 End If
-            Case &HA5, &HAD, &H22 : p.NpgsqlDbType = NpgsqlDbType.Bytea : p.Value = data
             Case &H26
                 p.NpgsqlDbType = If(len = 8, NpgsqlDbType.Bigint, If(len = 4, NpgsqlDbType.Integer, NpgsqlDbType.Smallint))
                 If data IsNot Nothing Then p.Value = If(len = 8, BitConverter.ToInt64(data, 0), If(len = 4, CObj(BitConverter.ToInt32(data, 0)), CObj(If(len = 2, BitConverter.ToInt16(data, 0), CShort(data(0))))))
@@ -569,23 +559,6 @@ Public Class TdsReader
                     p.Value = If(len = 8, New DateTime(1900, 1, 1).AddDays(BitConverter.ToInt32(data, 0)).AddMilliseconds(Math.Round(BitConverter.ToUInt32(data, 4) / 0.3)),
                                  New DateTime(1900, 1, 1).AddDays(BitConverter.ToUInt16(data, 0)).AddMinutes(BitConverter.ToUInt16(data, 2)))
                 End If
-            Case &H28, &H2A, &H2B, &H29
-                p.NpgsqlDbType = If(tt = &H29, NpgsqlDbType.Interval, NpgsqlDbType.Timestamp)
-                If data IsNot Nothing Then
-                    Dim tl = If(tt = &H28, 0, If(scale <= 2, 3, If(scale <= 4, 4, 5)))
-                    Dim tm As Long = 0
-                    For q = tl - 1 To 0 Step -1 : tm = tm * 256 + data(q) : Next
-                    Dim span = TimeSpan.FromTicks(tm * CLng(Math.Pow(10, 7 - scale)))
-                    If tt = &H29 Then
-                        p.Value = span
-                    Else
-                        Dim dd = data(tl) Or (CInt(data(tl + 1)) << 8) Or (CInt(data(tl + 2)) << 16)
-                        Dim d = New DateTime(1, 1, 1).AddDays(dd).Add(span)
-                        If tt = &H2B Then d = d.AddMinutes(BitConverter.ToInt16(data, tl + 3))
-                        p.Value = d
-                    End If
-                End If
-            Case &H24 : p.NpgsqlDbType = NpgsqlDbType.Uuid : If data IsNot Nothing Then p.Value = New Guid(data)
         End Select
         If p.Value Is Nothing Then p.Value = DBNull.Value
         Return p

@@ -9,7 +9,7 @@ Namespace Global.DB.Cash.DAT
         ''' parPassFlag="1"：未入批者僅列會計審核通過（acpPassFlag='1'）者。
         ''' parPhase="1"（撥還）：以 cashDtl1 判斷入批。parWhereTxt 可用別名 P（actPay）、M（actMain）、PV（actPayVisa）。
         ''' parUnitFilter、parDepList：逗號分隔之單位／部門代碼；parAcmNo≠0 限該傳票；
-        ''' parKindList：以引號括住之傳票種類清單（'Taxi','Trl1'）限 acmKidNum，未加引號者為付款種類（acpProdVisaKind）；
+        ''' parKindList：未入批者限以引號括住之傳票種類清單（'Taxi','Trl1'）之 acmKidNum，未加引號者為付款種類（acpProdVisaKind）；
         ''' parCrCode：未入批者限受款人（actPay.acpPayName = cashRoster.crName）。
         ''' </summary>
         Public Shared Function GetCashDtlDT(ByVal parCsmYear As Integer, ByVal parCsmNo As Integer, ByVal parStatus As String,
@@ -27,7 +27,8 @@ Namespace Global.DB.Cash.DAT
 
         ''' <summary>
         ''' 撥還明細（cashDtl1）：同 GetCashDtlDT，另帶各明細之審核欄位（csmPassFlag、csmReturnFlag、csmRejectCause…）。
-        ''' parPassFlag="1"：未入批者僅列會計審核通過者。
+        ''' parPassFlag="1"：未入批者僅列會計審核通過者；未入批者另限 parUser 經辦（acmWorkUserNo，「只列本人」）、
+        ''' 受款人在 parCsmKind 種類、parCsCode 類別之收款人名冊；parDetailPass（明細審核）只列本批明細。
         ''' </summary>
         Public Shared Function GetCashDtl1DT(ByVal parCsmYear As Integer, ByVal parCsmNo As Integer, ByVal parStatus As String,
                                              ByVal parPassFlag As String, Optional ByVal par5 As String = Nothing,
@@ -38,23 +39,41 @@ Namespace Global.DB.Cash.DAT
                                              Optional ByVal par14 As String = Nothing, Optional ByVal parSortFlag As Boolean = False,
                                              Optional ByVal par16 As String = Nothing, Optional ByVal parCsmKind As String = Nothing,
                                              Optional ByVal parCsCode As String = Nothing, Optional ByVal par19 As String = Nothing) As DataTable
-            Return GetDtlTable("cashDtl1", parCsmYear, parCsmNo, parStatus & "", parPassFlag & "" = "1", Nothing, Nothing,
-                               Nothing, Nothing, 0, Nothing, parCrCode)
+            Return GetDtlTable("cashDtl1", parCsmYear, parCsmNo, IIf(parDetailPass, "1", parStatus & ""), parPassFlag & "" = "1", Nothing, Nothing,
+                               Nothing, Nothing, 0, Nothing, parCrCode, parUser, parCsmKind, parCsCode)
         End Function
 
         Private Shared Function GetDtlTable(ByVal parTable As String, ByVal parCsmYear As Integer, ByVal parCsmNo As Integer,
                                             ByVal parStatus As String, ByVal parPassOnly As Boolean, ByVal parWhereTxt As String,
                                             ByVal parOrderTxt As String, ByVal parUnitFilter As String, ByVal parDepList As String,
-                                            ByVal parAcmNo As Integer, ByVal parKindList As String, ByVal parCrCode As String) As DataTable
+                                            ByVal parAcmNo As Integer, ByVal parKindList As String, ByVal parCrCode As String,
+                                            Optional ByVal parUser As String = Nothing, Optional ByVal parCsmKind As String = Nothing,
+                                            Optional ByVal parCsCode As String = Nothing) As DataTable
             Dim objPar As New DBBaseTool.ParameterCollection
             Dim strKeys As String = ""
             For Each strKey As String In Split("acmYear,acmNo,acvNo,acmNo1,acvNo1,acmNo2,acvNo2,acpPayYear,acpPayNo,acvSubNo", ",")
                 strKeys &= IIf(strKeys = "", "", " AND ") & "{0}." & strKey & "=PV." & strKey
             Next
-            '未入批：不在明細檔、未開傳票（acpGroupNo 空白）之該年度傳票
+            '未入批：不在明細檔、未開傳票（acpGroupNo 空白）之該年度傳票；種類清單、經辦、名冊只限未入批者
             Dim strFree As String = "(P.acmYear=@parCsmYear AND ISNULL(P.acpGroupNo,'')='' AND NOT EXISTS (SELECT 1 FROM " & parTable & " F WHERE " & String.Format(strKeys, "F") & ")" &
                                     IIf(parPassOnly, " AND ISNULL(P.acpPassFlag,'0')='1'", "") &
-                                    IIf(parCrCode & "" <> "", " AND P.acpPayName IN (SELECT crName FROM cashRoster WHERE crCode=@parCrCode)", "") & ")"
+                                    IIf(parCrCode & "" <> "", " AND P.acpPayName IN (SELECT crName FROM cashRoster WHERE crCode=@parCrCode)", "")
+            If (parKindList & "").Trim.StartsWith("'") Then
+                strFree &= " AND M.acmKidNum" & InList(parKindList, "parKind", objPar)
+            ElseIf parKindList & "" <> "" Then
+                strFree &= " AND ISNULL(P.acpProdVisaKind,'0')=@parVisaKind"
+                objPar.Add(DBSQLTool.GetSqlParameter("@parVisaKind", parKindList, SqlDbType.VarChar))
+            End If
+            If parUser & "" <> "" Then
+                strFree &= " AND M.acmWorkUserNo=@parUser"
+                objPar.Add(DBSQLTool.GetSqlParameter("@parUser", parUser, SqlDbType.NVarChar))
+            End If
+            If parCsmKind & "" <> "" OrElse parCsCode & "" <> "" Then
+                strFree &= " AND P.acpPayName IN (SELECT crName FROM cashRoster WHERE 1=1" & IIf(parCsmKind & "" <> "", " AND cskKind=@parRosterKind", "") & IIf(parCsCode & "" <> "", " AND csCode=@parRosterCs", "") & ")"
+                objPar.Add(DBSQLTool.GetSqlParameter("@parRosterKind", parCsmKind & "", SqlDbType.VarChar))
+                objPar.Add(DBSQLTool.GetSqlParameter("@parRosterCs", parCsCode & "", SqlDbType.VarChar))
+            End If
+            strFree &= ")"
             Dim sb As New Text.StringBuilder
             sb.AppendLine("SELECT PV.acmYear, PV.acmNo, PV.acvNo, PV.acmNo1, PV.acvNo1, PV.acmNo2, PV.acvNo2, PV.acpPayYear, PV.acpPayNo, PV.acvSubNo,")
             sb.AppendLine(" ISNULL(PV.acmNoPrv,0) AS acmNoPrv, " & IIf(parTable = "cashDtl1", "ISNULL(D.acpPayNo1,0) AS acpPayNo1, ISNULL(D.acvSubNo1,0) AS acvSubNo1, ISNULL(D.csmReturnFlag,'0') AS csmReturnFlag," &
@@ -86,12 +105,6 @@ Namespace Global.DB.Cash.DAT
                 sb.AppendLine(" AND (ISNULL(PV.acvBgtDepCode, M.acmBgtUnitNo)" & InList(parUnitFilter, "parUnit", objPar) & " OR M.acmWorkUnitNo" & InList(parUnitFilter, "parUnitW", objPar) & ")")
             End If
             If parDepList & "" <> "" Then sb.AppendLine(" AND M.acmWorkUnitNo" & InList(parDepList, "parDep", objPar))
-            If (parKindList & "").Trim.StartsWith("'") Then
-                sb.AppendLine(" AND M.acmKidNum" & InList(parKindList, "parKind", objPar))
-            ElseIf parKindList & "" <> "" Then
-                sb.AppendLine(" AND ISNULL(P.acpProdVisaKind,'0')=@parVisaKind")
-                objPar.Add(DBSQLTool.GetSqlParameter("@parVisaKind", parKindList, SqlDbType.VarChar))
-            End If
             sb.AppendLine(parWhereTxt & "")
             sb.AppendLine(IIf(parOrderTxt & "" = "", " ORDER BY PV.acmYear, M.acmWordNum, PV.acmNo, PV.acvNo, PV.acpPayNo, PV.acvSubNo", parOrderTxt))
 

@@ -18,7 +18,7 @@ Namespace Global.DB.Cash.DAT
                 " C1.csmKind AS cskKind, datepart(month, C1.csmSDate) AS MTH, C1.csmCnt, C1.csmMoney, C1.csmSDate, C1.csmEDate, C1.csmMemo," &
                 " ISNULL(O.csCode,'') AS csCode, ISNULL((SELECT MIN(R.crCode) FROM cashDtl1 D JOIN actPay P ON P.acmYear=D.acmYear" &
                 " AND P.acmNo=ISNULL(NULLIF(D.acmNoPrv,0),D.acmNo) AND P.acpPayYear=D.acpPayYear AND P.acpPayNo=D.acpPayNo" &
-                " JOIN cashRoster R ON R.crName=P.acpPayName WHERE D.csmYear=C1.csmYear AND D.csmNo=C1.csmNo),'') AS crCode," &
+                " JOIN cashRoster R ON R.crName=P.acpPayName AND R.csCode=O.csCode WHERE D.csmYear=C1.csmYear AND D.csmNo=C1.csmNo),'') AS crCode," &
                 " ISNULL(C1.csmPassFlag,'0') AS csmPassFlag, C1.csmPassUser, C1.csmPassDate, ISNULL(C1.csmUnitPassFlag,'0') AS csmUnitPassFlag," &
                 " C1.csmUnitPassUser, C1.csmUnitPassDate, ISNULL(C1.UnitPassFlag,'') AS UnitPassFlag, ISNULL(C1.csmPayNameKind,'0') AS csmPayNameKind," &
                 " C1.csmCreateUser" &

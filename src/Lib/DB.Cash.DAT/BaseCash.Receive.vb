@@ -55,7 +55,7 @@ Namespace Global.DB.Cash.DAT
                                 String.Join(", @par", arrDtlKey) & ", @parAcmNoPrv, @parOrderFlag)", para, If(parSqlCn, parSqlCm.Connection), parSqlTrans)
         End Sub
 
-        ''' <summary>新增領用主檔（日期為民國或西元文字）；種類、類別取自動支單號，收款人取自明細付款人；成功傳回 "Y"</summary>
+        ''' <summary>新增領用主檔（日期為民國或西元文字）；種類、類別取自動支單號，收款人取自明細付款人在該類別之名冊；成功傳回 "Y"</summary>
         Public Shared Function InsertCashMainData(ByVal parCsmYear As Integer, ByVal parCsmNo As Integer, ByVal parCsmSDate As String, ByVal parCsmEDate As String,
                                                   ByVal parCsmMemo As String, ByVal parCsmCnt As Double, ByVal parCsmMoney As Double,
                                                   Optional ByVal par8 As Object = Nothing, Optional ByVal par9 As Object = Nothing, Optional ByVal par10 As Object = 0, Optional ByVal par11 As Boolean = False,
@@ -78,7 +78,8 @@ Namespace Global.DB.Cash.DAT
                 " (SELECT cskKind FROM cashOrderNo WHERE cnYear=@parCsmYear AND csmNo=@parCsmNo AND cnPhase='0')," &
                 " (SELECT csCode FROM cashOrderNo WHERE cnYear=@parCsmYear AND csmNo=@parCsmNo AND cnPhase='0')," &
                 " (SELECT MIN(R.crCode) FROM cashDtl D JOIN actPay P ON P.acmYear=D.acmYear AND P.acmNo=D.acmNo AND P.acpPayYear=D.acpPayYear AND P.acpPayNo=D.acpPayNo" &
-                " JOIN cashRoster R ON R.crName=P.acpPayName WHERE D.csmYear=@parCsmYear AND D.csmNo=@parCsmNo)," &
+                " JOIN cashRoster R ON R.crName=P.acpPayName AND R.csCode=(SELECT csCode FROM cashOrderNo WHERE cnYear=@parCsmYear AND csmNo=@parCsmNo AND cnPhase='0')" &
+                " WHERE D.csmYear=@parCsmYear AND D.csmNo=@parCsmNo)," &
                 " @parSDate, @parEDate, @parMemo, @parCnt, @parMoney, @parBatchNo, @parPayDate, @parUser, GETDATE()",
                 para, If(parSqlCn, If(parSqlCm Is Nothing, Nothing, parSqlCm.Connection)), parSqlTrans)
             Return If(intCnt = 1, "Y", "N")
