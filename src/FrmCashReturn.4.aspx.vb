@@ -172,7 +172,7 @@ Partial Public Class FrmCashReturn
         ' Rebound before crCode is chosen so that the selection applies to the current items.
         Call Me.BindDDLRosterData()
         Try
-            Me.ddl_cashRoster.SelectedValue = parRow("crCode") & ""
+            Me.ddl_cashRoster.SelectedIndex = Me.ddl_cashRoster.Items.IndexOf(Me.ddl_cashRoster.Items.FindByValue(parRow("crCode") & ""))
         Catch ex As Exception
             Me.ddl_cashRoster.SelectedIndex = -1
         End Try

@@ -119,6 +119,47 @@ Public Class ReceiveTests
     End Sub
 
     <Fact>
+    Public Sub ANewBatchIsShownAndMarkedWhateverTheSelectedRowsCategory()
+        Seed(102)
+        AddBatch(102, 1, "2013/01/05", "102009", "另類舊批", "A02")
+        Dim b = StartAdd(102)
+        b.Click("BtnSave", New Dictionary(Of String, String) From {{Boxes(b)(0).Key, "on"}, {Boxes(b)(1).Key, "on"}, {"TBCsmDate", "102/01/10"}})
+        Assert.Equal("2", Value(b, "TBCsmNo")) : Assert.Equal("102001", Value(b, "txtBatchNo"))
+        Assert.Matches("<td>V</td>(?:(?!</tr>).)*>102001<", b.Html)
+        Assert.Equal({True, True}, Boxes(b).Select(Function(x) x.Value).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub ANewBatchStoresThePayeeOfItsCategoryAndEditLocksTheLists()
+        Seed(102)
+        Db.Exec("DELETE FROM cashKind WHERE crCode='R08'") : Db.Exec("DELETE FROM cashRoster WHERE crCode='R08'")
+        Db.Exec("INSERT INTO cashRoster (crCode, crName, cskKind, csCode) VALUES ('R08', N'王小明', '0', 'A02')")
+        Db.Exec("INSERT INTO cashKind (cskKind, cskUser, csCode, crCode, cskStatus, cskUnit) VALUES ('0', N'tester', 'A02', 'R08', '1', 'U01')")
+        Dim b = Open(102, 1)
+        b.Click("BtnAdd")
+        b.PostBack("ddl_SortList", New Dictionary(Of String, String) From {{"ddl_SortList", "A02"}})
+        b.PostBack("ddl_cashRoster", New Dictionary(Of String, String) From {{"ddl_cashRoster", "R08"}})
+        b.Click("BtnSave", New Dictionary(Of String, String) From {{Boxes(b)(0).Key, "on"}, {"TBCsmDate", "102/01/10"}})
+        Assert.Equal("A02|R08", Db.Scalar("SELECT csCode + '|' + crCode FROM CashMain WHERE csmYear=102"))
+        b.Click("BtnEdit")
+        For Each id In {"DDLSortMonth", "ddl_Sort"}
+            Assert.Matches("<select name=""" & id & """[^>]*disabled=""disabled""", b.Html)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub FindingABatchOfAPayeeOffTheUsersRosterShowsItWithNoPayee()
+        Seed(101)
+        Db.Exec("DELETE FROM cashRoster WHERE crCode='R09'")
+        Db.Exec("INSERT INTO cashRoster (crCode, crName, cskKind, csCode) VALUES ('R09', N'張同事', '0', 'A01')")
+        AddBatch(101, 1, "2012/03/05", "101001", "同事批", "A01")
+        Db.Exec("UPDATE CashMain SET crCode='R09' WHERE csmYear=101")
+        Dim b = Open(101, 1)
+        b.PostBack("TBSearchSql", New Dictionary(Of String, String) From {{"TBSearchSql", "1"}})
+        Assert.Equal("1", Value(b, "TBCsmNo")) : Assert.Contains("同事批", b.Html)
+    End Sub
+
+    <Fact>
     Public Sub SaveRefusesNothingTickedAndABadDate()
         Seed(102)
         Dim b = StartAdd(102)

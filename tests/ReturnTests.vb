@@ -23,7 +23,7 @@ Public Class ReturnTests
     ''' <summary>A stored kind-0 batch csmNo with order batch number, date, pass flag, category and lines (their group number set).</summary>
     Private Shared Sub Batch(y As Integer, csmNo As Integer, batchNo As String, sDate As String, pass As String, csCode As String, ParamArray lines As Integer())
         Db.Exec("INSERT INTO cashMain1 (csmYear, csmNo, csmKind, csmSDate, csmEDate, csmBatchNo, csmMemo, csmCnt, csmMoney, csmPassFlag, csmCreateUser)" &
-                " VALUES (@p0, @p1, '0', @p2, @p2, @p3, N'備註', @p4, 0, @p5, N'ret')", y, csmNo, CDate(sDate), "B" & batchNo, lines.Length, pass)
+                " VALUES (@p0, @p1, '0', @p2, @p2, @p3, N'備註', @p4, 0, @p5, N'ret')", y, csmNo, CDate(sDate), "9" & batchNo, lines.Length, pass)
         Db.Exec("INSERT INTO cashOrderNo (cnYear, cnPhase, csmNo, cskKind, csCode, cnOrderNo, cnOrderBatchNo) VALUES (@p0, '1', @p1, '0', @p2, @p1, @p3)", y, csmNo, csCode, batchNo)
         For i = 0 To lines.Length - 1
             Db.Exec("INSERT INTO cashDtl1 (csmYear, csmNo, acmYear, acmNo, acvNo, acmNo1, acvNo1, acmNo2, acvNo2, acpPayYear, acpPayNo, acvSubNo, acpPayNo1, acvSubNo1, acmNoPrv, csmOrderFlag)" &
@@ -115,6 +115,61 @@ Public Class ReturnTests
     End Sub
 
     <Fact>
+    Public Sub TheSearchDialogsConditionFiltersTheList()
+        Clean(111)
+        Batch(111, 1, "111001", "2022/03/05", "0", "A01")
+        Batch(111, 2, "111002", "2022/03/20", "0", "A01")
+        Db.Exec("UPDATE cashMain1 SET csmMemo=N'三月撥還' WHERE csmYear=111 AND csmNo=2")
+        Dim b = Open(111, 3)
+        b.Click("BtnSearch", New Dictionary(Of String, String) From {{"TBFindSql", " AND C1.csmMemo LIKE '%三月%' "}, {"ddl_PassFlag", "0"}})
+        Assert.Contains(">111002<", b.Html) : Assert.DoesNotContain(">111001<", b.Html)
+    End Sub
+
+    <Fact>
+    Public Sub FindingABatchOfAPayeeOffTheUsersRosterShowsItWithNoPayee()
+        Clean(111)
+        Db.Exec("DELETE FROM cashRoster WHERE crCode='R09'")
+        Db.Exec("INSERT INTO cashRoster (crCode, crName, cskKind, csCode) VALUES ('R09', N'張同事', '0', 'A01')")
+        Line(111, 1, 100, "張同事")
+        Batch(111, 1, "111001", "2022/03/05", "0", "A01", 1)
+        Dim b = Open(111, 1)
+        b.PostBack("TBSearchSql", New Dictionary(Of String, String) From {{"TBSearchSql", "111001"}})
+        Assert.Equal("111001", b.FormFields()("TBBatchNo")) : Assert.Contains("W111-1", b.Html)
+    End Sub
+
+    <Fact>
+    Public Sub ANewBatchIsShownWhateverTheSelectedRowsCategoryAndOnlyMineListsMyLines()
+        Clean(112)
+        Line(112, 1, 1200) : Line(112, 2, 800)
+        Db.Exec("UPDATE actMain SET acmWorkUserNo=CASE acmNo WHEN 1 THEN 'ret' ELSE 'other' END WHERE acmYear=112")
+        Batch(112, 1, "112009", "2023/03/01", "0", "A02")
+        Dim b = Open(112, 3)
+        b.Click("BtnAdd", New Dictionary(Of String, String) From {{"cbCskUser", "on"}})
+        Assert.Contains("W112-1", b.Html) : Assert.DoesNotContain("W112-2", b.Html)
+        b.Click("BtnAdd", New Dictionary(Of String, String) From {{"cbCskUser", Nothing}})
+        Assert.Contains("W112-2", b.Html)
+        b.Click("BtnSave", New Dictionary(Of String, String) From {
+                {Row(b, "W112-1") & "$CBdgSelect", "1200"}, {"TBCsmCnt", "1"}, {"TBCsmSDate", "112/03/15"}, {"TBCsmEDate", "112/03/15"}})
+        Assert.Equal("112001", b.FormFields()("TBBatchNo"))
+        Assert.Matches("<td>V</td>(?:(?!</tr>).)*>112001<", b.Html)
+    End Sub
+
+    <Fact>
+    Public Sub EditingAKind3BatchOfAnotherPayNameKindKeepsItsLines()
+        Clean(114)
+        Line(114, 1, 300, "陳零用") : Line(114, 2, 200, "陳零用")
+        Batch(114, 1, "114001", "2025/03/05", "0", "B01", 1, 2)
+        Db.Exec("UPDATE cashMain1 SET csmKind='3', csmPayNameKind='3' WHERE csmYear=114")
+        Db.Exec("UPDATE cashOrderNo SET cskKind='3' WHERE cnYear=114")
+        Dim b = Open(114, 3, 41)
+        b.Click("BtnEdit")
+        Row(b, "W114-1") : Row(b, "W114-2")
+        b.Click("BtnSave", New Dictionary(Of String, String) From {{"TBMemo", "新摘要"}})
+        Assert.Equal("2", Db.Scalar("SELECT COUNT(*) FROM cashDtl1 WHERE csmYear=114"))
+        Assert.Equal(500D, CDec(Db.Scalar("SELECT csmMoney FROM cashMain1 WHERE csmYear=114")))
+    End Sub
+
+    <Fact>
     Public Sub AddingAKind3BatchWritesItsPayNameList()
         Clean(114)
         Line(114, 1, 300, "陳零用") : Line(114, 2, 200, "陳零用")
@@ -151,6 +206,9 @@ Public Class ReturnTests
         Batch(113, 1, "113001", "2024/03/05", "0", "A01", 1, 2)
         Dim b = Open(113, 3)
         b.Click("BtnEdit")
+        For Each id In {"DDLSortMonth", "ddl_Sort"}
+            Assert.Matches("<select name=""" & id & """[^>]*disabled=""disabled""", b.Html)
+        Next
         b.Click("BtnSave", New Dictionary(Of String, String) From {
                 {Row(b, "W113-1") & "$CBdgSelect", Nothing}, {Row(b, "W113-3") & "$CBdgSelect", "300"}})
         Assert.Equal("2,3", String.Join(",", Db.Table("SELECT acmNo FROM cashDtl1 WHERE csmYear=113 ORDER BY acmNo").Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString)))
