@@ -161,6 +161,7 @@ Public Class ReturnTests
         Batch(114, 1, "114001", "2025/03/05", "0", "B01", 1, 2)
         Db.Exec("UPDATE cashMain1 SET csmKind='3', csmPayNameKind='3' WHERE csmYear=114")
         Db.Exec("UPDATE cashOrderNo SET cskKind='3' WHERE cnYear=114")
+        Db.Exec("UPDATE actPay SET acpProdVisaKind='3' WHERE acmYear=114")
         Dim b = Open(114, 3, 41)
         b.Click("BtnEdit")
         Row(b, "W114-1") : Row(b, "W114-2")
