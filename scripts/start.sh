@@ -1,7 +1,7 @@
 #!/usr/bin/env bash
 # Starts everything the site needs: PostgreSQL and the SQL Server stand-in (with db/ applied on a
 # fresh database), then the site under mono-fastcgi-server4 behind nginx. Prints the URL.
-# Settings: SITE_PORT (8080), FCGI_PORT (9000), SQL_PORT (1433).
+# Settings: SITE_PORT (8080), FCGI_PORT (9000); SQL Server's stand-in listens on 1433.
 set -euo pipefail
 ROOT=$(cd "$(dirname "$0")/.." && pwd)
 SITE_PORT=${SITE_PORT:-8080}

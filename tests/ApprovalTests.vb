@@ -8,6 +8,7 @@ Public Class ApprovalTests
         For Each t In {"cashDtl1", "cashMain1"} : Db.Exec("DELETE FROM " & t & " WHERE csmYear=@p0", y) : Next
         Db.Exec("DELETE FROM cashOrderNo WHERE cnYear=@p0", y)
         For Each t In {"actPayVisa", "actPay", "actMain"} : Db.Exec("DELETE FROM " & t & " WHERE acmYear=@p0", y) : Next
+        If y = 115 Then Db.Exec("DELETE FROM accVisa115")
         Db.Exec("INSERT INTO cashMain1 (csmYear, csmNo, csmKind, csmSDate, csmEDate, csmBatchNo, csmCnt, csmMoney, UnitPassFlag, csmCreateUser)" &
                 " VALUES (@p0, 1, '0', @p1, @p1, @p2, @p3, @p4, @p5, N'ret')", y, New Date(y + 1911, 3, 5), y & "001", money.Length, money.Sum(), unitPassFlag)
         Db.Exec("INSERT INTO cashOrderNo (cnYear, cnPhase, csmNo, cskKind, csCode, cnOrderNo, cnOrderBatchNo) VALUES (@p0, '1', 1, '0', 'A01', 1, @p1)", y, y & "001")
@@ -69,16 +70,23 @@ Public Class ApprovalTests
         Assert.Equal("115001_0,115001_0", Column("SELECT acpGroupNo FROM actPay WHERE acmYear=115 ORDER BY acmNo"))
         Assert.Matches("name=""BtnDelete""[^>]*disabled", b.Html)
         Assert.Matches("id=""CBAccPassFlag""[^>]*checked", b.Html)
+        Assert.Equal("1|1|1000.00|1000.00|9115001,1|2|2000.00|2000.00|9115001", Column("SELECT CONVERT(varchar(10), FK_VisaNo) + '|' + CONVERT(varchar(10), FK_DetailNo) + '|' +" &
+                     " CONVERT(varchar(20), F_ApplyMoney) + '|' + CONVERT(varchar(20), F_PassMoney) + '|' + F_DepanNo FROM accVisa115 ORDER BY FK_DetailNo"))
+        Assert.Equal("1,1", Column("SELECT FK_VisaNo FROM actPayVisa WHERE acmYear=115 ORDER BY acmNo"))
+        Assert.Contains("<span id=""LBFK_VisaNo"">1</span>", b.Html)
     End Sub
 
     <Fact>
     Public Sub UnpassingClearsTheStampAndTheGroupNumbers()
         Batch(115, "0", 1000, 2000)
         Db.Exec("UPDATE cashMain1 SET csmPassFlag='1', csmPassDate='2026/03/20', csmPassUser=N'ret' WHERE csmYear=115")
+        Db.Exec("UPDATE actPayVisa SET FK_VisaNo=7 WHERE acmYear=115")
+        Db.Exec("INSERT INTO accVisa115 (FK_VisaNo, FK_DetailNo, F_ApplyMoney) VALUES (7, 1, 1000), (7, 2, 2000)")
         Dim b = Open(115, 42)
         b.PostBack("CBAccPassFlag", Tick("CBAccPassFlag", False))
         Assert.Equal("0||", Db.Scalar("SELECT csmPassFlag + '|' + ISNULL(csmPassUser,'') + '|' + CASE WHEN csmPassDate IS NULL THEN '' ELSE 'd' END FROM cashMain1 WHERE csmYear=115"))
         Assert.Equal(",", Column("SELECT ISNULL(acpGroupNo,'') FROM actPay WHERE acmYear=115 ORDER BY acmNo"))
+        Assert.Equal("0", Db.Scalar("SELECT COUNT(*) FROM accVisa115"))
         Assert.DoesNotMatch("name=""BtnDelete""[^>]*disabled", b.Html)
     End Sub
 

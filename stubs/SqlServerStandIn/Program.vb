@@ -1,10 +1,10 @@
-' Stand-in for Microsoft SQL Server: listens for TDS on 127.0.0.1 (port SQL_PORT, default 1433)
+' Stand-in for Microsoft SQL Server: listens for TDS on 127.0.0.1 (port 1433)
 ' and runs each request on local PostgreSQL (database cash) through Npgsql, rewriting the T-SQL
 ' this project sends (TSql.vb).
 '   SqlServerStandIn                  serve (creates the T-SQL helper functions first)
 '   SqlServerStandIn --apply FILE...  run T-SQL script files (batches split on GO lines) directly
 '                                      on PostgreSQL, after creating the helper functions
-' Settings: SQL_PORT, PG_CONN (Npgsql connection string), STANDIN_LOG=1 (print each request).
+' Settings: PG_CONN (Npgsql connection string), STANDIN_LOG=1 (print each request).
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text.RegularExpressions
@@ -26,7 +26,7 @@ Public Module Program
                 Return 0
             End If
         End Using
-        Dim port = CInt(If(Environment.GetEnvironmentVariable("SQL_PORT"), "1433"))
+        Dim port = 1433
         Dim l As New TcpListener(IPAddress.Loopback, port)
         l.Start()
         Console.WriteLine("SQL Server stand-in on 127.0.0.1:" & port)

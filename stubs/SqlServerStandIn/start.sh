@@ -1,8 +1,9 @@
 #!/usr/bin/env bash
 # Stand-in for Microsoft SQL Server: starts local PostgreSQL 15 and the TDS stand-in
-# (stubs/SqlServerStandIn, port SQL_PORT, default 1433) that runs each request on database cash.
+# (stubs/SqlServerStandIn, port 1433, as src/web.config names) that runs each request on database cash.
 #   bash stubs/SqlServerStandIn/start.sh            fresh database cash, (re)start the stand-in,
-#                                                   then apply every db/*.sql in name order
+#                                                   then apply every db/*.sql in name order and
+#                                                   the try-out rows stubs/tryout-accounting.sql
 #   bash stubs/SqlServerStandIn/start.sh --restart  rebuild and restart only the stand-in (data kept)
 # Re-apply one file (data kept; drop its tables first if they exist):
 #   dotnet stubs/SqlServerStandIn/bin/Debug/net10.0/SqlServerStandIn.dll --apply db/NN-name.sql
@@ -12,7 +13,7 @@ set -euo pipefail
 HERE=$(cd "$(dirname "$0")" && pwd)
 ROOT=$(cd "$HERE/../.." && pwd)
 RUN=/tmp/uicashweb
-SQL_PORT=${SQL_PORT:-1433}
+SQL_PORT=1433
 DLL="$HERE/bin/Debug/net10.0/SqlServerStandIn.dll"
 mkdir -p "$RUN"
 
@@ -50,7 +51,7 @@ if [ "${1:-}" != "--restart" ]; then
 fi
 
 dotnet build "$HERE/SqlServerStandIn.vbproj" -nologo -v q | grep -E ' error |rror\(s\)' || true
-SQL_PORT=$SQL_PORT nohup dotnet "$DLL" >> "$RUN/sqlstandin.log" 2>&1 &
+nohup dotnet "$DLL" >> "$RUN/sqlstandin.log" 2>&1 &
 echo $! > "$RUN/sqlstandin.pid"
 for i in $(seq 1 60); do
     (echo > "/dev/tcp/127.0.0.1/$SQL_PORT") 2>/dev/null && break
@@ -59,7 +60,7 @@ done
 echo "SQL Server stand-in on 127.0.0.1:$SQL_PORT (log $RUN/sqlstandin.log)"
 
 if [ "${1:-}" != "--restart" ]; then
-    for f in "$ROOT"/db/*.sql; do
+    for f in "$ROOT"/db/*.sql "$ROOT"/stubs/tryout-accounting.sql; do
         dotnet "$DLL" --apply "$f" || echo "FAILED to apply $f (see above)"
     done
 fi
