@@ -127,6 +127,7 @@ Partial Public Class FrmCashReceive
         If Not IsPostBack Then
             DDLSortMonth.SelectedIndex = intDefMonth
             BtnDelete.Attributes.Add("onclick", "if(confirm('是否確定刪除本筆資料?')) return confirm('確定要永久刪除本筆資料?'); else return false;")
+            BtnSearch.Attributes.Add("onclick", "fnCallSearchDialog();")
             BindDDLSortData()
             BindDDLSortListData()
             BindDDLRosterData()
@@ -463,6 +464,9 @@ Partial Public Class FrmCashReceive
     End Sub
     '查詢
     Private Sub BtnSearch_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles BtnSearch.Click
+        Me.ViewState("strWorkStatus") = "search"
+        ClearGrid1Index()
+        BindGrid1Data(parWhereTxt:=TBFindSql.Value)
     End Sub
     '列印
     Private Sub BtnPrint_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles BtnPrint.Click
@@ -473,7 +477,7 @@ Partial Public Class FrmCashReceive
     Private Sub BindGrid1Data(Optional ByVal parCsmNo As Integer = 0, Optional ByVal parCsmDate As String = Nothing, Optional ByVal parCsmCnt As Integer = 0, Optional ByVal parSelectTxt As String = Nothing, Optional ByVal parWhereTxt As String = Nothing, Optional ByVal parOrderTxt As String = Nothing)
         Dim objDT As DataTable
 
-        objDT = LoadGrid1Data(parCsmNo, parCsmDate, parCsmCnt, parSelectTxt, parWhereTxt, parOrderTxt, , IIf(DDLSortMonth.SelectedValue = "0", "", DDLSortMonth.SelectedValue), , , IIf(ddl_Sort.SelectedValue = "", strCsCodeList, "'" & ddl_Sort.SelectedValue & "'"), strCsmKind)
+        objDT = LoadGrid1Data(parCsmNo, parCsmDate, parCsmCnt, , parSelectTxt, parWhereTxt, parOrderTxt, IIf(DDLSortMonth.SelectedValue = "0", "", DDLSortMonth.SelectedValue), , , IIf(ddl_Sort.SelectedValue = "", strCsCodeList, "'" & ddl_Sort.SelectedValue & "'"), strCsmKind)
         DataGrid1.DataSource = objDT
         BindFlag = True
     End Sub

@@ -513,8 +513,9 @@ Partial Public Class FrmCashReturn
                               Optional ByVal parCreateUser As String = Nothing, _
                               Optional ByVal parCsCode As String = Nothing)
         '---將左邊的LIST資料帶出來
+        parWhereTxt = TBFindSql.Value
         If ddl_PassFlag.SelectedValue <> Nothing Then
-            parWhereTxt = TBFindSql.Value & " AND ISNULL(csmPassFlag,'0') ='" & Replace(ddl_PassFlag.SelectedValue, "'", "''") & "' "
+            parWhereTxt &= " AND ISNULL(csmPassFlag,'0') ='" & Replace(ddl_PassFlag.SelectedValue, "'", "''") & "' "
         End If
         Dim objDT As DataTable = LoadGrid1Data(parCsmNo:=parCsmNo, _
                                                parCsmSDate:=parCsmSDate, _

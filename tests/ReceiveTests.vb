@@ -88,6 +88,19 @@ Public Class ReceiveTests
     End Sub
 
     <Fact>
+    Public Sub TheSearchDialogsKeywordListsTheBatchesWhoseMemoHoldsIt()
+        Seed(101)
+        AddBatch(101, 1, "2012/01/05", "101001", "一月代墊", "A01")
+        AddBatch(101, 2, "2012/01/06", "101002", "文具代墊", "A01", 1, 2)
+        Dim b = Open(101, 1)
+        b.Click("BtnSearch", New Dictionary(Of String, String) From {{"TBFindSql", " AND M.csmMemo LIKE '%文具%' "}})
+        Assert.Contains(">101002<", b.Html) : Assert.DoesNotContain(">101001<", b.Html)
+        Assert.Equal("2", Value(b, "TBCsmNo")) : Assert.Equal(1, Boxes(b).Count)
+        b.Click("BtnSearch", New Dictionary(Of String, String) From {{"TBFindSql", " AND M.csmMemo LIKE '%差旅%' "}})
+        Assert.DoesNotContain(">101002<", b.Html) : Assert.DoesNotContain(">101001<", b.Html)
+    End Sub
+
+    <Fact>
     Public Sub SearchByNumberAndByBatchNoFindsABatchInAnotherMonth()
         Seed(101)
         AddBatch(101, 1, "2012/01/05", "101001", "一月代墊", "A01")

@@ -121,8 +121,11 @@ Public Class ReturnTests
         Batch(111, 2, "111002", "2022/03/20", "0", "A01")
         Db.Exec("UPDATE cashMain1 SET csmMemo=N'三月撥還' WHERE csmYear=111 AND csmNo=2")
         Dim b = Open(111, 3)
-        b.Click("BtnSearch", New Dictionary(Of String, String) From {{"TBFindSql", " AND C1.csmMemo LIKE '%三月%' "}, {"ddl_PassFlag", "0"}})
+        b.Click("BtnSearch", New Dictionary(Of String, String) From {{"TBFindSql", " AND C1.csmMemo LIKE '%三月%' "}, {"ddl_PassFlag", ""}})
         Assert.Contains(">111002<", b.Html) : Assert.DoesNotContain(">111001<", b.Html)
+        Assert.Equal("111002", b.FormFields()("TBBatchNo"))
+        b.Click("BtnSearch", New Dictionary(Of String, String) From {{"TBFindSql", " AND C1.csmMemo LIKE '%四月%' "}})
+        Assert.DoesNotContain(">111002<", b.Html) : Assert.DoesNotContain(">111001<", b.Html)
     End Sub
 
     <Fact>
