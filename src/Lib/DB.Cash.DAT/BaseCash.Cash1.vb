@@ -20,7 +20,7 @@ Namespace Global.DB.Cash.DAT
             Return Nothing
         End Function
 
-        ''' <summary>撥還明細的十個鍵（加 acpPayNo1、acvSubNo1）</summary>
+        ''' <summary>領用(cashDtl)與撥還(cashDtl1)明細共用的十個鍵</summary>
         Friend Shared ReadOnly Cash1Keys() As String = {"acmYear", "acmNo", "acvNo", "acmNo1", "acvNo1", "acmNo2", "acvNo2", "acpPayYear", "acpPayNo", "acvSubNo"}
 
         ''' <summary>刪除撥還批次(cashDtl1)的明細；鍵值參數大於 0 時才當條件</summary>
