@@ -25,7 +25,7 @@
         // 查詢條件：領用說明關鍵字（空白表示不限）
         function fnCallSearchDialog() {
             var s = prompt('領用說明關鍵字', '');
-            document.getElementById('TBFindSql').value = s ? " AND M.csmMemo LIKE '%" + s.replace(/'/g, "''") + "%' " : '';
+            document.getElementById('TBFindSql').value = s || '';
         }
         // 開啟掃描/查詢視窗：其將掃描之傳票號碼寫回 txt_acmWordNum 並送回本頁
         function OpenSearchMore(kind) {

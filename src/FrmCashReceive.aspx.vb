@@ -466,7 +466,7 @@ Partial Public Class FrmCashReceive
     Private Sub BtnSearch_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles BtnSearch.Click
         Me.ViewState("strWorkStatus") = "search"
         ClearGrid1Index()
-        BindGrid1Data(parWhereTxt:=TBFindSql.Value)
+        BindGrid1Data(parCsmMemo:=TBFindSql.Value)
     End Sub
     '列印
     Private Sub BtnPrint_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles BtnPrint.Click
@@ -474,16 +474,16 @@ Partial Public Class FrmCashReceive
     End Sub
 
 
-    Private Sub BindGrid1Data(Optional ByVal parCsmNo As Integer = 0, Optional ByVal parCsmDate As String = Nothing, Optional ByVal parCsmCnt As Integer = 0, Optional ByVal parSelectTxt As String = Nothing, Optional ByVal parWhereTxt As String = Nothing, Optional ByVal parOrderTxt As String = Nothing)
+    Private Sub BindGrid1Data(Optional ByVal parCsmNo As Integer = 0, Optional ByVal parCsmDate As String = Nothing, Optional ByVal parCsmCnt As Integer = 0, Optional ByVal parSelectTxt As String = Nothing, Optional ByVal parWhereTxt As String = Nothing, Optional ByVal parOrderTxt As String = Nothing, Optional ByVal parCsmMemo As String = Nothing)
         Dim objDT As DataTable
 
-        objDT = LoadGrid1Data(parCsmNo, parCsmDate, parCsmCnt, , parSelectTxt, parWhereTxt, parOrderTxt, IIf(DDLSortMonth.SelectedValue = "0", "", DDLSortMonth.SelectedValue), , , IIf(ddl_Sort.SelectedValue = "", strCsCodeList, "'" & ddl_Sort.SelectedValue & "'"), strCsmKind)
+        objDT = LoadGrid1Data(parCsmNo, parCsmDate, parCsmCnt, parCsmMemo, parSelectTxt, parWhereTxt, parOrderTxt, IIf(DDLSortMonth.SelectedValue = "0", "", DDLSortMonth.SelectedValue), , , IIf(ddl_Sort.SelectedValue = "", strCsCodeList, "'" & ddl_Sort.SelectedValue & "'"), strCsmKind)
         DataGrid1.DataSource = objDT
         BindFlag = True
     End Sub
     Private Function LoadGrid1Data(Optional ByVal parCsmNo As Integer = 0, Optional ByVal parCsmDate As String = Nothing, Optional ByVal parCsmCnt As Integer = 0, Optional ByVal parCsmMemo As String = Nothing, Optional ByVal parSelectTxt As String = Nothing, Optional ByVal parWhereTxt As String = Nothing, Optional ByVal parOrderTxt As String = Nothing, Optional ByVal parCsmMonth As String = Nothing, Optional ByVal parCreateUser As String = Nothing, Optional ByVal parUnitNo As String = Nothing, Optional ByVal parCsCode As String = Nothing, Optional ByVal parCsmKind As String = Nothing) As DataTable
         Dim objDT As DataTable
-        objDT = DB.Cash.DAT.ActCashDT.GetCashMainDT(intDefYear, parCsmNo, parCsmDate, parSelectTxt, parWhereTxt, parOrderTxt, parCsmMonth, parCreateUser, parUnitNo, parCsCode, parCsmKind)
+        objDT = DB.Cash.DAT.ActCashDT.GetCashMainDT(intDefYear, parCsmNo, parCsmDate, parCsmMemo, parSelectTxt, parWhereTxt, parOrderTxt, parCsmMonth, parCreateUser, parUnitNo, parCsCode, parCsmKind)
         Return objDT
     End Function
     Private Sub DataGrid1_ItemCreated(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.DataGridItemEventArgs) Handles DataGrid1.ItemCreated
@@ -557,20 +557,20 @@ Partial Public Class FrmCashReceive
         End With
     End Sub
 
-    Private Sub MoveToCurrentData(Optional ByVal parCsmNo As Integer = 0, Optional ByVal parCsmDate As String = Nothing, Optional ByVal parWhereTxt As String = Nothing, Optional ByVal parOrderTxt As String = Nothing, Optional ByVal parCsCode As String = Nothing, Optional ByVal parBatchNo As String = Nothing)
+    Private Sub MoveToCurrentData(Optional ByVal parCsmNo As Integer = 0, Optional ByVal parCsmDate As String = Nothing, Optional ByVal parWhereTxt As String = Nothing, Optional ByVal parOrderTxt As String = Nothing, Optional ByVal parCsCode As String = Nothing, Optional ByVal parBatchNo As String = Nothing, Optional ByVal parCsmMemo As String = Nothing)
         Dim intX As Integer = -1
         Dim objDT As DataTable
         If Not String.IsNullOrEmpty(parBatchNo) Then
             parWhereTxt &= " AND ISNULL(O.cnOrderBatchNo, M.csmBatchNo)='" & Replace(parBatchNo, "'", "''") & "' "
         End If
         objDT = New DataTable
-        objDT = LoadGrid1Data(parCsmNo, parCsmDate, , , , parWhereTxt, parOrderTxt, , , , parCsCode, strCsmKind)
+        objDT = LoadGrid1Data(parCsmNo, parCsmDate, , parCsmMemo, , parWhereTxt, parOrderTxt, , , , parCsCode, strCsmKind)
         If objDT.Rows.Count > 0 Then
             Dim intMth As Integer = Val(objDT.Rows(0)("MTH") & "")
             If intMth > 0 Then
                 DDLSortMonth.SelectedValue = intMth
             End If
-            objDT = LoadGrid1Data(, parCsmDate, , , , parWhereTxt, parOrderTxt, DDLSortMonth.SelectedValue, , , parCsCode, strCsmKind)
+            objDT = LoadGrid1Data(, parCsmDate, , parCsmMemo, , parWhereTxt, parOrderTxt, DDLSortMonth.SelectedValue, , , parCsCode, strCsmKind)
         End If
         If Not objDT Is Nothing AndAlso objDT.Rows.Count <> 0 Then
             If parCsmNo > 0 Then
@@ -674,7 +674,7 @@ Partial Public Class FrmCashReceive
                 strCsCode = drs(0)("csCode") & ""
             End If
 
-            DB.Cash.DAT.CtrlSet.DeleteCashOrderNoData(strCsCode, , , intDefYear, TBCsmNo.ToolTip)
+            DB.Cash.DAT.CtrlSet.DeleteCashOrderNoData(strCsCode, , , intDefYear, TBCsmNo.ToolTip, objCmd, objConn, objTran)
 
 
             If strCsmKind = "0" Then
@@ -760,7 +760,7 @@ Partial Public Class FrmCashReceive
 
             Dim intCnOrderNo As Integer = DB.Cash.DAT.CtrlSet.GetMaxCnOrderNoData("0", strCsmKind, strDefUserName, intDefYear, strCsCode, ddl_cashRoster.SelectedValue)
             Dim strCnOrderNo As String = Microsoft.VisualBasic.Right("0" & intDefYear, 3) & Microsoft.VisualBasic.Right("000" & intCnOrderNo, 3)
-            If DB.Cash.DAT.CtrlSet.InsertCashOrderNoData(strCsCode, "0", strCsmKind, TBCsmNo.ToolTip, intDefYear, intCnOrderNo, strCnOrderNo) = "Y" Then
+            If DB.Cash.DAT.CtrlSet.InsertCashOrderNoData(strCsCode, "0", strCsmKind, TBCsmNo.ToolTip, intDefYear, intCnOrderNo, strCnOrderNo, objCmd, objConn, objTran) = "Y" Then
 
                 Dim intX As Integer
                 With objGrid2DT
@@ -807,14 +807,14 @@ Partial Public Class FrmCashReceive
 
     Protected Sub TBSearchSql_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles TBSearchSql.TextChanged
         If TBSearchSql.Text <> "" Then
-            MoveToCurrentData(CInt(TBSearchSql.Text), , TBFindSql.Value, , strCsCodeList)
+            MoveToCurrentData(GetInt(TBSearchSql.Text), , , , strCsCodeList, , TBFindSql.Value)
         End If
         TBSearchSql.Text = "尋找領用編號"
     End Sub
     Protected Sub TBSearchSql2_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles TBSearchSql2.TextChanged
         If TBSearchSql2.Text <> "" Then
             Dim strFndTxt As String = TBFindSql.Value
-            MoveToCurrentData(0, , strFndTxt, , strCsCodeList, TBSearchSql2.Text.Trim)
+            MoveToCurrentData(0, , , , strCsCodeList, TBSearchSql2.Text.Trim, strFndTxt)
         End If
         TBSearchSql2.Text = "尋找領用批號"
     End Sub
@@ -1089,6 +1089,7 @@ Partial Public Class FrmCashReceive
         Dim objDT As DataTable
         FromScanFlag = True
         objDT = Session(txt_acmWordNum.Text) 'scan Table
+        If objDT Is Nothing Then Exit Sub
         SaveDataGrid2_ScanDT(objDT)
         SumDataGrid2Data()
     End Sub

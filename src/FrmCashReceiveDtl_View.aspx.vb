@@ -27,7 +27,7 @@ Partial Class FrmCashReceiveDtl_View
         If Not Page.IsPostBack Then
             If MyKey <> "" Then
                 Dim ary() As String = Split(MyKey, ":")
-                If ary.Length > 0 Then
+                If ary.Length >= 5 Then
                     hid_csmYear.Value = ary(0)        ' 0007095321
                     hid_csmBatchNo.Value = ary(1)        ' 007
                     Dim n As Integer = (ary.Length - 3) \ 2    ' 時間內含 ':'，每個時間佔 n 段

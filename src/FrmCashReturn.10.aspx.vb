@@ -192,9 +192,9 @@ Partial Public Class FrmCashReturn
         '判斷比對表內容如有變更則更新data grid
         SaveGrid2Data()
 
-        ' With no rows in DataGrid1 this gives 0; otherwise column 2 of the selected row is read
-        ' as the pay number.
-        Dim i_acpPayNo As Integer = If(Me.DataGrid1.Items.Count = 0, Nothing, Me.DataGrid1.Items.Item(Me.DataGrid1.SelectedIndex).Cells(2).Text)
+        ' With no rows in DataGrid1, or none selected, this gives 0; otherwise column 2 of the
+        ' selected row is read as the pay number.
+        Dim i_acpPayNo As Integer = If(Me.DataGrid1.Items.Count = 0 OrElse Me.DataGrid1.SelectedIndex < 0, Nothing, Me.DataGrid1.Items.Item(Me.DataGrid1.SelectedIndex).Cells(2).Text)
 
         ' Modify flag "2" always checks differences as "edit", whatever the work status is.
         If strModFlag = "2" Then

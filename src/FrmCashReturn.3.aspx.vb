@@ -513,7 +513,7 @@ Partial Public Class FrmCashReturn
                               Optional ByVal parCreateUser As String = Nothing, _
                               Optional ByVal parCsCode As String = Nothing)
         '---將左邊的LIST資料帶出來
-        parWhereTxt = TBFindSql.Value
+        parCsmMemo = TBFindSql.Value
         If ddl_PassFlag.SelectedValue <> Nothing Then
             parWhereTxt &= " AND ISNULL(csmPassFlag,'0') ='" & Replace(ddl_PassFlag.SelectedValue, "'", "''") & "' "
         End If

@@ -225,7 +225,7 @@ Partial Public Class FrmCashReturn
                     Me.CBAccUnitPassFlag.AutoPostBack = False
                 Else
                     '開啟 單位需先確認，只有單位未確認 總務處才可作帳
-                    If (parRow("UnitPassFlag") = "1") AndAlso Me.CBAccUnitPassFlag.Checked = False Then
+                    If (parRow("UnitPassFlag") & "" = "1") AndAlso Me.CBAccUnitPassFlag.Checked = False Then
                         '單位需作業而尚未作業時不得作業，使能態消失
                         Me.CBAccPassFlag.Enabled = False
                         Me.CBAccPassFlag.AutoPostBack = False
@@ -264,7 +264,7 @@ Partial Public Class FrmCashReturn
         '3 '원고료,강의료 稿酬,講稿酬
         '4 '장학금 獎學金
         '5 '기타 其他
-        If parRow("csmPayNameKind") = "2" Then
+        If parRow("csmPayNameKind") & "" = "2" Then
             Me.ddlcsmPayNameKind.SelectedValue = parRow("csmPayNameKind")
         End If
 
@@ -360,7 +360,7 @@ Partial Public Class FrmCashReturn
                 tCsCode = tARw(0)("csCode") & ""
             End If
             '刪除作業，清除已核准作帳的序號
-            Call CtrlSet.DeleteCashOrderNoData(tCsCode, "1", strCsmKind, intDefYear, TBCsmBatchNo.ToolTip)
+            Call CtrlSet.DeleteCashOrderNoData(tCsCode, "1", strCsmKind, intDefYear, TBCsmBatchNo.ToolTip, objComm, objConn, objTrans)
             '原Cash請款比對，改lsbType-Key才拆分
             '刪除作業ACP稿費資料更新
             Dim i As Integer

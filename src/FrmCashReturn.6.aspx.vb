@@ -145,7 +145,7 @@ Partial Public Class FrmCashReturn
         ' TextChanged fires only when the posted text differs from the last rendered value, so
         ' resubmitting the prompt text below starts no search.
         If TBSearchSql.Text <> "" Then
-            Call MoveToCurrentData(0, TBSearchSql.Text.Trim(), , TBFindSql.Value, , tmpUserList)
+            Call MoveToCurrentData(0, TBSearchSql.Text.Trim(), , , , tmpUserList)
         End If
         TBSearchSql.Text = "尋找撥還批號"
     End Sub

@@ -54,7 +54,9 @@ Partial Public Class FrmCashReturn
         Next
         ' Sorting by FK_DetailNo descending puts the highest existing number at view index 0.
         ' That value is the base for numbering the unnumbered rows below. Both the Sort and
-        ' the RowFilter stay set on DefaultView after this method returns.
+        ' the RowFilter stay set on DefaultView after this method returns, so an earlier
+        ' run's RowFilter is cleared first.
+        objGrid2DT.DefaultView.RowFilter = ""
         objGrid2DT.DefaultView.Sort = "FK_DetailNo Desc"
         If objGrid2DT.DefaultView.Count > 0 Then
             int_hasVisaMaxID = Val(objGrid2DT.DefaultView(0).Item("FK_DetailNo") & "")
@@ -252,9 +254,9 @@ Partial Public Class FrmCashReturn
             '掃描過來的支票根據checkedFlag給勾選
             If FromScanFlag Then
                 ' Errors from evaluating checkedFlag are ignored, so binding goes on when the
-                ' data item does not supply that field.
+                ' data item does not supply that field. A zero or false flag leaves the box unticked.
                 Try
-                    checkbox1.Attributes.Add("checked", DataBinder.Eval(e.Item.DataItem, "checkedFlag"))
+                    checkbox1.Checked = CBool(DataBinder.Eval(e.Item.DataItem, "checkedFlag"))
                 Catch ex1 As Exception
 
                 End Try

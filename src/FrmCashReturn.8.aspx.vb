@@ -248,7 +248,7 @@ Partial Public Class FrmCashReturn
                     ' At the unit level the state goes in the second and fourth arguments, and "0"
                     ' in the first and third.
                     Call DB.Cash.DAT.Cash1.GetUpdateData("0", StrStateCode, "0", StrStateCode1, intDefYear, TBCsmBatchNo.ToolTip, IntCsdYear, IntCsdNo, IntCsdSeq, IntCsdNo1, IntCsdSeq1, IntCsdNo2, IntCsdSeq2,
-                                                        IntCsdPayYear, IntCsdPayCode, IntCsdSubCode, Nothing, strCommand, Nothing, Nothing, Nothing, strModFlag, strAutoPass, "1", IntCsdPayCode1, IntCsdSubCode1)
+                                                        IntCsdPayYear, IntCsdPayCode, IntCsdSubCode, Nothing, strCommand, parSqlCm, parSqlCn, parSqlTrans, strModFlag, strAutoPass, "1", IntCsdPayCode1, IntCsdSubCode1)
                 Next
             End With
 
@@ -358,8 +358,8 @@ Partial Public Class FrmCashReturn
                                      , Optional ByRef parSqlCn As SqlConnection = Nothing _
                                      , Optional ByRef parSqlTrans As SqlTransaction = Nothing _
                                      , Optional ByRef parNewVisaNo As Integer = 0)
-        ' Any exception in this method is shown to the user and not rethrown. AccPassProcess
-        ' therefore carries on after a failure here and can still commit.
+        ' Any exception in this method is rethrown, so AccPassProcess rolls the approval back
+        ' and shows the message.
         Try
             Dim dt As DataTable
             dt = GetPayVisaDT2(parAcmYear, parAcmNoPrv, parAcvNo, parAcmNo1, parAcvNo1, parAcmNo2, parAcvNo2, parAcpPayYear, parAcpPayNo, parAcvSubNo, 0, parCsmNo, parAcpProdVisaKind, parSqlCm, parSqlCn, parSqlTrans)
@@ -421,7 +421,7 @@ Partial Public Class FrmCashReturn
                 strWord = ""
             Next
         Catch ex As Exception
-            ToolsFun.WebMsgFun.Show(ex.Message)
+            Throw
         Finally
         End Try
 

@@ -407,8 +407,9 @@ Partial Public Class FrmCashReturn
         FromScanFlag = True
         Dim txtACmWordNum As String = txt_acmWordNum.Text
         ' The scanned number is the Session key of a DataTable stored earlier; an unknown number
-        ' yields Nothing.
+        ' yields Nothing and leaves the grid as it is.
         Dim tblTmp As DataTable = CType(Session(txtACmWordNum), DataTable)
+        If tblTmp Is Nothing Then Exit Sub
         SaveDataGrid2_ScanDT(tblTmp)
         ' Totals are recomputed only after the scanned lines are merged into the grid.
         SumDataGrid2Data()

@@ -30,7 +30,7 @@
         // 查詢條件：撥還說明關鍵字（空白表示不限）
         function fnCallSearchDialog() {
             var s = prompt('撥還說明關鍵字', '');
-            el('TBFindSql').value = s ? " AND C1.csmMemo LIKE '%" + s.replace(/'/g, "''") + "%' " : '';
+            el('TBFindSql').value = s || '';
         }
         // 掃描/尋找傳票：開啟掃描視窗，其結果寫回 txt_acmWordNum 後送回
         function OpenSearchMore(kind) { window.open('stubs/Scan.aspx?csmKind=' + kind, 'scan', 'width=500,height=300'); }

@@ -76,9 +76,8 @@ Public Class FrmNoCombine
     ''' <param name="e"></param>
     Protected Sub txtSearch_Click(sender As Object, e As EventArgs) Handles txtSearch.Click
         If Not String.IsNullOrEmpty(txtEDate.Text) AndAlso Not String.IsNullOrEmpty(txtSDate.Text) Then
-            ' Compares the raw texts as strings, so the check only holds when both dates use the
-            ' same zero-padded format.
-            If txtEDate.Text < txtSDate.Text Then
+            ' Compares both dates in the zero-padded yyyy/MM/dd form, so 2021/5/1 comes before 2021/10/1.
+            If FormatFilterDate(txtEDate.Text) < FormatFilterDate(txtSDate.Text) Then
                 WebMsgFun.Show("報銷日期(迄)不得小於報銷日期(起)。")
                 Exit Sub
             End If

@@ -93,10 +93,12 @@ Public Class ReceiveTests
         AddBatch(101, 1, "2012/01/05", "101001", "一月代墊", "A01")
         AddBatch(101, 2, "2012/01/06", "101002", "文具代墊", "A01", 1, 2)
         Dim b = Open(101, 1)
-        b.Click("BtnSearch", New Dictionary(Of String, String) From {{"TBFindSql", " AND M.csmMemo LIKE '%文具%' "}})
+        b.Click("BtnSearch", New Dictionary(Of String, String) From {{"TBFindSql", "文具"}})
         Assert.Contains(">101002<", b.Html) : Assert.DoesNotContain(">101001<", b.Html)
         Assert.Equal("2", Value(b, "TBCsmNo")) : Assert.Equal(1, Boxes(b).Count)
-        b.Click("BtnSearch", New Dictionary(Of String, String) From {{"TBFindSql", " AND M.csmMemo LIKE '%差旅%' "}})
+        b.PostBack("TBSearchSql2", New Dictionary(Of String, String) From {{"TBSearchSql2", "101002"}})
+        Assert.Equal("2", Value(b, "TBCsmNo"))
+        b.Click("BtnSearch", New Dictionary(Of String, String) From {{"TBFindSql", "差旅"}})
         Assert.DoesNotContain(">101002<", b.Html) : Assert.DoesNotContain(">101001<", b.Html)
     End Sub
 
@@ -109,6 +111,8 @@ Public Class ReceiveTests
         b.PostBack("TBSearchSql", New Dictionary(Of String, String) From {{"TBSearchSql", "2"}})
         Assert.Equal("2", Value(b, "TBCsmNo")) : Assert.Contains("<option selected=""selected"" value=""3"">", b.Html)
         Assert.Equal("尋找領用編號", Value(b, "TBSearchSql"))
+        b.PostBack("TBSearchSql", New Dictionary(Of String, String) From {{"TBSearchSql", "二"}})
+        Assert.Contains("找不到該筆資料。", b.Html)
         b.PostBack("DDLSortMonth", New Dictionary(Of String, String) From {{"DDLSortMonth", "1"}})
         b.PostBack("TBSearchSql2", New Dictionary(Of String, String) From {{"TBSearchSql2", "101002"}})
         Assert.Equal("2", Value(b, "TBCsmNo")) : Assert.Contains("三月代墊", b.Html) : Assert.DoesNotContain("一月代墊", b.Html)
@@ -180,7 +184,10 @@ Public Class ReceiveTests
         Assert.Contains("您尚未選取任何欲支領的資料!", b.Html)
         b.Click("BtnSave", New Dictionary(Of String, String) From {{Boxes(b)(0).Key, "on"}, {"TBCsmDate", "113/13/45"}})
         Assert.Contains("請示日期日期格式錯誤。", b.Html)
+        ' 摘要過長：主檔寫入失敗，整筆（含動支單號）回復
+        b.Click("BtnSave", New Dictionary(Of String, String) From {{Boxes(b)(0).Key, "on"}, {"TBCsmDate", "102/01/10"}, {"TBMemo", New String("長"c, 401)}})
         Assert.Equal(0, Db.Table("SELECT * FROM CashMain WHERE csmYear=102").Rows.Count)
+        Assert.Equal(0, Db.Table("SELECT * FROM cashOrderNo WHERE cnYear=102").Rows.Count)
     End Sub
 
     <Fact>
@@ -205,6 +212,8 @@ Public Class ReceiveTests
         b.Html = html : b.Url = url
         b.PostBack("txt_acmWordNum", New Dictionary(Of String, String) From {{"txt_acmWordNum", "W10301"}})
         Assert.Equal("2", Value(b, "TBCsmCnt")) : Assert.Equal("300", Value(b, "TBCsmMoney"))
+        Assert.Equal({True, True, False}, Boxes(b).Select(Function(x) x.Value).ToArray())
+        b.PostBack("txt_acmWordNum", New Dictionary(Of String, String) From {{"txt_acmWordNum", "W19999"}})
         Assert.Equal({True, True, False}, Boxes(b).Select(Function(x) x.Value).ToArray())
     End Sub
 

@@ -121,10 +121,10 @@ Public Class ReturnTests
         Batch(111, 2, "111002", "2022/03/20", "0", "A01")
         Db.Exec("UPDATE cashMain1 SET csmMemo=N'三月撥還' WHERE csmYear=111 AND csmNo=2")
         Dim b = Open(111, 3)
-        b.Click("BtnSearch", New Dictionary(Of String, String) From {{"TBFindSql", " AND C1.csmMemo LIKE '%三月%' "}, {"ddl_PassFlag", ""}})
+        b.Click("BtnSearch", New Dictionary(Of String, String) From {{"TBFindSql", "三月"}, {"ddl_PassFlag", ""}})
         Assert.Contains(">111002<", b.Html) : Assert.DoesNotContain(">111001<", b.Html)
         Assert.Equal("111002", b.FormFields()("TBBatchNo"))
-        b.Click("BtnSearch", New Dictionary(Of String, String) From {{"TBFindSql", " AND C1.csmMemo LIKE '%四月%' "}})
+        b.Click("BtnSearch", New Dictionary(Of String, String) From {{"TBFindSql", "四月"}})
         Assert.DoesNotContain(">111002<", b.Html) : Assert.DoesNotContain(">111001<", b.Html)
     End Sub
 
@@ -201,6 +201,8 @@ Public Class ReturnTests
         Assert.True(b.FormFields().ContainsKey(Row(b, "W114-2") & "$CBdgSelect"))
         Assert.False(b.FormFields().ContainsKey(Row(b, "W114-1") & "$CBdgSelect"))
         Assert.Equal("200", b.FormFields()("TBCsmMoney"))
+        b.PostBack("txt_acmWordNum", New Dictionary(Of String, String) From {{"txt_acmWordNum", "W199-9"}})
+        Assert.True(b.FormFields().ContainsKey(Row(b, "W114-2") & "$CBdgSelect"))
     End Sub
 
     <Fact>

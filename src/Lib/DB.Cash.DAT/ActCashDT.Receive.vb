@@ -4,7 +4,7 @@ Imports MyDBTools
 Namespace Global.DB.Cash.DAT
     Partial Public Class ActCashDT
         ''' <summary>領用主檔清單（CashMain M，動支單號 O）；parCsCode 為以逗號分隔之帶引號類別清單，parWhereTxt 附加於條件後</summary>
-        Public Shared Function GetCashMainDT(ByVal parCsmYear As Integer, Optional ByVal parCsmNo As Integer = 0, Optional ByVal parCsmDate As String = Nothing,
+        Public Shared Function GetCashMainDT(ByVal parCsmYear As Integer, Optional ByVal parCsmNo As Integer = 0, Optional ByVal parCsmDate As String = Nothing, Optional ByVal parCsmMemo As String = Nothing,
                                              Optional ByVal parSelectTxt As String = Nothing, Optional ByVal parWhereTxt As String = Nothing, Optional ByVal parOrderTxt As String = Nothing,
                                              Optional ByVal parCsmMonth As String = Nothing, Optional ByVal parCreateUser As String = Nothing, Optional ByVal parUnitNo As String = Nothing,
                                              Optional ByVal parCsCode As String = Nothing, Optional ByVal parCsmKind As String = Nothing) As DataTable
@@ -30,6 +30,10 @@ Namespace Global.DB.Cash.DAT
             If Not String.IsNullOrEmpty(parCsmKind) Then
                 strSql &= " AND M.csmKind=@parCsmKind"
                 para.Add(DBSQLTool.GetSqlParameter("@parCsmKind", parCsmKind, SqlDbType.VarChar))
+            End If
+            If parCsmMemo & "" <> "" Then
+                strSql &= " AND M.csmMemo LIKE @parMemo"
+                para.Add(DBSQLTool.GetSqlParameter("@parMemo", "%" & parCsmMemo & "%", SqlDbType.NVarChar))
             End If
             '類別清單：'A','B' 逐一成參數
             If parCsCode & "" <> "" Then strSql &= " AND M.csCode" & InList(parCsCode, "parCs", para)

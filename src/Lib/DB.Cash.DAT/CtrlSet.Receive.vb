@@ -71,7 +71,8 @@ Namespace Global.DB.Cash.DAT
 
         ''' <summary>刪除動支單號；類別、種類空白時不限</summary>
         Public Shared Sub DeleteCashOrderNoData(ByVal parCsCode As String, Optional ByVal parPhase As String = "0", Optional ByVal parCsmKind As String = "",
-                                                Optional ByVal parYear As Integer = 0, Optional ByVal parCsmNo As String = "0")
+                                                Optional ByVal parYear As Integer = 0, Optional ByVal parCsmNo As String = "0", Optional ByVal parSqlCm As SqlCommand = Nothing,
+                                                Optional ByVal parSqlCn As SqlConnection = Nothing, Optional ByVal parSqlTrans As SqlTransaction = Nothing)
             Dim para As New DBBaseTool.ParameterCollection
             Dim strSql As String = "DELETE FROM cashOrderNo WHERE cnYear=@parYear AND cnPhase=@parPhase AND csmNo=@parCsmNo"
             para.Add(DBSQLTool.GetSqlParameter("@parYear", parYear, SqlDbType.Int))
@@ -85,7 +86,7 @@ Namespace Global.DB.Cash.DAT
                 strSql &= " AND cskKind=@parKind"
                 para.Add(DBSQLTool.GetSqlParameter("@parKind", parCsmKind, SqlDbType.VarChar))
             End If
-            DBSQLTool.GetDBExec(strSql, para, Nothing, Nothing)
+            DBSQLTool.GetDBExec(strSql, para, parSqlCn, parSqlTrans)
         End Sub
     End Class
 End Namespace
