@@ -717,7 +717,7 @@ Partial Public Class FrmCashReceive
             End With
 
             '修改計畫代付(墊)領用主檔
-            DB.BaseSql.DAT.BaseCash.EditCashMainData_BELBERA(intDefYear, CInt(TBCsmNo.ToolTip), TBCsmDate.Text, TBCsmDate.Text, TBMemo.Text, objGrid2DT.Rows.Count, Val(Replace(TBCsmMoney.Text, ",", "")), , , , True, strLoginUserName, , , ,
+            DB.BaseSql.DAT.BaseCash.EditCashMainData(intDefYear, CInt(TBCsmNo.ToolTip), TBCsmDate.Text, TBCsmDate.Text, TBMemo.Text, objGrid2DT.Rows.Count, Val(Replace(TBCsmMoney.Text, ",", "")), , , , True, strLoginUserName, , , ,
                                                              objCmd, objTran, objConn,
                                                              txtcsmPayDate.Text.Trim)
 

@@ -32,7 +32,7 @@ Partial Public Class FrmCashReturn
             ' Only a numeric value of 1 turns on the accounting-system steps.
             strUseVisaAcc = Val(Configuration.ConfigurationManager.AppSettings("SentVisaDataToAccSys") & "")
             If strUseVisaAcc = "1" Then       ' 寫入會計系統
-                DB.ActToOldAcc.BIZ.PayVisaToAccData.DeleteAccVisaData_NHIGBCE(intDefYear, 0, 0, 0, 0, 0, TBCsmBatchNo.ToolTip, myCmd, myCn, myTrans)
+                DB.ActToOldAcc.BIZ.PayVisaToAccData.DeleteAccVisaData(intDefYear, 0, 0, 0, 0, 0, TBCsmBatchNo.ToolTip, myCmd, myCn, myTrans)
             End If
             ' FK_DetailNo is first set from each line's csmOrderFlag. When the batch is approved
             ' and SentVisaDataToAccSys is "1", SetFK_DetailNoOrder later replaces these numbers.

@@ -8,9 +8,7 @@ Imports DB.SystemData.DAT.PubCode
 Imports DB.Cash.DAT
 Imports DB.BasicData.DAT
 Imports BL.Emp.BIZ.Emp
-Imports DB.ActToOldAcc.BIZ
 Imports System.Configuration
-Imports PayVisaToAccData = DB.BaseSql.DAT.PayVisaToAccData
 
 Partial Public Class FrmCashReturn
     Inherits System.Web.UI.Page
