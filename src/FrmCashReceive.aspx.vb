@@ -32,7 +32,7 @@ Partial Public Class FrmCashReceive
     Public strShowCashPath As String
 
     'GridView2生成資料 
-    Private Sub FrmTravelApply_InitComplete(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.InitComplete
+    Private Sub Page_InitComplete(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.InitComplete
         '庫存動支記錄簿
         objGrid2DT.Columns.Add("acmYear")
         objGrid2DT.Columns.Add("acmNo")
@@ -231,7 +231,7 @@ Partial Public Class FrmCashReceive
             GetSelDepData = "''"
         End If
     End Function
-    Private Sub FrmTravelApply_PreRender(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.PreRender
+    Private Sub Page_PreRender(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.PreRender
         If BindFlag Then
             DataGrid1.DataBind()
             BindFlag = False
@@ -869,13 +869,13 @@ Partial Public Class FrmCashReceive
     Private Sub BindGrid2Data()
         Dim intX, intY As Integer
         Dim objCB As HtmlControls.HtmlInputCheckBox
-        Dim DisableFlag As Boolean
+        Dim EnableFlag As Boolean
 
         If Me.ViewState("strWorkStatus") = "add" OrElse Me.ViewState("strWorkStatus") = "edit" Then
-            DisableFlag = True
-            DisableGrid2Checkbox(DisableFlag)
+            EnableFlag = True
+            DisableGrid2Checkbox(EnableFlag)
         Else
-            DisableFlag = False
+            EnableFlag = False
             DisableGrid2Checkbox(False)
 
         End If
@@ -891,7 +891,7 @@ Partial Public Class FrmCashReceive
                             objCB = CType(.Items(intX).FindControl("CBdgSelect"), HtmlControls.HtmlInputCheckBox)
                             If Not (objCB Is Nothing) Then
                                 objCB.Checked = True
-                                objCB.Disabled = IIf(DisableFlag, False, True)
+                                objCB.Disabled = IIf(EnableFlag, False, True)
                             End If
 
                             Dim IsReturn As String = CType(.Items(intX).FindControl("LBIsReturn"), Label).Text
@@ -1031,12 +1031,12 @@ Partial Public Class FrmCashReceive
 
         End If
     End Sub
-    Private Sub DisableGrid2Checkbox(Optional ByVal DisableFlag As Boolean = False)
+    Private Sub DisableGrid2Checkbox(Optional ByVal EnableFlag As Boolean = False)
         With DataGrid2
             Dim objControl As Control = .Controls(0).Controls(0)
 
             Try
-                CType(objControl.FindControl("CBdgSelectAll1"), CheckBox).Enabled = DisableFlag
+                CType(objControl.FindControl("CBdgSelectAll1"), CheckBox).Enabled = EnableFlag
             Catch ex As Exception
 
             End Try
@@ -1097,14 +1097,14 @@ Partial Public Class FrmCashReceive
         Dim checkedDT As DataTable '掃描過來的DT
         Dim GridDT As DataTable 'Grid2的DT
         Dim objSumDT As DataTable 'Scan+Grid2的資料
-        Dim DisableFlag As Boolean
+        Dim EnableFlag As Boolean
         Dim intX, intY, intZ As Integer
         Dim objCB As HtmlControls.HtmlInputCheckBox
 
         If Me.ViewState("strWorkStatus") = "add" OrElse Me.ViewState("strWorkStatus") = "edit" Then
-            DisableFlag = True
+            EnableFlag = True
         Else
-            DisableFlag = False
+            EnableFlag = False
         End If
 
         checkedDT = objDT_Scan
@@ -1116,7 +1116,7 @@ Partial Public Class FrmCashReceive
 
                     If Not (objCB Is Nothing) Then
                         objCB.Checked = True
-                        objCB.Disabled = IIf(DisableFlag, False, True)
+                        objCB.Disabled = IIf(EnableFlag, False, True)
                     End If
 
                     Exit For
@@ -1139,34 +1139,34 @@ Partial Public Class FrmCashReceive
         '新增cloumn
         GridDT.Columns.Add("CheckedFlag")
 
-        For Each checked_ROW As DataRow In GridDT.Rows
-            For Each grid2_ROW As DataRow In objDT_Scan.Rows
-                If checked_ROW("acmYear") = grid2_ROW("acmYear") _
-                    And checked_ROW("acmNo") = grid2_ROW("acmNo") _
-                    And checked_ROW("acvNo") = grid2_ROW("acvNo") _
-                    And checked_ROW("acmNo1") = grid2_ROW("acmNo1") _
-                    And checked_ROW("acvNo1") = grid2_ROW("acvNo1") _
-                    And checked_ROW("acmNo2") = grid2_ROW("acmNo2") _
-                    And checked_ROW("acvNo2") = grid2_ROW("acvNo2") _
-                    And checked_ROW("acpPayYear") = grid2_ROW("acpPayYear") _
-                    And checked_ROW("acpPayNo") = grid2_ROW("acpPayNo") _
-                    And checked_ROW("acvSubNo") = grid2_ROW("acvSubNo") Then '水平
-                    checked_ROW("CheckedFlag") = "2"
+        For Each grid2_ROW As DataRow In GridDT.Rows
+            For Each scan_ROW As DataRow In objDT_Scan.Rows
+                If grid2_ROW("acmYear") = scan_ROW("acmYear") _
+                    And grid2_ROW("acmNo") = scan_ROW("acmNo") _
+                    And grid2_ROW("acvNo") = scan_ROW("acvNo") _
+                    And grid2_ROW("acmNo1") = scan_ROW("acmNo1") _
+                    And grid2_ROW("acvNo1") = scan_ROW("acvNo1") _
+                    And grid2_ROW("acmNo2") = scan_ROW("acmNo2") _
+                    And grid2_ROW("acvNo2") = scan_ROW("acvNo2") _
+                    And grid2_ROW("acpPayYear") = scan_ROW("acpPayYear") _
+                    And grid2_ROW("acpPayNo") = scan_ROW("acpPayNo") _
+                    And grid2_ROW("acvSubNo") = scan_ROW("acvSubNo") Then '水平
+                    grid2_ROW("CheckedFlag") = "2"
                     Exit For
                 End If
             Next
             For Each save_ROW As DataRow In objGrid2DT.Rows
-                If checked_ROW("acmYear") = save_ROW("acmYear") _
-                    And checked_ROW("acmNo") = save_ROW("acmNo") _
-                    And checked_ROW("acvNo") = save_ROW("acvNo") _
-                    And checked_ROW("acmNo1") = save_ROW("acmNo1") _
-                    And checked_ROW("acvNo1") = save_ROW("acvNo1") _
-                    And checked_ROW("acmNo2") = save_ROW("acmNo2") _
-                    And checked_ROW("acvNo2") = save_ROW("acvNo2") _
-                    And checked_ROW("acpPayYear") = save_ROW("acpPayYear") _
-                    And checked_ROW("acpPayNo") = save_ROW("acpPayNo") _
-                    And checked_ROW("acvSubNo") = save_ROW("acvSubNo") Then '水平
-                    checked_ROW("CheckedFlag") = "1"
+                If grid2_ROW("acmYear") = save_ROW("acmYear") _
+                    And grid2_ROW("acmNo") = save_ROW("acmNo") _
+                    And grid2_ROW("acvNo") = save_ROW("acvNo") _
+                    And grid2_ROW("acmNo1") = save_ROW("acmNo1") _
+                    And grid2_ROW("acvNo1") = save_ROW("acvNo1") _
+                    And grid2_ROW("acmNo2") = save_ROW("acmNo2") _
+                    And grid2_ROW("acvNo2") = save_ROW("acvNo2") _
+                    And grid2_ROW("acpPayYear") = save_ROW("acpPayYear") _
+                    And grid2_ROW("acpPayNo") = save_ROW("acpPayNo") _
+                    And grid2_ROW("acvSubNo") = save_ROW("acvSubNo") Then '水平
+                    grid2_ROW("CheckedFlag") = "1"
                     Exit For
                 End If
             Next
@@ -1185,7 +1185,7 @@ Partial Public Class FrmCashReceive
                 If objSumDT.Rows(intZ)("acmYear") = Val(CType(DataGrid2.Items(intY).FindControl("labacmYear"), Label).Text) And objSumDT.Rows(intZ)("acmNo") = Val(CType(DataGrid2.Items(intY).FindControl("labacmNo"), Label).Text) And objSumDT.Rows(intZ)("acvNo") = Val(CType(DataGrid2.Items(intY).FindControl("labacvNo"), Label).Text) And objSumDT.Rows(intZ)("acmNo1") = Val(CType(DataGrid2.Items(intY).FindControl("labacmNo1"), Label).Text) And objSumDT.Rows(intZ)("acvNo1") = Val(CType(DataGrid2.Items(intY).FindControl("labacvNo1"), Label).Text) And objSumDT.Rows(intZ)("acmNo2") = Val(CType(DataGrid2.Items(intY).FindControl("labacmNo2"), Label).Text) And objSumDT.Rows(intZ)("acvNo2") = Val(CType(DataGrid2.Items(intY).FindControl("labacvNo2"), Label).Text) And objSumDT.Rows(intZ)("acpPayYear") = Val(CType(DataGrid2.Items(intY).FindControl("labacpPayYear"), Label).Text) And objSumDT.Rows(intZ)("acpPayNo") = Val(CType(DataGrid2.Items(intY).FindControl("labacpPayNo"), Label).Text) And objSumDT.Rows(intZ)("acvSubNo") = Val(CType(DataGrid2.Items(intY).FindControl("labacvSubNo"), Label).Text) Then
                     If Not (objCB Is Nothing) Then
                         objCB.Checked = True
-                        objCB.Disabled = IIf(DisableFlag, False, True)
+                        objCB.Disabled = IIf(EnableFlag, False, True)
 
                         Dim IsReturn As String = CType(DataGrid2.Items(intY).FindControl("LBIsReturn"), Label).Text
                         If IsReturn <> "0" Then

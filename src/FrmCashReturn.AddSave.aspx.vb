@@ -44,11 +44,11 @@ Partial Public Class FrmCashReturn
             TBCsmBatchNo.Text = BaseFun.GetNewCsmBatchNo(intDefYear, chk, conn, myTrans, "cashMain1")
             Dim tmpToday As String
             tmpToday = Date.Today.Date
-            Dim tmpDate As String = "" '記錄日期
+            Dim tmpCsCode As String = "" '類別
             Dim tmpNo As Integer = 0 '最大號
             Dim tmpBatchNo As String = "" '新批號
-            tmpDate = ddl_SortList.SelectedValue
-            tmpNo = CtrlSet.GetMaxCnOrderNoData("1", strCsmKind, strDefUserName, intDefYear, tmpDate, ddl_cashRoster.SelectedValue)
+            tmpCsCode = ddl_SortList.SelectedValue
+            tmpNo = CtrlSet.GetMaxCnOrderNoData("1", strCsmKind, strDefUserName, intDefYear, tmpCsCode, ddl_cashRoster.SelectedValue)
             ' Year and sequence each keep only their last three digits. For example, year 99 and
             ' number 7 give "099007", and a number of 1234 keeps only "234".
             tmpBatchNo = Right("0" & intDefYear, 3) & Right("000" & tmpNo, 3)
@@ -58,7 +58,7 @@ Partial Public Class FrmCashReturn
             ' Any result other than "Y" here, at 120 or at 125 leaves by Exit Try. That skips
             ' Commit, so closing the connection in Finally discards the transaction and the
             ' function returns Nothing, not "N".
-            If CtrlSet.InsertCashOrderNoData(tmpDate, "1", strCsmKind, TBCsmBatchNo.ToolTip, intDefYear, tmpNo, tmpBatchNo, Nothing, conn, myTrans) = "Y" Then
+            If CtrlSet.InsertCashOrderNoData(tmpCsCode, "1", strCsmKind, TBCsmBatchNo.ToolTip, intDefYear, tmpNo, tmpBatchNo, Nothing, conn, myTrans) = "Y" Then
                 '建立成功做Grid2的群組編號
 
                 objDT_KeyAndGroupNo.Rows.Clear()
@@ -199,11 +199,11 @@ Partial Public Class FrmCashReturn
                     If ViewState("DetailPass") <> True Then
                         Dim chkdate As String = ""
                         If ViewState("strWorkStatus") = "edit" Then
-                            Dim bb As Integer = 0
-                            bb = DataGrid1.SelectedIndex
+                            Dim intRowIndex As Integer = 0
+                            intRowIndex = DataGrid1.SelectedIndex
                             ' In edit mode with no selection, the date is read from the first row.
-                            If bb = -1 Then bb = 0
-                            chkdate = StrToDate(DataGrid1.Items(bb).Cells(3).Text, 0)
+                            If intRowIndex = -1 Then intRowIndex = 0
+                            chkdate = StrToDate(DataGrid1.Items(intRowIndex).Cells(3).Text, 0)
                         Else
                             chkdate = Date.Today.ToString
                         End If

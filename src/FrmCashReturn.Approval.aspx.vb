@@ -10,20 +10,20 @@ Partial Public Class FrmCashReturn
         Dim myCn As SqlConnection
         Dim myTrans As SqlTransaction
 
-        ' MSTranFalg decides ownership. Only when it is True does this method commit, roll back,
+        ' MSTranFlag decides ownership. Only when it is True does this method commit, roll back,
         ' show errors and dispose the connection. Otherwise every error is rethrown so the caller
         ' can roll back its own transaction.
-        Dim MSTranFalg As Boolean = MyDBTools.DBSQLTool.CheckConnection(myCmd, myTrans, myCn)
+        Dim MSTranFlag As Boolean = MyDBTools.DBSQLTool.CheckConnection(myCmd, myTrans, myCn)
 
         Try
             With myCmd
                 .CommandTimeout = ToolsFun.StrFun.atoi(ToolsFun.StrFun.GetDef(System.Configuration.ConfigurationSettings.AppSettings("CommandTimeOut"), "240"))
             End With
-            Dim dteAccPppProcessDate As String
-            dteAccPppProcessDate = ToolsFun.WebDateFun.StrToDate(TXTpassDate.Text, 0)
+            Dim dteAccPassDate As String
+            dteAccPassDate = ToolsFun.WebDateFun.StrToDate(TXTpassDate.Text, 0)
             ' When the date box yields Nothing, today's date is used as the approval date.
-            If dteAccPppProcessDate Is Nothing Then
-                dteAccPppProcessDate = Date.Today.Date
+            If dteAccPassDate Is Nothing Then
+                dteAccPassDate = Date.Today.Date
             End If
 
             Dim strAccProceso As String = ""
@@ -40,7 +40,7 @@ Partial Public Class FrmCashReturn
             DB.Cash.DAT.BaseFun.UpdateAccPassFlag(intDefYear,
                                                   TBCsmBatchNo.ToolTip,
                                                   IIf(CBAccPassFlag.Checked, "1", "0"),
-                                                  dteAccPppProcessDate,
+                                                  dteAccPassDate,
                                                   strDefUserName,
                                                   strAccProceso,
                                                   myCn, myCmd, myTrans, strAutoPass,
@@ -105,7 +105,7 @@ Partial Public Class FrmCashReturn
                     ' receives.
                     SetFK_DetailNoOrder(intDefYear, , , , , , , , , , TBCsmBatchNo.ToolTip, , "1", myCmd, myCn, myTrans, intNewVisaNo)
                     DB.BaseSql.DAT.PayVisaToAccData.ChkAccExchNo(intDefYear, 0, 0, 0, 0, 0, 0, 0, 0, 0, TBCsmBatchNo.ToolTip, Nothing, "1", myCmd, myCn, myTrans, intNewVisaNo)
-                    ClearVisaNoNotThisCsmNo(intDefYear, TBCsmBatchNo.ToolTip, Val(intNewVisaNo), myCmd, myCn, myTrans)
+                    ClearVisaNoNotThisCsmNo(intDefYear, TBCsmBatchNo.ToolTip, intNewVisaNo, myCmd, myCn, myTrans)
                 End If
             End If
 
@@ -144,14 +144,14 @@ Partial Public Class FrmCashReturn
 
             MyDBTools.DBSQLTool.GetDBExec(updstr.ToString, updpara, myCn, myTrans)
 
-            If MSTranFalg = True Then myTrans.Commit()
+            If MSTranFlag = True Then myTrans.Commit()
 
             ' The date box is cleared only after a successful commit, so a failed attempt keeps
             ' the entered date.
             TXTpassDate.Text = ""
             Return "Y"
         Catch myerr As SqlException
-            If MSTranFalg = True Then
+            If MSTranFlag = True Then
                 myTrans.Rollback()
                 ' SQL Server error 208 is "invalid object name". Here it is reported as the
                 ' accounting system's tables for this year not existing yet.
@@ -173,7 +173,7 @@ Partial Public Class FrmCashReturn
             ' already been rethrown.
             Return "N"
         Catch ex As Exception
-            If MSTranFalg = True Then
+            If MSTranFlag = True Then
                 myTrans.Rollback()
                 ToolsFun.WebMsgFun.Show(ex.Message)
             Else
@@ -183,7 +183,7 @@ Partial Public Class FrmCashReturn
         Finally
             ' Only objects obtained by this method are disposed. A caller's connection and
             ' transaction are left open.
-            If MSTranFalg = True Then
+            If MSTranFlag = True Then
                 myTrans.Dispose()
                 myCmd.Dispose()
                 myCn.Close()
@@ -200,19 +200,19 @@ Partial Public Class FrmCashReturn
                                       Optional ByVal parSqlCn As SqlConnection = Nothing,
                                       Optional ByVal parSqlTrans As SqlTransaction = Nothing) As Object
         ' 資料庫連結與開始交易
-        Dim MSTranFalg As Boolean = DB.BaseSql.DAT.BaseFun.ChecMSDbCon(parSqlCm, parSqlTrans, parSqlCn)
+        Dim MSTranFlag As Boolean = DB.BaseSql.DAT.BaseFun.ChecMSDbCon(parSqlCm, parSqlTrans, parSqlCn)
 
         Try
 
             ' Date.Today is stored as a string, so its format follows the server's current
             ' culture.
-            Dim dteCAccUnitPassDate As String = Date.Today.Date
+            Dim dteAccUnitPassDate As String = Date.Today.Date
 
             Dim strAccProceso As String = ""
             DB.Cash.DAT.BaseFun.UpdateAccUnitPassFlag(intDefYear,
                                                   TBCsmBatchNo.ToolTip,
                                                   IIf(CBAccUnitPassFlag.Checked, "1", "0"),
-                                                  dteCAccUnitPassDate,
+                                                  dteAccUnitPassDate,
                                                   strDefUserName,
                                                   strAccProceso, parSqlCn, parSqlCm, parSqlTrans)
 
@@ -254,12 +254,12 @@ Partial Public Class FrmCashReturn
 
             ' The commit happens only when this method opened the transaction. Otherwise the
             ' caller must commit.
-            If MSTranFalg = True Then parSqlTrans.Commit()
+            If MSTranFlag = True Then parSqlTrans.Commit()
 
             Return "Y"
 
         Catch myerr As SqlException
-            If MSTranFalg = True Then
+            If MSTranFlag = True Then
                 parSqlTrans.Rollback()
                 If myerr.Number = "208" Then
                     ToolsFun.WebMsgFun.Show("會計系統尚未建立本年度所需資料表，請先登錄會計系統建立本年度所需資料表，再重新使用本單元。")
@@ -275,7 +275,7 @@ Partial Public Class FrmCashReturn
             End If
             Return "N"
         Catch ex As Exception
-            If MSTranFalg = True Then
+            If MSTranFlag = True Then
                 parSqlTrans.Rollback()
                 ToolsFun.WebMsgFun.Show(ex.Message)
             Else
@@ -283,7 +283,7 @@ Partial Public Class FrmCashReturn
             End If
             Return "N"
         Finally
-            If MSTranFalg = True Then
+            If MSTranFlag = True Then
                 parSqlTrans.Dispose()
                 parSqlCm.Dispose()
                 parSqlCn.Close()

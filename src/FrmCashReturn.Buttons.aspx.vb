@@ -120,7 +120,7 @@ Partial Public Class FrmCashReturn
 
 #End Region
 
-    Private Sub FrmTravelApply_PreRender(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.PreRender
+    Private Sub Page_PreRender(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.PreRender
         ' 執行查詢後，把要顯示的 GRID DATA 再執行 DATABINDING 一次
         If BindFlag Then
             DataGrid1.DataBind()

@@ -351,13 +351,13 @@ Partial Public Class FrmCashReturn
             DB.BaseSql.DAT.BaseCash.DeleteCashMain1Data(intDefYear, TBCsmBatchNo.ToolTip, Nothing, Nothing, Nothing, 0, 0, Nothing, Nothing, 0, False, Nothing, False, Nothing, Nothing, objComm, objTrans, Nothing)
             DB.BaseSql.DAT.BaseCash.DeleteCashDtl1Data(intDefYear, TBCsmBatchNo.ToolTip, 0, 0, 0, -1, -1, -1, -1, 0, 0, 0, objComm, objTrans, Nothing)
             ClearVisaNoNotThisCsmNo(intDefYear, TBCsmBatchNo.ToolTip, Val(LBFK_VisaNo.Text), objComm, objConn, objTrans)
-            Dim tARw() As DataRow
+            Dim arrCashKindRows() As DataRow
             ' When no cash-kind row matches this roster, kind, user and category, tCsCode stays ""
             ' and is passed on as is.
-            tARw = objCashKindDT.Select("crCode='" & ddl_cashRoster.SelectedValue & "' AND cskKind='" & strCsmKind & "' AND cskUser='" & strDefUserName & "' AND csCode='" & ddl_SortList.SelectedValue & "'")
+            arrCashKindRows = objCashKindDT.Select("crCode='" & ddl_cashRoster.SelectedValue & "' AND cskKind='" & strCsmKind & "' AND cskUser='" & strDefUserName & "' AND csCode='" & ddl_SortList.SelectedValue & "'")
             Dim tCsCode As String = ""
-            If tARw.Length > 0 Then
-                tCsCode = tARw(0)("csCode") & ""
+            If arrCashKindRows.Length > 0 Then
+                tCsCode = arrCashKindRows(0)("csCode") & ""
             End If
             '刪除作業，清除已核准作帳的序號
             Call CtrlSet.DeleteCashOrderNoData(tCsCode, "1", strCsmKind, intDefYear, TBCsmBatchNo.ToolTip, objComm, objConn, objTrans)

@@ -267,20 +267,20 @@ Partial Public Class FrmCashReturn
     End Sub
 
     ''' <summary>
-    ''' Despite its name, passing True enables the select-all boxes and the default disables
-    ''' them. In mode "2", CBdgSelectAll1 is always disabled.
+    ''' Passing True enables the select-all boxes and the default disables them. In mode "2",
+    ''' CBdgSelectAll1 is always disabled.
     ''' </summary>
-    Private Sub DisableGrid2Checkbox(Optional ByVal DisableFlag As Boolean = False)
+    Private Sub DisableGrid2Checkbox(Optional ByVal EnableFlag As Boolean = False)
         Dim mydg As DataGrid = DataGrid2
         ' The first child of the grid's first control is the header row, which is where the
         ' select-all boxes are.
         Dim dgItem As Control = mydg.Controls(0).Controls(0) '直接用item取不到, 須要用Controls(0).Controls(0)來取
         Try
-            CType(dgItem.FindControl("CBdgSelectAll2"), CheckBox).Enabled = DisableFlag
+            CType(dgItem.FindControl("CBdgSelectAll2"), CheckBox).Enabled = EnableFlag
             If strModFlag = "2" Then ''預算書內編列改成不可批次審核
                 CType(dgItem.FindControl("CBdgSelectAll1"), CheckBox).Enabled = False
             Else
-                CType(dgItem.FindControl("CBdgSelectAll1"), CheckBox).Enabled = DisableFlag
+                CType(dgItem.FindControl("CBdgSelectAll1"), CheckBox).Enabled = EnableFlag
             End If
         Catch ex As Exception
         End Try

@@ -157,15 +157,15 @@ Partial Public Class FrmCashReturn
 
             Call DiffUpdate.UpdateCashMainPassDT(intDefYear, TBCsmBatchNo.ToolTip, "1", objCmd, objCn_Update, tran)
 
-            ' The sync runs only when the setting is "1" and the checkbox is ticked. The row
-            ' count from the exchange number check is passed on to the clearing step.
+            ' The sync runs only when the setting is "1" and the checkbox is ticked. The new
+            ' voucher number from the exchange number check is passed on to the clearing step.
             If strSentVisaDataToAccSys = "1" AndAlso CBAccPassFlag.Checked Then
 
-                Dim intOutputRowCount As Integer = 0
+                Dim intNewVisaNo As Integer = 0
 
-                Call PayVisaToAccData.ChkAccExchNo(intDefYear, , , , , , , , , , TBCsmBatchNo.ToolTip, , "1", objCmd, objCn_Update, tran, intOutputRowCount)
+                Call PayVisaToAccData.ChkAccExchNo(intDefYear, , , , , , , , , , TBCsmBatchNo.ToolTip, , "1", objCmd, objCn_Update, tran, intNewVisaNo)
                 'クレジット戻し実施の現金計上バッチNo以外をクリア(仮)・・スタート後後始末
-                Call ClearVisaNoNotThisCsmNo(intDefYear, TBCsmBatchNo.ToolTip, Val(intOutputRowCount), objCmd, objCn_Update, tran)
+                Call ClearVisaNoNotThisCsmNo(intDefYear, TBCsmBatchNo.ToolTip, intNewVisaNo, objCmd, objCn_Update, tran)
 
             End If
             ' Commit comes only after every step, so an exception anywhere undoes the deletion

@@ -21,7 +21,7 @@ Partial Public Class FrmCashReturn
     ''' Runs before Load, so the grid and key tables have their columns before any row is added.
     ''' Only FK_DetailNo is typed (Int32); every other column holds strings.
     ''' </summary>
-    Private Sub FrmTravelApply_InitComplete(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.InitComplete
+    Private Sub Page_InitComplete(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.InitComplete
         objGrid2DT.Columns.Add("acmYear")
         objGrid2DT.Columns.Add("acmNo")
         objGrid2DT.Columns.Add("acvNo")

@@ -362,13 +362,13 @@ Partial Public Class FrmCashReturn
     End Sub
 
     Protected Sub BtnSetCode_Click(sender As Object, e As EventArgs)
-        Dim dgItem As Integer
+        Dim intRowIndex As Integer
         Dim lbd As LinkButton
         Dim acmWordNum As String
         ' The row index is carried in the sender's CssClass and read late-bound, because sender is
         ' typed Object.
-        dgItem = CType(sender.cssclass, Integer)
-        lbd = DataGrid2.Items(dgItem).FindControl("LBdgAcmWordNum")
+        intRowIndex = CType(sender.cssclass, Integer)
+        lbd = DataGrid2.Items(intRowIndex).FindControl("LBdgAcmWordNum")
         ' The word number comes from the link's ToolTip, not its displayed text.
         acmWordNum = lbd.ToolTip
         ' Response.Redirect ends the response by default, so Exit Sub is not reached.
@@ -378,19 +378,19 @@ Partial Public Class FrmCashReturn
 
 
     Private Sub ddl_Sort_SelectedIndexChanged(sender As Object, e As EventArgs) Handles ddl_Sort.SelectedIndexChanged
-        Dim strUserno As String = ""
-        ' An empty choice means all users held in tmpUserList.
+        Dim strCsCode As String = ""
+        ' An empty choice means all the user's categories, held in tmpUserList.
         If ddl_Sort.SelectedValue = "" Then
-            strUserno = tmpUserList
+            strCsCode = tmpUserList
         Else
-            strUserno = ddl_Sort.SelectedValue
+            strCsCode = ddl_Sort.SelectedValue
         End If
-        BindGrid1Data(0, Nothing, Nothing, 0, Nothing, Nothing, Nothing, Nothing, Nothing, strUserno)
+        BindGrid1Data(0, Nothing, Nothing, 0, Nothing, Nothing, Nothing, Nothing, Nothing, strCsCode)
         DataGrid1.CurrentPageIndex = 0
         DataGrid1.SelectedIndex = -1
     End Sub
 
-    Private Sub ddl_cashSort_SelectedIndexChanged(sender As Object, e As EventArgs) Handles ddl_cashRoster.SelectedIndexChanged
+    Private Sub ddl_cashRoster_SelectedIndexChanged(sender As Object, e As EventArgs) Handles ddl_cashRoster.SelectedIndexChanged
         ' Reloads with csm number 0 and status 2 for the chosen roster value. The count and money
         ' totals restart at 0.
         LoadGrid2Data(intDefYear, 0, 2, strModFlag, ddl_cashRoster.SelectedValue, False)

@@ -193,21 +193,21 @@ Partial Public Class FrmCashReturn
         SaveGrid2Data()
 
         ' With no rows in DataGrid1, or none selected, this gives 0; otherwise column 2 of the
-        ' selected row is read as the pay number.
-        Dim i_acpPayNo As Integer = If(Me.DataGrid1.Items.Count = 0 OrElse Me.DataGrid1.SelectedIndex < 0, Nothing, Me.DataGrid1.Items.Item(Me.DataGrid1.SelectedIndex).Cells(2).Text)
+        ' selected row is read as the batch number (csmNo).
+        Dim intCsmNo As Integer = If(Me.DataGrid1.Items.Count = 0 OrElse Me.DataGrid1.SelectedIndex < 0, Nothing, Me.DataGrid1.Items.Item(Me.DataGrid1.SelectedIndex).Cells(2).Text)
 
         ' Modify flag "2" always checks differences as "edit", whatever the work status is.
         If strModFlag = "2" Then
             CheckDiffrenceData(strCsmKind,
                                 intDefYear,
-                                i_acpPayNo,
+                                intCsmNo,
                                 "1",
                                 "edit")
         Else
             '20160815 FilenetID update
             CheckDiffrenceData(strCsmKind,
                                 intDefYear,
-                                i_acpPayNo,
+                                intCsmNo,
                                 "1",
                                 Me.ViewState("strWorkStatus"))
         End If

@@ -143,7 +143,7 @@ Partial Public Class FrmCombine
         End If
 
         '檢查是否審核
-        If CheckPassFlaa() = "0" Then
+        If CheckPassFlag() = "0" Then
             WebMsgFun.Show("尚未審核，無法產生銀行入帳清冊。")
             Exit Sub
         End If
@@ -203,7 +203,7 @@ Partial Public Class FrmCombine
         End If
 
         '檢查是否審核
-        If CheckPassFlaa() = "0" Then
+        If CheckPassFlag() = "0" Then
             WebMsgFun.Show("尚未審核，無法發送入帳通知單。")
             Exit Sub
         End If
@@ -242,7 +242,7 @@ Partial Public Class FrmCombine
         End If
 
         '檢查是否審核
-        If CheckPassFlaa() = "0" Then
+        If CheckPassFlag() = "0" Then
             WebMsgFun.Show("尚未審核，無法產生入帳磁片。")
             Exit Sub
         End If
@@ -284,7 +284,7 @@ Partial Public Class FrmCombine
             Exit Sub
         End If
         '檢查是否審核
-        If CheckPassFlaa() = "0" Then
+        If CheckPassFlag() = "0" Then
             '判斷是否有設定完成入帳
             If cbcsmBillFlag.Checked = True Then
                 WebMsgFun.Show("尚未審核無法標記為「完成入帳」。")
@@ -384,7 +384,7 @@ Partial Public Class FrmCombine
     ''' </summary>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Private Function CheckPassFlaa() As String
+    Private Function CheckPassFlag() As String
         Dim intC As Integer = GVList.SelectedIndex
         Dim strResultVal As String = "0"
         ' This reads the approval label in the selected grid row. When the label is missing the
@@ -395,7 +395,7 @@ Partial Public Class FrmCombine
         End If
 
 
-        CheckPassFlaa = strResultVal
+        CheckPassFlag = strResultVal
     End Function
 
     Protected Sub txtSDate_TextChanged(sender As Object, e As EventArgs) Handles txtSDate.TextChanged

@@ -105,7 +105,7 @@ Public Class FrmMediaFile
             Dim strBankName As String = drSetting.Item("BankName").ToString     '匯款行庫
             Dim strBranchNo As String = drSetting.Item("BranchNo").ToString   '分行
             Dim strPayBankAccount As String = drSetting.Item("PayBankAccount").ToString   '匯款帳戶
-            Dim fillCode As String = drSetting.Item("CompanyNo").ToString   '事業單位帳號
+            Dim strCompanyNo As String = drSetting.Item("CompanyNo").ToString   '事業單位帳號
             Dim intFieldSize As Integer = StringExt.GetInt(drSetting.Item("FieldSize").ToString)
             Dim blnToRight As Boolean = If(drSetting.Item("Alignment").ToString = "2", True, False)
             ' FillContent must be empty or exactly one character. Empty means a space, and longer
@@ -122,7 +122,7 @@ Public Class FrmMediaFile
             ElseIf typeCode = "11" Then
                 strValue = strPayBankAccount
             ElseIf typeCode = "12" Then
-                strValue = fillCode
+                strValue = strCompanyNo
             ElseIf typeCode = "14" Then
                 strValue = strBankNo
             ElseIf typeCode = "15" Then
