@@ -77,7 +77,7 @@ Partial Public Class FrmCashReceive
             Dim strSplit1() As String
             Dim intX As Integer
             objOrderList = DB.SystemData.DAT.SysDataDT.GetMenuModeDT(xMenuID)
-            If CStr(objOrderList("PK_MnuNo") & "") = "" Then
+            If objOrderList("PK_MnuNo") & "" = "" Then
                 WebMsgFun.Show("您沒有權限進入此單元。")
                 Response.End()
             Else
@@ -475,16 +475,11 @@ Partial Public Class FrmCashReceive
 
 
     Private Sub BindGrid1Data(Optional ByVal parCsmNo As Integer = 0, Optional ByVal parCsmDate As String = Nothing, Optional ByVal parCsmCnt As Integer = 0, Optional ByVal parSelectTxt As String = Nothing, Optional ByVal parWhereTxt As String = Nothing, Optional ByVal parOrderTxt As String = Nothing, Optional ByVal parCsmMemo As String = Nothing)
-        Dim objDT As DataTable
-
-        objDT = LoadGrid1Data(parCsmNo, parCsmDate, parCsmCnt, parCsmMemo, parSelectTxt, parWhereTxt, parOrderTxt, IIf(DDLSortMonth.SelectedValue = "0", "", DDLSortMonth.SelectedValue), , , IIf(ddl_Sort.SelectedValue = "", strCsCodeList, "'" & ddl_Sort.SelectedValue & "'"), strCsmKind)
-        DataGrid1.DataSource = objDT
+        DataGrid1.DataSource = LoadGrid1Data(parCsmNo, parCsmDate, parCsmCnt, parCsmMemo, parSelectTxt, parWhereTxt, parOrderTxt, IIf(DDLSortMonth.SelectedValue = "0", "", DDLSortMonth.SelectedValue), , , IIf(ddl_Sort.SelectedValue = "", strCsCodeList, "'" & ddl_Sort.SelectedValue & "'"), strCsmKind)
         BindFlag = True
     End Sub
     Private Function LoadGrid1Data(Optional ByVal parCsmNo As Integer = 0, Optional ByVal parCsmDate As String = Nothing, Optional ByVal parCsmCnt As Integer = 0, Optional ByVal parCsmMemo As String = Nothing, Optional ByVal parSelectTxt As String = Nothing, Optional ByVal parWhereTxt As String = Nothing, Optional ByVal parOrderTxt As String = Nothing, Optional ByVal parCsmMonth As String = Nothing, Optional ByVal parCreateUser As String = Nothing, Optional ByVal parUnitNo As String = Nothing, Optional ByVal parCsCode As String = Nothing, Optional ByVal parCsmKind As String = Nothing) As DataTable
-        Dim objDT As DataTable
-        objDT = DB.Cash.DAT.ActCashDT.GetCashMainDT(intDefYear, parCsmNo, parCsmDate, parCsmMemo, parSelectTxt, parWhereTxt, parOrderTxt, parCsmMonth, parCreateUser, parUnitNo, parCsCode, parCsmKind)
-        Return objDT
+        Return DB.Cash.DAT.ActCashDT.GetCashMainDT(intDefYear, parCsmNo, parCsmDate, parCsmMemo, parSelectTxt, parWhereTxt, parOrderTxt, parCsmMonth, parCreateUser, parUnitNo, parCsCode, parCsmKind)
     End Function
     Private Sub DataGrid1_ItemCreated(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.DataGridItemEventArgs) Handles DataGrid1.ItemCreated
         If e.Item.ItemType = ListItemType.Pager Then
@@ -547,7 +542,7 @@ Partial Public Class FrmCashReceive
     End Sub
 
     Private Sub GetCurrentData(Optional ByVal parCsmNo As Integer = 0, Optional ByVal parCsmDate As String = Nothing, Optional ByVal parWhereTxt As String = Nothing, Optional ByVal parOrderTxt As String = Nothing, Optional ByVal parCsCode As String = Nothing)
-        Dim objDT As New DataTable
+        Dim objDT As DataTable
         objDT = LoadGrid1Data(parCsmNo, parCsmDate, , , , parWhereTxt, parOrderTxt, DDLSortMonth.SelectedValue, , , parCsCode, strCsmKind)
         With objDT
             If .Rows.Count > 0 Then
@@ -563,7 +558,6 @@ Partial Public Class FrmCashReceive
         If Not String.IsNullOrEmpty(parBatchNo) Then
             parWhereTxt &= " AND ISNULL(O.cnOrderBatchNo, M.csmBatchNo)='" & Replace(parBatchNo, "'", "''") & "' "
         End If
-        objDT = New DataTable
         objDT = LoadGrid1Data(parCsmNo, parCsmDate, , parCsmMemo, , parWhereTxt, parOrderTxt, , , , parCsCode, strCsmKind)
         If objDT.Rows.Count > 0 Then
             Dim intMth As Integer = Val(objDT.Rows(0)("MTH") & "")
@@ -617,7 +611,6 @@ Partial Public Class FrmCashReceive
     '檢查輸入資料，在儲存時執行，return值為OK可儲存，否則為錯誤訊息
     Private Function CheckAllInputData()
         Dim strMsg As String
-        Dim strEmpNo As Boolean = False
 
         If Trim(TBCsmDate.Text) <> "" Then
             If StrToDate(TBCsmDate.Text) Is Nothing Then
@@ -813,8 +806,7 @@ Partial Public Class FrmCashReceive
     End Sub
     Protected Sub TBSearchSql2_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles TBSearchSql2.TextChanged
         If TBSearchSql2.Text <> "" Then
-            Dim strFndTxt As String = TBFindSql.Value
-            MoveToCurrentData(0, , , , strCsCodeList, TBSearchSql2.Text.Trim, strFndTxt)
+            MoveToCurrentData(0, , , , strCsCodeList, TBSearchSql2.Text.Trim, TBFindSql.Value)
         End If
         TBSearchSql2.Text = "尋找領用批號"
     End Sub
@@ -824,8 +816,7 @@ Partial Public Class FrmCashReceive
     '=========================
     Private Sub LoadGrid2Data(ByVal parCsmYear As Integer, ByVal parCsmNo As Integer, Optional ByVal parStatus As String = "1", Optional ByVal parCsCode As String = Nothing)
         Dim objDT As DataTable
-        Dim parUserNo As String = ""
-        objDT = DB.Cash.DAT.ActCashDT.GetCashDtlDT(CInt(parCsmYear), parCsmNo, parStatus, "1", "cashDtl", , , , strUnitFilter, parUserNo, strCsmKind,, "0", parCsCode, , SortFlag)
+        objDT = DB.Cash.DAT.ActCashDT.GetCashDtlDT(parCsmYear, parCsmNo, parStatus, "1", "cashDtl", , , , strUnitFilter, "", strCsmKind,, "0", parCsCode, , SortFlag)
         DataGrid2.DataSource = objDT
         DataGrid2.DataBind()
 

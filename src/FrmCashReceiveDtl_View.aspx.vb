@@ -20,8 +20,7 @@ Partial Class FrmCashReceiveDtl_View
         '039753120:014:2014/02/10 00:02:21.617:2014/02/10 00:02:43.167:A
         If Request.QueryString("MyKey") <> Nothing AndAlso Len(Request.QueryString("MyKey")) <> 0 Then
             MyKey = Request.QueryString("MyKey")
-            Dim EMailYes As Boolean = True
-            Call Enable_eMail(EMailYes)                 '----開放 eMail 之 Check Box 列出----
+            Call Enable_eMail(True)                 '----開放 eMail 之 Check Box 列出----
         End If
 
         If Not Page.IsPostBack Then
@@ -44,9 +43,7 @@ Partial Class FrmCashReceiveDtl_View
     End Sub
 
     Private Function LoadGridData() As DataTable
-        Dim dt As DataTable
-        dt = cashPayNameList.GetCashPayNameListDT(CInt(hid_csmYear.Value), hid_csmBatchNo.Value, hid_CreatSDTime.Value, hid_CreatEDTime.Value, hid_PayCode.Value, Nothing, Nothing, Nothing)
-        Return dt
+        Return cashPayNameList.GetCashPayNameListDT(CInt(hid_csmYear.Value), hid_csmBatchNo.Value, hid_CreatSDTime.Value, hid_CreatEDTime.Value, hid_PayCode.Value, Nothing, Nothing, Nothing)
     End Function
 
     '----開放 email 選項----

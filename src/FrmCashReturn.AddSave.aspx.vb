@@ -37,13 +37,10 @@ Partial Public Class FrmCashReturn
         cmd.Connection = conn
         cmd.Transaction = myTrans
         Dim chk As Boolean = True
-        Dim cmdT = cmd '檢查一次
         Try
             '=======================================
             '自動帶出批號
             TBCsmBatchNo.Text = BaseFun.GetNewCsmBatchNo(intDefYear, chk, conn, myTrans, "cashMain1")
-            Dim tmpToday As String
-            tmpToday = Date.Today.Date
             Dim tmpCsCode As String = "" '類別
             Dim tmpNo As Integer = 0 '最大號
             Dim tmpBatchNo As String = "" '新批號
@@ -163,7 +160,6 @@ Partial Public Class FrmCashReturn
         Dim tmpCskStatus As String = "0"
         Dim tmpStr As String = ""
         Dim rsTmp As DataTable = Nothing
-        Dim rows As DataRow()
         If parModFlag = "2" Then
             ' With parModFlag "2" (the default), DataGrid1 must have a selected row, because
             ' Items(-1) throws.
@@ -303,10 +299,9 @@ Partial Public Class FrmCashReturn
     ''' </summary>
     ''' <remarks></remarks>
     Private Sub SaveGrid2Data()
-        Dim tmpMax As Integer = 0, tmpSum As Integer = 0
+        Dim tmpMax As Integer = 0
         Dim objRe As DataRow
         Dim i As Integer
-        Dim intRow As Integer
         Dim objCK As HtmlInputCheckBox
         With DataGrid2
             '先計算所有此次加入之新資料

@@ -544,10 +544,8 @@ Partial Public Class FrmCashReturn
                                    Optional ByVal parCsmMonth As String = Nothing, _
                                    Optional ByVal parCreateUser As String = Nothing, _
                                    Optional ByVal parCsCode As String = Nothing) As DataTable
-        Dim objDT As DataTable
         '---將左邊的LIST資料帶出來
-        objDT = ActCashDT.GetCashMain1DT(intDefYear, strCsmKind, parCsmNo, parCsmSDate, parCsmEDate, parCsmMemo, parSelectTxt, parWhereTxt, parOrderTxt, parCsmUnitNo, parCsmMonth, parCreateUser, parCsCode)
-        Return objDT
+        Return ActCashDT.GetCashMain1DT(intDefYear, strCsmKind, parCsmNo, parCsmSDate, parCsmEDate, parCsmMemo, parSelectTxt, parWhereTxt, parOrderTxt, parCsmUnitNo, parCsmMonth, parCreateUser, parCsCode)
     End Function
 
     Private Sub DataGrid1_ItemCreated(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.DataGridItemEventArgs) Handles DataGrid1.ItemCreated

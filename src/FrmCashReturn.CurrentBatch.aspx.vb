@@ -276,7 +276,6 @@ Partial Public Class FrmCashReturn
     ''' </summary>
     Private Function CheckAllInputData()
         Dim tmpErr As String
-        Dim tCheckPayVisaData As Boolean = False
 
         If Trim(TBCsmSDate.Text) <> "" Then
             If StrToDate(TBCsmSDate.Text, 0) Is Nothing Then

@@ -17,7 +17,6 @@ Partial Public Class FrmCashReturn
         objGrid2DT.Clear()
         Dim mydg As DataGrid = DataGrid2
         Dim mydr As DataRow
-        Dim int_notVisaFirst As Integer = 0
         Dim int_hasVisaMaxID As Integer = 0
         Dim i As Integer
         Dim myRow As System.Web.UI.HtmlControls.HtmlInputCheckBox
@@ -271,10 +270,9 @@ Partial Public Class FrmCashReturn
     ''' CBdgSelectAll1 is always disabled.
     ''' </summary>
     Private Sub DisableGrid2Checkbox(Optional ByVal EnableFlag As Boolean = False)
-        Dim mydg As DataGrid = DataGrid2
         ' The first child of the grid's first control is the header row, which is where the
         ' select-all boxes are.
-        Dim dgItem As Control = mydg.Controls(0).Controls(0) '直接用item取不到, 須要用Controls(0).Controls(0)來取
+        Dim dgItem As Control = DataGrid2.Controls(0).Controls(0) '直接用item取不到, 須要用Controls(0).Controls(0)來取
         Try
             CType(dgItem.FindControl("CBdgSelectAll2"), CheckBox).Enabled = EnableFlag
             If strModFlag = "2" Then ''預算書內編列改成不可批次審核
@@ -286,7 +284,6 @@ Partial Public Class FrmCashReturn
         End Try
 
         dgItem = Nothing
-        mydg = Nothing
     End Sub
 
 

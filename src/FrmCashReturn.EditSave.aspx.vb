@@ -31,7 +31,6 @@ Partial Public Class FrmCashReturn
         tran = objCn_Update.BeginTransaction
         objCmd.Connection = objCn_Update
         objCmd.Transaction = tran
-        Dim objCmd_Update = objCmd
 
         Try
             ' Val turns the setting into a number before it becomes a string, so a missing or
@@ -72,7 +71,6 @@ Partial Public Class FrmCashReturn
             Dim dblDg2Money As Double
             Dim objLBdgMoney As System.Web.UI.WebControls.Label
             Dim objCB_dgPassFlag As System.Web.UI.HtmlControls.HtmlInputCheckBox
-            Dim objLB_dgMoney As System.Web.UI.WebControls.Label
             For i As Integer = 0 To DataGrid2.Items.Count - 1
 
                 ' The grid template must hold controls with these IDs. If either is missing,
@@ -199,7 +197,6 @@ Partial Public Class FrmCashReturn
         tran = objCn_Update.BeginTransaction
         objCmd.Connection = objCn_Update
         objCmd.Transaction = tran
-        Dim objCmd_Update = objCmd
 
         Try
             Dim strSentVisaDataToAccSys As String = Val(ConfigurationManager.AppSettings("SentVisaDataToAccSys") & "")

@@ -405,10 +405,9 @@ Partial Public Class FrmCashReturn
     Protected Sub txt_acmWordNum_TextChanged(sender As Object, e As EventArgs) Handles txt_acmWordNum.TextChanged
         ' Set first so code run later in this request can tell the change came from a scan.
         FromScanFlag = True
-        Dim txtACmWordNum As String = txt_acmWordNum.Text
         ' The scanned number is the Session key of a DataTable stored earlier; an unknown number
         ' yields Nothing and leaves the grid as it is.
-        Dim tblTmp As DataTable = CType(Session(txtACmWordNum), DataTable)
+        Dim tblTmp As DataTable = CType(Session(txt_acmWordNum.Text), DataTable)
         If tblTmp Is Nothing Then Exit Sub
         SaveDataGrid2_ScanDT(tblTmp)
         ' Totals are recomputed only after the scanned lines are merged into the grid.

@@ -60,7 +60,7 @@ Partial Public Class FrmCombine
         GVList.SelectedIndex = -1
         GVList.DataBind()
         ' This counts every row returned, not just the rows on the current grid page.
-        labGVListMsg.Text = "共 " & CType(dt.Rows.Count, String) & " 筆資料"
+        labGVListMsg.Text = "共 " & dt.Rows.Count & " 筆資料"
     End Sub
 
     Protected Sub GVList_PageIndexChanging(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.GridViewPageEventArgs) Handles GVList.PageIndexChanging
@@ -269,7 +269,7 @@ Partial Public Class FrmCombine
 
         ' The year and main number from the selected row are passed as csmYear and csmMainNo.
         ' Response.Redirect ends this request here.
-        Response.Redirect("FrmMediaFile.aspx?csmYear=" & CType(intYear, String) & "&csmMainNo=" & CType(intMainNo, String))
+        Response.Redirect("FrmMediaFile.aspx?csmYear=" & intYear & "&csmMainNo=" & intMainNo)
     End Sub
 
 
@@ -385,11 +385,10 @@ Partial Public Class FrmCombine
     ''' <returns></returns>
     ''' <remarks></remarks>
     Private Function CheckPassFlag() As String
-        Dim intC As Integer = GVList.SelectedIndex
         Dim strResultVal As String = "0"
         ' This reads the approval label in the selected grid row. When the label is missing the
         ' result stays "0", which every caller treats as not approved.
-        Dim labcsmPassFlag As Object = GVList.Rows(intC).FindControl("labcsmPassFlag")
+        Dim labcsmPassFlag As Object = GVList.Rows(GVList.SelectedIndex).FindControl("labcsmPassFlag")
         If labcsmPassFlag IsNot Nothing Then
             strResultVal = CTypeObject(labcsmPassFlag, False)
         End If

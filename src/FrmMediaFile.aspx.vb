@@ -16,8 +16,8 @@ Public Class FrmMediaFile
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Dim intYear As Integer = 0
         Dim intMainNo As Integer = 0
-        If Request.Item("csmYear") IsNot Nothing Then Integer.TryParse(Request.Item("csmYear").ToString(), intYear)
-        If Request.Item("csmMainNo") IsNot Nothing Then Integer.TryParse(Request.Item("csmMainNo").ToString(), intMainNo)
+        If Request.Item("csmYear") IsNot Nothing Then Integer.TryParse(Request.Item("csmYear"), intYear)
+        If Request.Item("csmMainNo") IsNot Nothing Then Integer.TryParse(Request.Item("csmMainNo"), intMainNo)
 
         If Not IsPostBack Then
             Dim sbData = New StringBuilder
@@ -107,7 +107,7 @@ Public Class FrmMediaFile
             Dim strPayBankAccount As String = drSetting.Item("PayBankAccount").ToString   '匯款帳戶
             Dim strCompanyNo As String = drSetting.Item("CompanyNo").ToString   '事業單位帳號
             Dim intFieldSize As Integer = StringExt.GetInt(drSetting.Item("FieldSize").ToString)
-            Dim blnToRight As Boolean = If(drSetting.Item("Alignment").ToString = "2", True, False)
+            Dim blnToRight As Boolean = drSetting.Item("Alignment").ToString = "2"
             ' FillContent must be empty or exactly one character. Empty means a space, and longer
             ' text makes Char.Parse throw.
             Dim strFillContent As Char = If(Not String.IsNullOrEmpty(drSetting.Item("FillContent").ToString), Char.Parse(drSetting.Item("FillContent").ToString), Char.Parse(" "))

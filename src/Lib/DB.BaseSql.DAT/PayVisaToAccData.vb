@@ -6,7 +6,7 @@ Namespace Global.DB.BaseSql.DAT
     Partial Public Class PayVisaToAccData
         ''' <summary>會計系統該年度傳票明細檔名稱</summary>
         Friend Shared Function AccVisaTable(ByVal parYear As Integer) As String
-            Return "accVisa" & CInt(parYear)
+            Return "accVisa" & parYear
         End Function
 
         ''' <summary>批次參數（每個命令各用一份）：年度、編號、傳票號、購案付款種類</summary>

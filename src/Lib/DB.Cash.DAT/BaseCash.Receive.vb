@@ -62,7 +62,7 @@ Namespace Global.DB.Cash.DAT
                                                   Optional ByVal parBatchNo As String = Nothing, Optional ByVal parPayDate As String = Nothing) As String
             Dim para As New DBBaseTool.ParameterCollection
             para.Add(DBSQLTool.GetSqlParameter("@parCsmYear", parCsmYear, SqlDbType.Int))
-            para.Add(DBSQLTool.GetSqlParameter("@parCsmNo", CInt(parCsmNo), SqlDbType.Int))
+            para.Add(DBSQLTool.GetSqlParameter("@parCsmNo", parCsmNo, SqlDbType.Int))
             para.Add(DBSQLTool.GetSqlParameter("@parSDate", ToolsFun.WebDateFun.StrToDate(parCsmSDate), SqlDbType.DateTime))
             para.Add(DBSQLTool.GetSqlParameter("@parEDate", ToolsFun.WebDateFun.StrToDate(parCsmEDate), SqlDbType.DateTime))
             para.Add(DBSQLTool.GetSqlParameter("@parMemo", parCsmMemo & "", SqlDbType.NVarChar))
