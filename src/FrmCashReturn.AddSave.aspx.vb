@@ -52,9 +52,9 @@ Partial Public Class FrmCashReturn
             ' Group number passed to CollectKeyAndGroupNo, for example "099007_1" for kind "1".
             hdfPayVisaBatchNo.Value = tmpBatchNo & "_" & strCsmKind
             TBBatchNo.Text = tmpBatchNo
-            ' Any result other than "Y" here, at 120 or at 125 leaves by Exit Try. That skips
-            ' Commit, so closing the connection in Finally discards the transaction and the
-            ' function returns Nothing, not "N".
+            ' Any result other than "Y" here, from InsertCashMain1Data or from UpdateAcpGroupNo
+            ' leaves by Exit Try. That skips Commit, so closing the connection in Finally discards
+            ' the transaction and the function returns Nothing, not "N".
             If CtrlSet.InsertCashOrderNoData(tmpCsCode, "1", strCsmKind, TBCsmBatchNo.ToolTip, intDefYear, tmpNo, tmpBatchNo, Nothing, conn, myTrans) = "Y" Then
                 '建立成功做Grid2的群組編號
 

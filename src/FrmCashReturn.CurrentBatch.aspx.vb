@@ -259,11 +259,11 @@ Partial Public Class FrmCashReturn
         End Select
 
         '0 'null 現金(一般)
-        '1 '학자금 學資金
-        '2 '현금(직원 영수증) A 현금(직원 영수증) TY 抬頭
-        '3 '원고료,강의료 稿酬,講稿酬
-        '4 '장학금 獎學金
-        '5 '기타 其他
+        '1 '學資金
+        '2 '現金(員工收據) 抬頭
+        '3 '稿酬,講稿酬
+        '4 '獎學金
+        '5 '其他
         If parRow("csmPayNameKind") & "" = "2" Then
             Me.ddlcsmPayNameKind.SelectedValue = parRow("csmPayNameKind")
         End If

@@ -35,25 +35,17 @@ Partial Public Class FrmCashReturn
         Try
             ' Val turns the setting into a number before it becomes a string, so a missing or
             ' blank setting gives "0". Only a value that parses to 1 gives "1" and turns on
-            ' the card sales sync.
+            ' sending the vouchers to the accounting system.
             Dim strSentVisaDataToAccSys As String = Val(ConfigurationManager.AppSettings("SentVisaDataToAccSys") & "")
 
-            '↓2016/06/27 クレジット売掛計上の場合 計上パスの標識のチェック処理実施
             If strSentVisaDataToAccSys = "1" Then
-                '2016/07/28 役員の場合 欠番配慮でクレジット計上から削除時に 必ずユニークキー一致するクレジットのみを削除対象とする
-                '   クレジット計上連携はユニークではないため、このルートでの連携でステータスが不定となることを防止
-
-                '   ステータスが未計上'0'以外を削除・・・未計上レコードは移送時自動で削除済のため
-                '   マッチング解除(共有データでない現金計上単位で料金所売掛計上年月IndをクリアするFlgはCommonComponentで1度にClearする)
-
                 Call PayVisaToAccData.DeleteAccVisaData(intDefYear, 0, 0, 0, 0, 0, TBCsmBatchNo.ToolTip, , objCn_Update, tran)
 
             End If
-            '↑2016/06/27 
 
             Dim strPassDate As String = WebDateFun.StrToDate(TXTpassDate.Text, 0)
             ' When no pass date is entered, today is used.
-            If strPassDate Is Nothing Then strPassDate = Date.Today.Date   '議題№２２１該当箇所
+            If strPassDate Is Nothing Then strPassDate = Date.Today.Date
 
             '   チェック対象項目を更新
             Dim dblCsmMoney As Double = 0
@@ -99,7 +91,6 @@ Partial Public Class FrmCashReturn
                     , , 0, False, , False, strLoginUserName, , , , , ,
                     , tran, objCn_Update,
                      "1", strPassDate, Now, strDefUserName, "4")
-                    'strModFlagは更新ステータスがConst_STS_MOD_DONE確定
                 Case "2"
                     ' The total here comes from the grid checkboxes. The pass flag is "" when
                     ' no row is flagged in objGrid2DT, otherwise "1".
@@ -109,7 +100,6 @@ Partial Public Class FrmCashReturn
                     , , 0, False, , False, strLoginUserName, ,
                     IIf(intAllChkFlag = 0, "", "1"), strPassDate, Now, strDefUserName,
                     , tran, objCn_Update, , , , , strModFlag)
-                    'strModFlagは更新ステータスがConst_STS_MOD_DONE未確定
             End Select
 
 
@@ -162,7 +152,6 @@ Partial Public Class FrmCashReturn
                 Dim intNewVisaNo As Integer = 0
 
                 Call PayVisaToAccData.ChkAccExchNo(intDefYear, , , , , , , , , , TBCsmBatchNo.ToolTip, , "1", objCmd, objCn_Update, tran, intNewVisaNo)
-                'クレジット戻し実施の現金計上バッチNo以外をクリア(仮)・・スタート後後始末
                 Call ClearVisaNoNotThisCsmNo(intDefYear, TBCsmBatchNo.ToolTip, intNewVisaNo, objCmd, objCn_Update, tran)
 
             End If
@@ -201,20 +190,12 @@ Partial Public Class FrmCashReturn
         Try
             Dim strSentVisaDataToAccSys As String = Val(ConfigurationManager.AppSettings("SentVisaDataToAccSys") & "")
 
-            '↓2016/06/27 クレジット売掛計上の場合 計上パスの標識のチェック処理実施
             If strSentVisaDataToAccSys = "1" Then
-                '2016/07/28 役員の場合 欠番配慮でクレジット計上から削除時に 必ずユニークキー一致するクレジットのみを削除対象とする
-                '   クレジット計上連携はユニークではないため、このルートでの連携でステータスが不定となることを防止
-
-                '   ステータスが未計上'0'以外を削除・・・未計上レコードは移送時自動で削除済のため
-                '   マッチング解除(共有データでない現金計上単位で料金所売掛計上年月IndをクリアするFlgはCommonComponentで1度にClearする)
-
                 Call PayVisaToAccData.DeleteAccVisaData(intDefYear, 0, 0, 0, 0, 0, TBCsmBatchNo.ToolTip, objCmd, objCn_Update, tran)
 
             End If
-            '↑2016/06/27 
 
-            Dim strPassDate As String = Date.Today.Date   '議題№２２１該当箇所
+            Dim strPassDate As String = Date.Today.Date
 
             Call DB.Cash.DAT.BaseCash.DeleteCashDtl1Data(intDefYear, TBCsmBatchNo.ToolTip, , , , , , , , , , ,
                                                         objCmd, tran, objCn_Update)
@@ -238,7 +219,7 @@ Partial Public Class FrmCashReturn
                     ' For kind "3" the stored FK_DetailNo is ignored and lines are numbered by
                     ' row order. Three rows become 1, 2 and 3 whatever their FK_DetailNo
                     ' values were.
-                    If strCsmKind = "3" Then intFK_DetailNo = i + 1 'クレジット戻し 売上の場合 売上政策の不具合対応　dtl1.dtlNoを連番で採番
+                    If strCsmKind = "3" Then intFK_DetailNo = i + 1
                     Call DB.Cash.DAT.BaseCash.InsertCashDtl1Data(intDefYear,
                                                                  TBCsmBatchNo.ToolTip,
                                                                  Val(.Rows(i).Item("acmYear") & ""), Val(.Rows(i).Item("acmNo") & ""),
@@ -262,7 +243,6 @@ Partial Public Class FrmCashReturn
             End With
 
 
-            '一般政策 の場合 一般政策バッチNoを発生し　一般政策の計上CashMain1を置き換える。
             Call DB.Cash.DAT.BaseCash.EditCashMain1Data(
             intDefYear, TBCsmBatchNo.ToolTip, strCsmKind, TBCsmSDate.Text, TBCsmEDate.Text, TBCsmBatchNo.Text, TBMemo.Text,
             objGrid2DT.Rows.Count, Val(Replace(TBCsmMoney.Text, ",", "")),

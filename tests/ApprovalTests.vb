@@ -1,6 +1,6 @@
 Imports System.Text.RegularExpressions
 
-''' <summary>FrmCashReturn approvals (T8–T11) under menus 42 (mod=2) and 43 (mod=5, unit), user ret.
+''' <summary>FrmCashReturn approvals under menus 42 (mod=2) and 43 (mod=5, unit), user ret.
 ''' Year 115 has the accounting system's voucher table accVisa115 (db/05); year 116 has none.</summary>
 Public Class ApprovalTests
     ''' <summary>A stored kind-0 batch 1 (order batch "{y}001", March) whose lines W{y}-1… carry the given amounts and its group number.</summary>

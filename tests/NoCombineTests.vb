@@ -1,4 +1,4 @@
-''' <summary>FrmNoCombine (N1 list, N2 Excel), years 125–126.</summary>
+''' <summary>FrmNoCombine (list and Excel), years 125–126.</summary>
 Public Class NoCombineTests
     Private Shared Sub AddLine(year As Integer, no As Integer, kind As String, markDate As String, money As Integer)
         Db.Exec("INSERT INTO actMain (acmYear, acmNo, acmWordNum, acmKidNum, acmWorkUserNo) VALUES (@p0, @p1, @p2, @p3, 'E001')", year, no, "NC" & year & "-" & no, kind)

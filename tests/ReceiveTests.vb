@@ -1,6 +1,6 @@
 Imports System.Text.RegularExpressions
 
-''' <summary>FrmCashReceive (R1–R10), menu 1 (csmKind 0), user tester (categories A01/A02, payees R01 王小明 / R02 李大同); ROC years 101–104.</summary>
+''' <summary>FrmCashReceive, menu 1 (csmKind 0), user tester (categories A01/A02, payees R01 王小明 / R02 李大同); ROC years 101–104.</summary>
 Public Class ReceiveTests
     ''' <summary>Clears the year and puts in two vouchers of 王小明: W{y}01 with lines of 100 and 200, W{y}02 with a line of 300.</summary>
     Private Shared Sub Seed(y As Integer)

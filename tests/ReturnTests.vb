@@ -1,6 +1,6 @@
 Imports System.Text.RegularExpressions
 
-''' <summary>FrmCashReturn (T1–T7, T12, T13) under the mod=4 menus 40 (kind 0) and 41 (kind 3), user ret, years 111–114.</summary>
+''' <summary>FrmCashReturn under the mod=4 menus 40 (kind 0) and 41 (kind 3), user ret, years 111–114.</summary>
 Public Class ReturnTests
     Private Shared Sub Clean(y As Integer)
         For Each t In {"cashDtl1", "cashMain1", "cashPayNameList1", "cashPayName1"}

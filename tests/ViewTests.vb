@@ -1,4 +1,4 @@
-''' <summary>FrmCashReject (J1, year 98) and FrmCashReceiveDtl_View (V1, year 105).</summary>
+''' <summary>FrmCashReject (year 98) and FrmCashReceiveDtl_View (year 105).</summary>
 Public Class ViewTests
     Private Shared Sub AddLine(year As Integer, no As Integer, wordNum As String)
         Db.Exec("INSERT INTO actMain (acmYear, acmNo, acmWordNum, acmKidNum) VALUES (@p0, @p1, @p2, 'Trl1')", year, no, wordNum)
