@@ -34,12 +34,6 @@ Public Class ApprovalTests
         Return String.Join(",", Db.Table(sql).Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString))
     End Function
 
-    Private Shared Function Row(b As Browser, word As String) As String
-        Dim m = Regex.Match(b.Html, "id=""DataGrid2_(ctl\d+)_LBdgAcmWordNum[^""]*""[^>]*title=""" & word & """")
-        Assert.True(m.Success, "no line " & word)
-        Return "DataGrid2$" & m.Groups(1).Value
-    End Function
-
     Private Shared Function Tick(box As String, Optional isOn As Boolean = True, Optional passDate As String = "") As Dictionary(Of String, String)
         Return New Dictionary(Of String, String) From {{box, If(isOn, "on", Nothing)}, {"TXTpassDate", passDate}}
     End Function

@@ -40,13 +40,6 @@ Public Class ReturnTests
         Return b
     End Function
 
-    ''' <summary>Form-name prefix of the DataGrid2 row showing voucher word (e.g. "DataGrid2$ctl03").</summary>
-    Private Shared Function Row(b As Browser, word As String) As String
-        Dim m = Regex.Match(b.Html, "id=""DataGrid2_(ctl\d+)_LBdgAcmWordNum[^""]*"" title=""" & word & """")
-        Assert.True(m.Success, "no line " & word)
-        Return "DataGrid2$" & m.Groups(1).Value
-    End Function
-
     Private Shared Sub SelectBatch(b As Browser, batchNo As String)
         Dim m = Regex.Match(b.Html, "id=""DataGrid1_(ctl\d+)_LBSort[^>]*>" & batchNo & "<")
         Assert.True(m.Success, "no batch " & batchNo)

@@ -138,3 +138,12 @@ Public Class Db
         Return cmd
     End Function
 End Class
+
+Public Module Grid
+    ''' <summary>Form-name prefix of the DataGrid2 row showing voucher word (e.g. "DataGrid2$ctl03").</summary>
+    Public Function Row(b As Browser, word As String) As String
+        Dim m = Regex.Match(b.Html, "id=""DataGrid2_(ctl\d+)_LBdgAcmWordNum[^""]*""[^>]*title=""" & word & """")
+        Assert.True(m.Success, "no line " & word)
+        Return "DataGrid2$" & m.Groups(1).Value
+    End Function
+End Module

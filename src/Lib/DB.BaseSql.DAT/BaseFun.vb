@@ -10,7 +10,7 @@ Namespace Global.DB.BaseSql.DAT
 
         ''' <summary>明細(cashDtl/cashDtl1)與付款憑證媒體檔(actPayVisa)之十個鍵相等條件</summary>
         Friend Shared Function VisaKeyJoin(ByVal parD As String, ByVal parV As String) As String
-            Return String.Join(" AND ", DB.Cash.DAT.BaseCash.Cash1Keys.Select(Function(strKey) parD & "." & strKey & "=" & parV & "." & strKey))
+            Return String.Join(" AND ", DB.Cash.DAT.BaseCash.VisaKeys.Select(Function(strKey) parD & "." & strKey & "=" & parV & "." & strKey))
         End Function
     End Class
 End Namespace

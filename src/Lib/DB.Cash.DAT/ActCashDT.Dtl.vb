@@ -50,12 +50,8 @@ Namespace Global.DB.Cash.DAT
                                             Optional ByVal parUser As String = Nothing, Optional ByVal parCsmKind As String = Nothing,
                                             Optional ByVal parCsCode As String = Nothing) As DataTable
             Dim objPar As New DBBaseTool.ParameterCollection
-            Dim strKeys As String = ""
-            For Each strKey As String In Split("acmYear,acmNo,acvNo,acmNo1,acvNo1,acmNo2,acvNo2,acpPayYear,acpPayNo,acvSubNo", ",")
-                strKeys &= IIf(strKeys = "", "", " AND ") & "{0}." & strKey & "=PV." & strKey
-            Next
             '未入批：不在明細檔、未開傳票（acpGroupNo 空白）之該年度傳票；種類清單、經辦、名冊只限未入批者
-            Dim strFree As String = "(P.acmYear=@parCsmYear AND ISNULL(P.acpGroupNo,'')='' AND NOT EXISTS (SELECT 1 FROM " & parTable & " F WHERE " & String.Format(strKeys, "F") & ")" &
+            Dim strFree As String = "(P.acmYear=@parCsmYear AND ISNULL(P.acpGroupNo,'')='' AND NOT EXISTS (SELECT 1 FROM " & parTable & " F WHERE " & DB.BaseSql.DAT.BaseFun.VisaKeyJoin("F", "PV") & ")" &
                                     IIf(parPassOnly, " AND ISNULL(P.acpPassFlag,'0')='1'", "") &
                                     IIf(parCrCode & "" <> "", " AND P.acpPayName IN (SELECT crName FROM cashRoster WHERE crCode=@parCrCode)", "")
             If (parKindList & "").Trim.StartsWith("'") Then
@@ -83,12 +79,12 @@ Namespace Global.DB.Cash.DAT
             sb.AppendLine(" PV.acvMoney, PV.acvMoney AS acvPassMoney, PV.acvPlanCode AS plnPlanCode, ISNULL(PV.acvPlanCode,'') AS plnPlanName, ISNULL(PV.acvOutlayCode,'') AS oulOutlayName,")
             sb.AppendLine(" ISNULL(PV.acvBgtDepCode, M.acmBgtUnitNo) AS UnitNo, ISNULL(P.acpGroupNo,'') AS acpGroupNo, PV.FK_DetailNo, PV.FK_VisaNo, D.csmYear, D.csmNo,")
             sb.AppendLine(" CASE WHEN D.csmNo IS NULL THEN '0' ELSE '1' END AS OrderFlag, CASE WHEN D.csmNo IS NULL THEN 0 ELSE 1 END AS tmp,")
-            sb.AppendLine(" CASE WHEN EXISTS (SELECT 1 FROM cashDtl1 R WHERE " & String.Format(strKeys, "R") & ") THEN '1' ELSE '0' END AS IsReturn")
+            sb.AppendLine(" CASE WHEN EXISTS (SELECT 1 FROM cashDtl1 R WHERE " & DB.BaseSql.DAT.BaseFun.VisaKeyJoin("R", "PV") & ") THEN '1' ELSE '0' END AS IsReturn")
             sb.AppendLine(" FROM actPayVisa PV")
             sb.AppendLine(" JOIN actPay P ON P.acmYear=PV.acmYear AND P.acmNo=ISNULL(NULLIF(PV.acmNoPrv,0),PV.acmNo) AND P.acpPayYear=PV.acpPayYear AND P.acpPayNo=PV.acpPayNo")
             sb.AppendLine(" JOIN actMain M ON M.acmYear=P.acmYear AND M.acmNo=P.acmNo")
             sb.AppendLine(" LEFT JOIN codDepartName WD ON WD.dptCode=M.acmWorkUnitNo")
-            sb.AppendLine(" LEFT JOIN " & parTable & " D ON " & String.Format(strKeys, "D") & " AND D.csmYear=@parCsmYear" & IIf(parCsmNo <> 0, " AND D.csmNo=@parCsmNo", ""))
+            sb.AppendLine(" LEFT JOIN " & parTable & " D ON " & DB.BaseSql.DAT.BaseFun.VisaKeyJoin("D", "PV") & " AND D.csmYear=@parCsmYear" & IIf(parCsmNo <> 0, " AND D.csmNo=@parCsmNo", ""))
             Select Case parStatus
                 Case "2" : sb.AppendLine(" WHERE " & strFree)
                 Case "3" : sb.AppendLine(" WHERE (D.csmNo IS NOT NULL OR " & strFree & ")")

@@ -20,8 +20,8 @@ Namespace Global.DB.Cash.DAT
             Return Nothing
         End Function
 
-        ''' <summary>領用(cashDtl)與撥還(cashDtl1)明細共用的十個鍵</summary>
-        Friend Shared ReadOnly Cash1Keys() As String = {"acmYear", "acmNo", "acvNo", "acmNo1", "acvNo1", "acmNo2", "acvNo2", "acpPayYear", "acpPayNo", "acvSubNo"}
+        ''' <summary>付款憑證媒體檔(actPayVisa)之十個鍵，領用(cashDtl)與撥還(cashDtl1)明細共用</summary>
+        Friend Shared ReadOnly VisaKeys() As String = {"acmYear", "acmNo", "acvNo", "acmNo1", "acvNo1", "acmNo2", "acvNo2", "acpPayYear", "acpPayNo", "acvSubNo"}
 
         ''' <summary>刪除撥還批次(cashDtl1)的明細；鍵值參數大於 0 時才當條件</summary>
         Public Shared Sub DeleteCashDtl1Data(ByVal parCsmYear As Integer, ByVal parCsmNo As Integer,
@@ -38,8 +38,8 @@ Namespace Global.DB.Cash.DAT
             Dim arrVal() As Integer = {parAcmYear, parAcmNo, parAcvNo, parAcmNo1, parAcvNo1, parAcmNo2, parAcvNo2, parAcpPayYear, parAcpPayNo, parAcvSubNo}
             For i As Integer = 0 To arrVal.Length - 1
                 If arrVal(i) > 0 Then
-                    strSql &= " AND " & Cash1Keys(i) & "=@par" & Cash1Keys(i)
-                    para.Add(DBSQLTool.GetSqlParameter("@par" & Cash1Keys(i), arrVal(i), SqlDbType.Int))
+                    strSql &= " AND " & VisaKeys(i) & "=@par" & VisaKeys(i)
+                    para.Add(DBSQLTool.GetSqlParameter("@par" & VisaKeys(i), arrVal(i), SqlDbType.Int))
                 End If
             Next
             Cash1Exec(strSql, para, parSqlCm, parSqlCn, parSqlTrans)
@@ -62,7 +62,7 @@ Namespace Global.DB.Cash.DAT
             para.Add(DBSQLTool.GetSqlParameter("@parCsmNo", parCsmNo, SqlDbType.Int))
             Dim arrVal() As Integer = {parAcmYear, parAcmNo, parAcvNo, parAcmNo1, parAcvNo1, parAcmNo2, parAcvNo2, parAcpPayYear, parAcpPayNo, parAcvSubNo}
             For i As Integer = 0 To arrVal.Length - 1
-                para.Add(DBSQLTool.GetSqlParameter("@par" & Cash1Keys(i), arrVal(i), SqlDbType.Int))
+                para.Add(DBSQLTool.GetSqlParameter("@par" & VisaKeys(i), arrVal(i), SqlDbType.Int))
             Next
             para.Add(DBSQLTool.GetSqlParameter("@parAcmNoPrv", parAcmNoPrv, SqlDbType.Int))
             para.Add(DBSQLTool.GetSqlParameter("@parCsmOrderFlag", parCsmOrderFlag, SqlDbType.Int))
@@ -74,9 +74,9 @@ Namespace Global.DB.Cash.DAT
             para.Add(DBSQLTool.GetSqlParameter("@parCsmUnitReturnFlag", parCsmUnitReturnFlag, SqlDbType.Char))
             para.Add(DBSQLTool.GetSqlParameter("@parAcpPayNo1", parAcpPayNo1, SqlDbType.Int))
             para.Add(DBSQLTool.GetSqlParameter("@parAcvSubNo1", parAcvSubNo1, SqlDbType.Int))
-            Cash1Exec("INSERT INTO cashDtl1 (csmYear, csmNo, " & String.Join(", ", Cash1Keys) & ", acmNoPrv, csmOrderFlag, csmPassFlag, csmUnitPassFlag," &
+            Cash1Exec("INSERT INTO cashDtl1 (csmYear, csmNo, " & String.Join(", ", VisaKeys) & ", acmNoPrv, csmOrderFlag, csmPassFlag, csmUnitPassFlag," &
                       " csmRejectCause, csmUnitRejectCause, csmReturnFlag, csmUnitReturnFlag, acpPayNo1, acvSubNo1) VALUES (@parCsmYear, @parCsmNo, @par" &
-                      String.Join(", @par", Cash1Keys) & ", @parAcmNoPrv, @parCsmOrderFlag, @parCsmPassFlag, @parCsmUnitPassFlag, @parCsmRejectCause," &
+                      String.Join(", @par", VisaKeys) & ", @parAcmNoPrv, @parCsmOrderFlag, @parCsmPassFlag, @parCsmUnitPassFlag, @parCsmRejectCause," &
                       " @parCsmUnitRejectCause, @parCsmReturnFlag, @parCsmUnitReturnFlag, @parAcpPayNo1, @parAcvSubNo1)", para, parSqlCm, parSqlCn, parSqlTrans)
         End Sub
 

@@ -25,10 +25,10 @@ Namespace Global.DB.Cash.DAT
             para.Add(DBSQLTool.GetSqlParameter("@parCsmYear", parCsmYear, SqlDbType.Int))
             para.Add(DBSQLTool.GetSqlParameter("@parCsmNo", parCsmNo, SqlDbType.Int))
             Dim arrVal() As Integer = {parAcmYear, parAcmNo, parAcvNo, parAcmNo1, parAcvNo1, parAcmNo2, parAcvNo2, parAcpPayYear, parAcpPayNo, parAcvSubNo}
-            For intX As Integer = 0 To Cash1Keys.Length - 1
+            For intX As Integer = 0 To VisaKeys.Length - 1
                 If arrVal(intX) > If(intX >= 3 AndAlso intX <= 6, -1, 0) Then
-                    strSql &= " AND " & Cash1Keys(intX) & "=@par" & Cash1Keys(intX)
-                    para.Add(DBSQLTool.GetSqlParameter("@par" & Cash1Keys(intX), arrVal(intX), SqlDbType.Int))
+                    strSql &= " AND " & VisaKeys(intX) & "=@par" & VisaKeys(intX)
+                    para.Add(DBSQLTool.GetSqlParameter("@par" & VisaKeys(intX), arrVal(intX), SqlDbType.Int))
                 End If
             Next
             DBSQLTool.GetDBExec(strSql, para, If(parSqlCn, parSqlCm.Connection), parSqlTrans)
@@ -44,13 +44,13 @@ Namespace Global.DB.Cash.DAT
             para.Add(DBSQLTool.GetSqlParameter("@parCsmYear", parCsmYear, SqlDbType.Int))
             para.Add(DBSQLTool.GetSqlParameter("@parCsmNo", parCsmNo, SqlDbType.Int))
             Dim arrVal() As Integer = {parAcmYear, parAcmNo, parAcvNo, parAcmNo1, parAcvNo1, parAcmNo2, parAcvNo2, parAcpPayYear, parAcpPayNo, parAcvSubNo}
-            For intX As Integer = 0 To Cash1Keys.Length - 1
-                para.Add(DBSQLTool.GetSqlParameter("@par" & Cash1Keys(intX), arrVal(intX), SqlDbType.Int))
+            For intX As Integer = 0 To VisaKeys.Length - 1
+                para.Add(DBSQLTool.GetSqlParameter("@par" & VisaKeys(intX), arrVal(intX), SqlDbType.Int))
             Next
             para.Add(DBSQLTool.GetSqlParameter("@parAcmNoPrv", parAcmNoPrv, SqlDbType.Int))
             para.Add(DBSQLTool.GetSqlParameter("@parOrderFlag", parOrderFlag, SqlDbType.Int))
-            DBSQLTool.GetDBExec("INSERT INTO cashDtl (csmYear, csmNo, " & String.Join(", ", Cash1Keys) & ", acmNoPrv, csmOrderFlag) VALUES (@parCsmYear, @parCsmNo, @par" &
-                                String.Join(", @par", Cash1Keys) & ", @parAcmNoPrv, @parOrderFlag)", para, If(parSqlCn, parSqlCm.Connection), parSqlTrans)
+            DBSQLTool.GetDBExec("INSERT INTO cashDtl (csmYear, csmNo, " & String.Join(", ", VisaKeys) & ", acmNoPrv, csmOrderFlag) VALUES (@parCsmYear, @parCsmNo, @par" &
+                                String.Join(", @par", VisaKeys) & ", @parAcmNoPrv, @parOrderFlag)", para, If(parSqlCn, parSqlCm.Connection), parSqlTrans)
         End Sub
 
         ''' <summary>新增領用主檔（日期為民國或西元文字）；種類、類別取自動支單號，收款人取自明細付款人在該類別之名冊；成功傳回 "Y"</summary>

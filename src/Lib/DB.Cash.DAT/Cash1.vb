@@ -15,7 +15,7 @@ Namespace Global.DB.Cash.DAT
                                         ByVal parSqlCm As SqlCommand, ByVal parSqlCn As SqlConnection, ByVal parSqlTrans As SqlTransaction,
                                         ByVal parModFlag As String, ByVal parAutoPass As String, ByVal parSendFlag As String,
                                         ByVal parAcpPayNo1 As Integer, ByVal parAcvSubNo1 As Integer)
-            Dim arrKey() As String = Split("acmYear,acmNo,acvNo,acmNo1,acvNo1,acmNo2,acvNo2,acpPayYear,acpPayNo,acvSubNo", ",")
+            Dim arrKey() As String = BaseCash.VisaKeys
             Dim arrVal() As Integer = {parAcmYear, parAcmNo, parAcvNo, parAcmNo1, parAcvNo1, parAcmNo2, parAcvNo2, parAcpPayYear, parAcpPayNo, parAcvSubNo}
             Dim strKeys As String = ""
             For i As Integer = 0 To arrKey.Length - 1
