@@ -150,7 +150,7 @@ Partial Public Class FrmCashReturn
         Me.TBCsmBatchNo.ToolTip = parRow("csmNo") & ""
 
         Me.TBBatchNo.Text = parRow("BatchNo") & ""
-        Me.TBBatchNo.ToolTip = parRow("csmNo") & "" '將序號存入ToolTip屬
+        Me.TBBatchNo.ToolTip = parRow("csmNo") & "" '將序號存入ToolTip屬性
         ' Batch number and cash kind joined with "_", e.g. batch 105 and kind 3 give "105_3". The
         ' delete passes this value to UpdateAcpGroupNo.
         Me.hdfPayVisaBatchNo.Value = parRow("BatchNo") & "_" & parRow("cskKind") & ""

@@ -14,7 +14,7 @@ Imports System.Data
 Public Class FrmNoCombine
     Inherits System.Web.UI.Page
 
-#Region "公用變課"
+#Region "公用變數"
     Dim intDefYear As Integer      '基準年
     Dim intDefMonth As Integer     '基準月
     Dim strDefUserName As String   '使用者名稱
